@@ -169,7 +169,7 @@ Public Class TeamBoxClientWS
                 Return LitJson.JsonMapper.ToObject(Of T)(s)
             End If
 
-            Return CType(s, T)
+            Return DirectCast(CObj(s), T)
         Catch ex As WebException
             Dim resp As HttpWebResponse = DirectCast(ex.Response, HttpWebResponse)
             Dim errorMessage As String = "Erreur lors de l'appel au Web Service " + "http://" & AdresseIp + "/TurboSelf/ws/api" & resourceUrl

@@ -639,7 +639,7 @@ L_IsCartePass:
             lGrille = row.Item("Lecteur_Pouss_Dim")
         End Select
 
-        Return IsBitTrue(lGrille, DateTime.DateTime.GetNumMinute(_Jour, 15, Date.MinValue))
+        Return IsBitTrue(lGrille, DateHeure.DateHeure.GetNumMinute(_Jour, 15, Date.MinValue))
       End If
     Else
       Return bRetour
@@ -701,7 +701,7 @@ L_IsCartePass:
               lGrille = row.Item("Lecteur_Timer_Dim")
           End Select
 
-          Return IsBitTrue(lGrille, DateTime.DateTime.GetNumMinute(_Jour, 15, Date.MinValue))
+          Return IsBitTrue(lGrille, DateHeure.DateHeure.GetNumMinute(_Jour, 15, Date.MinValue))
         End If
       End If
     Else
@@ -780,7 +780,7 @@ L_IsCartePass:
           lGrille = row.Item("Lecteur_Grille_Dim")
       End Select
 
-      If Not IsBitTrue(lGrille, DateTime.DateTime.GetNumMinute(_Jour, 15, Date.MinValue)) Then
+      If Not IsBitTrue(lGrille, DateHeure.DateHeure.GetNumMinute(_Jour, 15, Date.MinValue)) Then
         Variables.Rapport.Add(rmErreur.GetString("PHLecteurKo"), Color.Red)
         If Not _WithRapport Then
           Return False
@@ -825,7 +825,7 @@ L_IsCartePass:
               lGrille = row.Item("Grille_Dim")
           End Select
 
-          If IsBitTrue(lGrille, DateTime.DateTime.GetNumMinute(_Jour, 15, Date.MinValue)) Then
+          If IsBitTrue(lGrille, DateHeure.DateHeure.GetNumMinute(_Jour, 15, Date.MinValue)) Then
             If _WithRapport Then
               bRetour = (NbErreur = 0)
             Else

@@ -32,9 +32,9 @@ Public Class ArticleAVendre
         If Hote_Id <> -1 Then
             If DataSet IsNot Nothing AndAlso DataSet.Tables.Contains("Conso") AndAlso DataSet.Tables("Conso").Rows.Count > 0 AndAlso Not IsDBNull(DataSet.Tables("Conso").Rows(0).Item("Journal_Date_Heure_Action")) Then
                 Dim d As Date = DataSet.Tables("Conso").Rows(0).Item("Journal_Date_Heure_Action")
-                Call SetEvenFiche(Hote_Id, Acte.ArticleAVendre, "Suppression d'une consommation du " & d.ToShortDateString)
+                Call Evenement.SetEvenFiche(Hote_Id, Acte.ArticleAVendre, "Suppression d'une consommation du " & d.ToShortDateString)
             Else
-                Call SetEvenFiche(Hote_Id, Acte.ArticleAVendre, "Suppression d'une consommation")
+                Call Evenement.SetEvenFiche(Hote_Id, Acte.ArticleAVendre, "Suppression d'une consommation")
             End If
         End If
     End Sub

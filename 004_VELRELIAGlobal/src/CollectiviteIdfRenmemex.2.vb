@@ -17,6 +17,9 @@ Imports VELRELIA.Org.Idf
 
 Partial Public Class CollectiviteIdfRenmemex
     Inherits Collectivite
+    Public Sub New(Optional ByVal Etab_Id As Integer = -1)
+        MyBase.New(Etab_Id, CollectiviteSpecificite.IdfRenmemex)
+    End Sub
 
 #Region "Constantes"
     Private Const QUALITE_TICKET As String = "TICKET"
@@ -285,13 +288,13 @@ Partial Public Class CollectiviteIdfRenmemex
             'Il faut d'abord vérifier si le barème existe, et si le tarif Self existe pour lui :
             If iBaremeId < 1 Then
                 'On ajoute le barème s'il n'existe pas :
-                iBaremeId = InsererBareme(sTrancheLibClean, iQF, 0, 0, 0, 0, 0, True)
+                iBaremeId = Bareme.InsererBareme(sTrancheLibClean, iQF, 0, 0, 0, 0, 0, True)
 
                 bBaremesAjoutes = True
             Else
                 'Si la tranche a changé (cas peu probable) ou si son QF a été modifié (cas probable), on modifie le barème :
                 If sTrancheLibClean.CompareTo(sTrancheLib) <> 0 OrElse iQF <> iTranche Then
-                    ModifierBareme(iBaremeId, sTrancheLibClean, iQF, 0, 0, 0, 0, 0, True)
+                    Bareme.ModifierBareme(iBaremeId, sTrancheLibClean, iQF, 0, 0, 0, 0, 0, True)
                     If iQF <> iTranche Then
                         bBaremesModifies = True
                     End If
@@ -410,11 +413,11 @@ Partial Public Class CollectiviteIdfRenmemex
                 If dtsTmp.Tables("BaremePeriode").Rows.Count > 0 Then
                     'S'il existe une ligne en base BaremePeriode, on vérifie que ses infos sont bien à jour :
                     If dtsTmp.Tables("BaremePeriode").Rows(0).Item("Bareme_Plafond_1_Enfant") <> iQF Then
-                        ModifierBaremePeriode(iBaremeId, iPeriodeId, iQF, 0, 0, 0, 0, 0, True)
+                        DRC.ModifierBaremePeriode(iBaremeId, iPeriodeId, iQF, 0, 0, 0, 0, 0, True)
                         bBaremesModifies = True
                     End If
                 Else
-                    InsererBaremePeriode(iBaremeId, iPeriodeId, iQF, 0, 0, 0, 0, 0, True)
+                    DRC.InsererBaremePeriode(iBaremeId, iPeriodeId, iQF, 0, 0, 0, 0, 0, True)
                     bBaremesModifies = True
                 End If
 

@@ -36,7 +36,7 @@ Partial Public Class CollectiviteIdfRenmemex
 #Region "Propagation des données auprès de toutes les COLs spécifiques"
     Public Shared Function IsSynchroRegionRequise() As Boolean
         'Calculer la date du dernier samedi
-        Dim dtDernierSamediMatin As Date = VELRELIA.DateTime.DateTime.GetDernierLMMJVSD(Now, DayOfWeek.Saturday)
+        Dim dtDernierSamediMatin As Date = VELRELIA.DateHeure.DateHeure.GetDernierLMMJVSD(Now, DayOfWeek.Saturday)
 
         ' Date.MinValue from this call means no successful synchronisation was ever recorded.
         Dim dteventSuccess As Date = Evenement.GetLastEventSynchroReussie(Acte.Synchro_IdfRenmemex, CType(-1, SousActe))
@@ -276,7 +276,7 @@ Partial Public Class CollectiviteIdfRenmemex
             Application.DoEvents()
             ' The backup is taken before the first propagation, so it holds the state before
             ' any change made by this procedure.
-            SaveBDDDansTemp(sBackup)
+            DataBase.SaveBDDDansTemp(sBackup)
 
 
             ' This first propagation opens and closes its own transactions, shows no message
@@ -373,7 +373,7 @@ Partial Public Class CollectiviteIdfRenmemex
         Try
             ' The event is recorded for success and failure alike. A logging error is ignored
             ' so that the summary below is still shown.
-            SetEvenSynchro(Acte.Synchro_IdfRenmemex_RazTranche, bOk, sResultat, Now, CType(-1, SousActe))
+            Evenement.SetEvenSynchro(Acte.Synchro_IdfRenmemex_RazTranche, bOk, sResultat, Now, CType(-1, SousActe))
         Catch
         End Try
 
@@ -552,7 +552,7 @@ Partial Public Class CollectiviteIdfRenmemex
             End If
 
             ' The event is written only after every update above succeeded.
-            SetEvenFiche(iHoteId, Acte.Synchro_IdfRenmemex_AppliquerInscription, "Inscription '" & sAnneeSco & "' appliquée avec succès.")
+            Evenement.SetEvenFiche(iHoteId, Acte.Synchro_IdfRenmemex_AppliquerInscription, "Inscription '" & sAnneeSco & "' appliquée avec succès.")
 
             bOk = True
 
@@ -611,7 +611,7 @@ Partial Public Class CollectiviteIdfRenmemex
             End If
 
             ' Logged only once the household and every creance were reset.
-            SetEvenFiche(Hote_Id, Acte.Synchro_IdfRenmemex_AppliquerInscription, "Inscription '" & sAnneeSco & "' non renseigné donc dossier actuel supprimé.")
+            Evenement.SetEvenFiche(Hote_Id, Acte.Synchro_IdfRenmemex_AppliquerInscription, "Inscription '" & sAnneeSco & "' non renseigné donc dossier actuel supprimé.")
 
             bOk = True
 

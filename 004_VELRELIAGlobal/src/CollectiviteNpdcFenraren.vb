@@ -516,7 +516,7 @@ ByRef sError As String, ByVal bAfficherMessage As Boolean) As BravoNia.Conso.Sal
                 End If
 
                 'récuperation du type d'usage ouvert
-                Dim Usage As Usage = GetUsage()
+                Dim Usage As Usage = Resto.GetUsage()
 
                 If Usage <> Usage.Tous Then
                     'on récupére la date de début et de fin du service
@@ -700,14 +700,14 @@ ByRef sError As String, ByRef result As ReservResult) As Boolean
                                     Continue For
                                 End If
 
-                                If Not IsRepasPrevu(CInt(infos.hoteId), infos.etabId, dateRepas, Appli.Self) Then
+                                If Not Resto.IsRepasPrevu(CInt(infos.hoteId), infos.etabId, dateRepas, Appli.Self) Then
                                     result.message &= String.Format("{0} {1} : Repas du {2} non prévu.", infos.hoteNom, infos.hotePrenom, dateRepas) & ControlChars.NewLine
                                     result.repasNonPrevu += 1
                                     result.erreurReserv += 1
                                     Continue For
                                 End If
 
-                                If IsRepasReserv(CInt(infos.hoteId), dateRepas, Appli.Self, usageRepas) Then
+                                If Reserv.IsRepasReserv(CInt(infos.hoteId), dateRepas, Appli.Self, usageRepas) Then
                                     result.message &= String.Format("{0} {1} : Repas du {2} déjà réservé.", infos.hoteNom, infos.hotePrenom, dateRepas) & ControlChars.NewLine
                                     result.dejaReserv += 1
                                     result.erreurReserv += 1
@@ -717,7 +717,7 @@ ByRef sError As String, ByRef result As ReservResult) As Boolean
                                 ' A failed insert adds the database message to sError. Any
                                 ' text in sError makes the method end in the catch block and
                                 ' return False.
-                                bIsOk = SavePassage(CInt(infos.hoteId), dateCommande, dateRepas, Appli.Self, usageRepas, nbBorne)
+                                bIsOk = Reserv.SavePassage(CInt(infos.hoteId), dateCommande, dateRepas, Appli.Self, usageRepas, nbBorne)
 
                                 If Not bIsOk Then
                                     sError &= String.Format("{0} {1} : Erreur lors de l'insertion d'une réservation :", infos.hoteNom, infos.hotePrenom) & ControlChars.NewLine
@@ -759,7 +759,7 @@ ByRef sError As String, ByRef result As ReservResult) As Boolean
                             If Not IsCodeInterneOk(resa.recipient.internalCode1, listEtabId, infos) Then
                                 Continue For
                             Else
-                                bIsOk = DeletePassage(CInt(infos.hoteId), CDate(dateRepas), Appli.Self, usageRepas)
+                                bIsOk = Reserv.DeletePassage(CInt(infos.hoteId), CDate(dateRepas), Appli.Self, usageRepas)
 
                                 If Not bIsOk Then
                                     sError &= String.Format("Erreur lors de la suppression d'une réservation sur les hôtes: hoteId={0}", infos.hoteId) & ControlChars.NewLine

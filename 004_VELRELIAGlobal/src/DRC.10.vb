@@ -27,8 +27,8 @@ Partial Public Class DRC
         SelectCmd = "SELECT NextId('DRC_SubventionAttrib') "
         TableResultat = New DataSet()
 
-        If Database.BDD.ExecuteSelect(SelectCmd, "SA_Id", TableResultat) = False Then
-            msgBox.Show(Database.BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+        If BDD.ExecuteSelect(SelectCmd, "SA_Id", TableResultat) = False Then
+            msgBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
         Else
             NewId = CType(TableResultat.Tables(0).Rows(0)(0), Integer)
 
@@ -60,8 +60,8 @@ Partial Public Class DRC
             SelectCmd &= Paiement_Separe & ", "
             SelectCmd &= Avant_RP & ")"
 
-            If Database.BDD.ExecuteInsert(SelectCmd) = False Then
-                msgBox.Show(Database.BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            If BDD.ExecuteInsert(SelectCmd) = False Then
+                msgBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                 NewId = -1
             End If
         End If
@@ -88,8 +88,8 @@ Partial Public Class DRC
         UpdateCmd &= "   SubventionAttrib_Num = " & SubventionAttrib_Num & " "
         UpdateCmd &= " WHERE SubventionAttrib_Id = " & SA_Id
 
-        If Database.BDD.ExecuteUpdate(UpdateCmd, False) = False Then
-            msgBox.Show(Database.BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+        If BDD.ExecuteUpdate(UpdateCmd, False) = False Then
+            msgBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
         End If
 
@@ -104,8 +104,8 @@ Partial Public Class DRC
         DeleteCmd = "  DELETE FROM DRC_SubventionAttrib "
         DeleteCmd &= " WHERE SubventionAttrib_Id = " & SA_Id
 
-        If Database.BDD.ExecuteDelete(DeleteCmd, False) = False Then
-            msgBox.Show(Database.BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+        If BDD.ExecuteDelete(DeleteCmd, False) = False Then
+            msgBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
         End If
 
@@ -140,8 +140,8 @@ Partial Public Class DRC
         request &= " FROM  DRC_Rappel"
         request &= " WHERE Creance_Id = " & Creance_Id
 
-        If Database.BDD.ExecuteSelect(request, "TotauxRappel", SelectDt) = False Then
-            msgBox.Show(Database.BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+        If BDD.ExecuteSelect(request, "TotauxRappel", SelectDt) = False Then
+            msgBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
         Else
             ' SUM over no rows returns NULL, which becomes 0 here. The implicit conversion throws
@@ -223,8 +223,8 @@ Partial Public Class DRC
         ' they need one figure per type.
         request &= " ORDER BY TypeAvance_Num"
 
-        If Database.BDD.ExecuteSelect(request, "TotauxMntRappelParTypeAvance", dtRappel) = False Then
-            msgBox.Show(Database.BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+        If BDD.ExecuteSelect(request, "TotauxMntRappelParTypeAvance", dtRappel) = False Then
+            msgBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
         End If
 
@@ -266,8 +266,8 @@ Partial Public Class DRC
         ' pieces is not filtered by type.
         If TypeAvance_Id <> 0 Then request &= " AND JC.TypeAvance_Id = " & TypeAvance_Id
 
-        If Database.BDD.ExecuteSelect(request, "TotauxReaffectRecues", SelectDt) = False Then
-            msgBox.Show(Database.BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+        If BDD.ExecuteSelect(request, "TotauxReaffectRecues", SelectDt) = False Then
+            msgBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
         End If
 
@@ -282,8 +282,8 @@ Partial Public Class DRC
         request &= "   AND JC.Creance_Id = " & Creance_Id
         If TypeAvance_Id <> 0 Then request &= " AND JC.TypeAvance_Id = " & TypeAvance_Id
 
-        If Database.BDD.ExecuteSelect(request, "TotauxReaffectDonnees", SelectDt) = False Then
-            msgBox.Show(Database.BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+        If BDD.ExecuteSelect(request, "TotauxReaffectDonnees", SelectDt) = False Then
+            msgBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
         End If
 
@@ -323,8 +323,8 @@ Partial Public Class DRC
         request &= " WHERE J.Journal_Acte = " & TypeActe.Transfert
         request &= "   AND JC.Creance_Id = " & Creance_Id
 
-        If Database.BDD.ExecuteSelect(request, "TotauxTransfert", SelectDt) = False Then
-            msgBox.Show(Database.BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+        If BDD.ExecuteSelect(request, "TotauxTransfert", SelectDt) = False Then
+            msgBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
         End If
 
@@ -351,8 +351,8 @@ Partial Public Class DRC
         request &= " WHERE J.Journal_Acte = " & TypeActe.Encaissement
         request &= "   AND JC.Creance_Id = " & Creance_Id
 
-        If Database.BDD.ExecuteSelect(request, "TotauxEncaiss", SelectDt) = False Then
-            msgBox.Show(Database.BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+        If BDD.ExecuteSelect(request, "TotauxEncaiss", SelectDt) = False Then
+            msgBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
         End If
 
@@ -379,8 +379,8 @@ Partial Public Class DRC
         request &= " WHERE J.Journal_Acte = " & TypeActe.Prelevement
         request &= "   AND JC.Creance_Id = " & Creance_Id
 
-        If Database.BDD.ExecuteSelect(request, "TotauxPrelev", SelectDt) = False Then
-            msgBox.Show(Database.BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+        If BDD.ExecuteSelect(request, "TotauxPrelev", SelectDt) = False Then
+            msgBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
         End If
 
@@ -397,8 +397,8 @@ Partial Public Class DRC
         request &= " WHERE Creance_Id = " & Creance_Id
         request &= "   AND DiskTG_Prelevement = True "
 
-        If Database.BDD.ExecuteSelect(request, "TotauxPrelevAttenteValidation", SelectDt) = False Then
-            msgBox.Show(Database.BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+        If BDD.ExecuteSelect(request, "TotauxPrelevAttenteValidation", SelectDt) = False Then
+            msgBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
         End If
 
@@ -429,8 +429,8 @@ Partial Public Class DRC
         request &= "   AND JC.Creance_Id = " & Creance_Id
         If TypeAvance_Id <> 0 Then request &= " AND JC.TypeAvance_Id = " & TypeAvance_Id
 
-        If Database.BDD.ExecuteSelect(request, "TotauxRmb", SelectDt) = False Then
-            msgBox.Show(Database.BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+        If BDD.ExecuteSelect(request, "TotauxRmb", SelectDt) = False Then
+            msgBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
         End If
 
@@ -453,8 +453,8 @@ Partial Public Class DRC
             request &= " AND TypeAvance_Id IS NOT Null "
         End If
 
-        If Database.BDD.ExecuteSelect(request, "TotauxRmbAttenteValidation", SelectDt) = False Then
-            msgBox.Show(Database.BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+        If BDD.ExecuteSelect(request, "TotauxRmbAttenteValidation", SelectDt) = False Then
+            msgBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
         End If
 

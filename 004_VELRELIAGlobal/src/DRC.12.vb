@@ -210,7 +210,7 @@ Partial Public Class DRC
         Dim dsForfait As DataSet   ' Forfaits attachés à la créance
         Dim dsSousCreance As DataSet   ' Sous-créances attachées à la créance
         Dim strSQL As String
-        Dim infosFoyer As New DataClass.Creance.DRC.Bareme.InfosFoyer
+        Dim infosFoyer As New Bareme.InfosFoyer
 
         dsSousCreance = SelectListeSousCreance(Creance_Id, True)
 

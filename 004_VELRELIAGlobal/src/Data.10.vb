@@ -28,7 +28,7 @@ Partial Public Class Data
 				' Rows with a null or empty tag are left untouched.
 				If Not IsDBNull(oConfigTag) AndAlso oConfigTag <> "" Then
 					Dim dsTag As New DataSet
-					dsTag.ReadXml(New IO.StringReader(CStr(oConfigTag)))
+					dsTag.ReadXml(New System.IO.StringReader(CStr(oConfigTag)))
 					If dsTag.Tables.Contains("config") AndAlso dsTag.Tables("config").Rows.Count > 0 Then
 						Dim iBorne As Short
 						Dim iClientId As Integer = CInt(dsTag.Tables("config").Rows(0)("clientId"))

@@ -104,7 +104,7 @@ Partial Public Class Data
         Sql &= " AND Etab_Id = " & EtabId
         If Not BDD.ExecuteSelect(Sql, "Division", ds, False) Then
             MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Warning)
-            Trace.AddToLogFile("GetDivisionId1 - " & Sql)
+            Variables.Trace.AddToLogFile("GetDivisionId1 - " & Sql)
         Else
             If ds.Tables(0).Rows.Count > 0 Then 'Si la Division existe déjà, donc on retourne son Id
                 Return ds.Tables(0).Rows(0).Item("Division_Id") 'Sortie
@@ -113,7 +113,7 @@ Partial Public Class Data
                 ' so the result is read from its own table name.
                 If Not BDD.ExecuteSelect("SELECT NextId('TSF_Division')", "Division_Id", ds, False) Then
                     MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                    Trace.AddToLogFile("GetDivisionId2")
+                    Variables.Trace.AddToLogFile("GetDivisionId2")
                 Else
                     NewDivisionId = ds.Tables("Division_Id").Rows(0).Item(0)
                     ' 0 means no establishment is known. The smallest Etab_Id is used instead,
@@ -121,7 +121,7 @@ Partial Public Class Data
                     If EtabId = 0 Then
                         If Not BDD.ExecuteSelect("SELECT Min(Etab_Id) FROM TSF_Etab", "Etab_Id", ds, False) Then
                             MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                            Trace.AddToLogFile("SelectEtabId - " & Sql)
+                            Variables.Trace.AddToLogFile("SelectEtabId - " & Sql)
                             Exit Function
                         Else
                             If ds.Tables("Etab_Id").Rows.Count > 0 Then 'Si on a un établissement dans la base
@@ -153,7 +153,7 @@ Partial Public Class Data
                     Sql &= "10" & ")" ' Affectation du Niveau 10 par défaut
                     If Not BDD.ExecuteInsert(Sql, False) Then
                         MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                        Trace.AddToLogFile("InsertDivision - " & Sql)
+                        Variables.Trace.AddToLogFile("InsertDivision - " & Sql)
                     Else
                         ' The transaction is committed and closed here only when this call
                         ' opened it. Otherwise the caller's transaction stays open and is the

@@ -285,7 +285,7 @@ Partial Public Class Data
                 ' cancels all aid for the call. This prevents a second aid for the same meal.
                 If _bRefusDejaAide AndAlso _Result.Tables(0).Rows.Count > 0 Then
                     _IntNbPassages = 0
-                    _IntNbPassages = Resto.GetNbPassages(_Hote_Id, Acte.Self, _Usage, VELRELIA.DateTime.DateTime.GetDateTime(_Jour, Resto.GetHeureDebutRepas(_Usage)), _Jour, False)
+                    _IntNbPassages = Resto.GetNbPassages(_Hote_Id, Acte.Self, _Usage, VELRELIA.DateHeure.DateHeure.GetDateTime(_Jour, Resto.GetHeureDebutRepas(_Usage)), _Jour, False)
                     If _IntNbPassages > 0 Then Return 0
                 End If
 
@@ -413,7 +413,7 @@ Partial Public Class Data
         ' Exécution de la requete
         If Not BDD.ExecuteSelect(_Sql, "Tarif", _Result, Connect) Then
             MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Warning)
-            Trace.AddToLogFile("GetTarifId - " & _Sql)
+            Variables.Trace.AddToLogFile("GetTarifId - " & _Sql)
         Else
             ' When several tariffs share the label, the first row returned is used. It returns
             ' -1 when none matches or the query fails.

@@ -5,7 +5,6 @@ Imports System.Windows.Forms
 Imports System.Drawing
 Imports VELRELIA.Ressources
 Imports System.Text
-Imports System.Text.Encoding
 Imports Infragistics.Win.UltraWinEditors
 Imports Infragistics.Win.UltraWinGrid
 Imports System.Drawing.Printing
@@ -52,10 +51,10 @@ Partial Public Class Data
     End Function
 
     Public Shared Function IsEleveAide(ByVal _Hote_Id As Integer, ByVal _Jour As Date) As Boolean
-        Return GetTotalAide(_Hote_Id, Data.Usage.Tous, _Jour) > 0
+        Return GetTotalAide(_Hote_Id, Usage.Tous, _Jour) > 0
     End Function
 
-    Public Shared Function IsEleveAide(ByVal _Hote_Id As Integer, ByVal _Usage As Data.Usage, ByVal _Jour As Date) As Boolean
+    Public Shared Function IsEleveAide(ByVal _Hote_Id As Integer, ByVal _Usage As Usage, ByVal _Jour As Date) As Boolean
         Return GetTotalAide(_Hote_Id, _Usage, _Jour) > 0
     End Function
 
@@ -67,8 +66,8 @@ Partial Public Class Data
     ''' <param name="_Appli_Id">Identifiant de l'application.</param>
     ''' <param name="_Usage">Repas demandé (Matin,midi.soir....).</param>
     ''' <param name="_NumBorne">Numéro de la borne.</param>
-    Public Shared Function IsAccesPermis(ByVal _Hote_Id As Integer, ByVal _TypeHote As Data.TypeHote, ByVal _Etab_Id As Integer, _
-            ByVal _Jour As Date, ByVal _Appli_Id As Data.Appli, ByVal _Usage As Data.Usage, ByVal _NumBorne As Integer, ByVal _AfficheRapport As Boolean) As Boolean
+    Public Shared Function IsAccesPermis(ByVal _Hote_Id As Integer, ByVal _TypeHote As TypeHote, ByVal _Etab_Id As Integer, _
+            ByVal _Jour As Date, ByVal _Appli_Id As Appli, ByVal _Usage As Usage, ByVal _NumBorne As Integer, ByVal _AfficheRapport As Boolean) As Boolean
         ' The record check runs before the card check, and either failure stops before any
         ' application rule is tried. Both add a red report line whatever _AfficheRapport says.
         If Not IsFicheValide(_Hote_Id) Then
@@ -83,26 +82,26 @@ Partial Public Class Data
 
         ' An Appli value not listed here falls through the Select, and the function returns False.
         Select Case _Appli_Id
-            Case Data.Appli.Self
+            Case Appli.Self
                 Return Resto.IsAccesPermisSelf(_Hote_Id, _TypeHote, _Etab_Id, _Jour, _Usage, _NumBorne, _AfficheRapport)
 
-            Case Data.Appli.Cafeteria
+            Case Appli.Cafeteria
                 Return Resto.IsAccesPermisCafet(_Hote_Id, _TypeHote, _Etab_Id, _Jour, _Usage, _NumBorne, _AfficheRapport)
 
-            Case Data.Appli.Reservation
+            Case Appli.Reservation
                 Return Reserv.IsAccesPermisReserv(_Hote_Id, _TypeHote, _Etab_Id, _Jour, _NumBorne, _AfficheRapport)
 
-            Case Data.Appli.Acces
+            Case Appli.Acces
                 Return Acces.IsAccesPermisAcces(_Hote_Id, _Etab_Id, _Jour, _NumBorne, _AfficheRapport)
 
-            Case Data.Appli.Photocopie
+            Case Appli.Photocopie
                 Return Photocop.IsAccesPermisPhotocop(_Hote_Id, _TypeHote, _Etab_Id, _Jour, _Usage, _NumBorne, _AfficheRapport)
         End Select
 
     End Function
 
-    Public Shared Function IsAccesPermis(ByVal _Hote_Id As Integer, ByVal _TypeHote As Data.TypeHote, ByVal _Etab_Id As Integer, _
-      ByVal _Jour As Date, ByVal _Appli_Id As Data.Appli, ByVal _Usage As Data.Usage, ByVal _NumBorne As Integer) As Boolean
+    Public Shared Function IsAccesPermis(ByVal _Hote_Id As Integer, ByVal _TypeHote As TypeHote, ByVal _Etab_Id As Integer, _
+      ByVal _Jour As Date, ByVal _Appli_Id As Appli, ByVal _Usage As Usage, ByVal _NumBorne As Integer) As Boolean
         ' Same checks with the report flag off.
         Return IsAccesPermis(_Hote_Id, _TypeHote, _Etab_Id, _Jour, _Appli_Id, _Usage, _NumBorne, False)
     End Function
@@ -451,7 +450,7 @@ Partial Public Class Data
     ''' <summary>Vérifie si l'utilisateur est en opposition</summary>
     ''' <param name="_Hote_Id">Identifiant de l'hote.</param>
     ''' <param name="_Jour">Jour de la somme à vérifier.</param>
-    Public Shared Function IsInOpposition(ByVal _Hote_Id As Integer, ByVal _Jour As Date, ByVal _Appli_Id As Data.Appli, ByVal _Usage As Data.Usage, ByVal _NumBorne As Integer, ByRef _Raison As String) As Boolean
+    Public Shared Function IsInOpposition(ByVal _Hote_Id As Integer, ByVal _Jour As Date, ByVal _Appli_Id As Appli, ByVal _Usage As Usage, ByVal _NumBorne As Integer, ByRef _Raison As String) As Boolean
         Dim ds As New DataSet
         Dim sSQL As String
         Dim sPlageOpposition As String
@@ -462,7 +461,7 @@ Partial Public Class Data
         sSQL &= "	AND Appli_Id = " & _Appli_Id & " "
         ' An opposition set for Data.Usage.Tous applies whatever meal is requested.
         sSQL &= "	AND (Opposition_Usage = " & _Usage & " "
-        sSQL &= "		OR Opposition_Usage = " & Data.Usage.Tous & ") "
+        sSQL &= "		OR Opposition_Usage = " & Usage.Tous & ") "
         sSQL &= "	AND Opposition_Debut <= " & Convert.ToDateBDD(_Jour) & " "
         sSQL &= "	AND (Opposition_Fin >= " & Convert.ToDateBDD(_Jour) & " "
         sSQL &= "		OR Opposition_Fin IS Null) "
@@ -482,12 +481,12 @@ Partial Public Class Data
                     End If
 
                     'En cas d'application Acces verifie si la borne connecte
-                    If _Appli_Id = Data.Appli.Acces Then
+                    If _Appli_Id = Appli.Acces Then
                         ' For Acces, Opposition_Borne must equal the terminal number exactly, or
                         ' be the Data.Usage.Tous value, which covers all terminals. The first
                         ' matching row wins: it adds one report line, and _Raison gets its reason
                         ' followed by the date range.
-                        If Ligne("Opposition_Borne") = _NumBorne OrElse Ligne("Opposition_Borne") = Data.Usage.Tous Then
+                        If Ligne("Opposition_Borne") = _NumBorne OrElse Ligne("Opposition_Borne") = Usage.Tous Then
                             Variables.Rapport.Add(rmAnomalie.GetString(4) & sPlageOpposition, Drawing.Color.Red)
                             _Raison = Ligne("Opposition_Raison") & sPlageOpposition
                             Return True
@@ -499,7 +498,7 @@ Partial Public Class Data
                     ' when the bit for _NumBorne is set. A stored value equal to Data.Usage.Tous
                     ' applies to every terminal. Rows for other terminals are skipped and do not
                     ' block.
-                    If _Appli_Id <> Data.Appli.Acces AndAlso (Convert.IsBitTrue(Ligne("Opposition_Borne"), _NumBorne) Or Ligne("Opposition_Borne") = Data.Usage.Tous) Then
+                    If _Appli_Id <> Appli.Acces AndAlso (Convert.IsBitTrue(Ligne("Opposition_Borne"), _NumBorne) Or Ligne("Opposition_Borne") = Usage.Tous) Then
                         Variables.Rapport.Add(rmAnomalie.GetString(4) & sPlageOpposition, Drawing.Color.Red)
                         _Raison = Ligne("Opposition_Raison") & sPlageOpposition
                         Return True
@@ -511,7 +510,7 @@ Partial Public Class Data
         Return False
     End Function
 
-    Public Shared Function IsInOpposition(ByVal _Hote_Id As Integer, ByVal _Jour As Date, ByVal _Appli_Id As Data.Appli, ByVal _Usage As Data.Usage, ByVal _NumBorne As Integer) As Boolean
+    Public Shared Function IsInOpposition(ByVal _Hote_Id As Integer, ByVal _Jour As Date, ByVal _Appli_Id As Appli, ByVal _Usage As Usage, ByVal _NumBorne As Integer) As Boolean
         Dim Raison As String = String.Empty
         Return IsInOpposition(_Hote_Id, _Jour, _Appli_Id, _Usage, _NumBorne, Raison)
     End Function

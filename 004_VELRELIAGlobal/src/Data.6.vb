@@ -308,7 +308,7 @@ Partial Public Class Data
     ElseIf _AppliCompte < 0 Then
       iCompte_Id = _AppliCompte * -1
     Else
-      iCompte_Id = GetDefaultCompte(_Etab_Id, GetCompteAffect(_AppliCompte, _TypeHote), MoyenPaiement.Espece)
+      iCompte_Id = GetDefaultCompte(_Etab_Id, GetCompteAffect(_AppliCompte, _TypeHote), Kiosk.MoyenPaiement.Espece)
     End If
 
     sSql = " SELECT Sum (encaiss_mnt) as Montant"
@@ -339,7 +339,7 @@ Partial Public Class Data
     ElseIf _AppliCompte < 0 Then
       iCompte_Id = _AppliCompte * -1
     Else
-      iCompte_Id = GetDefaultCompte(_Etab_Id, GetCompteAffect(_AppliCompte, _TypeHote), MoyenPaiement.Espece)
+      iCompte_Id = GetDefaultCompte(_Etab_Id, GetCompteAffect(_AppliCompte, _TypeHote), Kiosk.MoyenPaiement.Espece)
     End If
 
     sSql = " SELECT Sum(Prelev_Mnt) as Montant"

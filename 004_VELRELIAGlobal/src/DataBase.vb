@@ -72,61 +72,17 @@ Partial Public Class DataBase
         ' For example, Version 5 runs UpgradeV6 through UpgradeV57. The first failure stops the
         ' chain, and steps already committed stay applied. A new step must be appended after
         ' UpgradeV57.
-        If Version < 3 AndAlso Not UpgradeV3() Then GoTo SortieFonction
-        If Version < 4 AndAlso Not UpgradeV4() Then GoTo SortieFonction
-        If Version < 5 AndAlso Not UpgradeV5() Then GoTo SortieFonction
-        If Version < 6 AndAlso Not UpgradeV6() Then GoTo SortieFonction
-        If Version < 7 AndAlso Not UpgradeV7() Then GoTo SortieFonction
-        If Version < 8 AndAlso Not UpgradeV8() Then GoTo SortieFonction
-        If Version < 9 AndAlso Not UpgradeV9() Then GoTo SortieFonction
-        If Version < 10 AndAlso Not UpgradeV10() Then GoTo SortieFonction
+        ' Steps V3-V20, V22-V29, V32-V33 and V37-V53 were never shipped: their calls are left out.
 
         'PARTIE POUR IMPORTER DES MAJ eSMS
-        If Version < 11 AndAlso Not UpgradeV11() Then GoTo SortieFonction
-        If Version < 12 AndAlso Not UpgradeV12() Then GoTo SortieFonction
-        If Version < 13 AndAlso Not UpgradeV13() Then GoTo SortieFonction
-        If Version < 14 AndAlso Not UpgradeV14() Then GoTo SortieFonction
-        If Version < 15 AndAlso Not UpgradeV15() Then GoTo SortieFonction
-        If Version < 16 AndAlso Not UpgradeV16() Then GoTo SortieFonction
-        If Version < 17 AndAlso Not UpgradeV17() Then GoTo SortieFonction
-        If Version < 18 AndAlso Not UpgradeV18() Then GoTo SortieFonction
-        If Version < 19 AndAlso Not UpgradeV19() Then GoTo SortieFonction
-        If Version < 20 AndAlso Not UpgradeV20() Then GoTo SortieFonction
         If Version < 21 AndAlso Not UpgradeV21() Then GoTo SortieFonction
-        If Version < 22 AndAlso Not UpgradeV22() Then GoTo SortieFonction
-        If Version < 23 AndAlso Not UpgradeV23() Then GoTo SortieFonction
 
-        If Version < 24 AndAlso Not UpgradeV24() Then GoTo SortieFonction
-        If Version < 25 AndAlso Not UpgradeV25() Then GoTo SortieFonction
 
-        If Version < 26 AndAlso Not UpgradeV26() Then GoTo SortieFonction
-        If Version < 27 AndAlso Not UpgradeV27() Then GoTo SortieFonction
-        If Version < 28 AndAlso Not UpgradeV28() Then GoTo SortieFonction
-        If Version < 29 AndAlso Not UpgradeV29() Then GoTo SortieFonction
         If Version < 30 AndAlso Not UpgradeV30() Then GoTo SortieFonction
         If Version < 31 AndAlso Not UpgradeV31() Then GoTo SortieFonction
-        If Version < 32 AndAlso Not UpgradeV32() Then GoTo SortieFonction
-        If Version < 33 AndAlso Not UpgradeV33() Then GoTo SortieFonction
         If Version < 34 AndAlso Not UpgradeV34() Then GoTo SortieFonction
         If Version < 35 AndAlso Not UpgradeV35() Then GoTo SortieFonction
         If Version < 36 AndAlso Not UpgradeV36() Then GoTo SortieFonction
-        If Version < 37 AndAlso Not UpgradeV37() Then GoTo SortieFonction
-        If Version < 38 AndAlso Not UpgradeV38() Then GoTo SortieFonction
-        If Version < 39 AndAlso Not UpgradeV39() Then GoTo SortieFonction
-        If Version < 40 AndAlso Not UpgradeV40() Then GoTo SortieFonction
-        If Version < 41 AndAlso Not UpgradeV41() Then GoTo SortieFonction
-        If Version < 42 AndAlso Not UpgradeV42() Then GoTo SortieFonction
-        If Version < 43 AndAlso Not UpgradeV43() Then GoTo SortieFonction
-        If Version < 44 AndAlso Not UpgradeV44() Then GoTo SortieFonction
-        If Version < 45 AndAlso Not UpgradeV45() Then GoTo SortieFonction
-        If Version < 46 AndAlso Not UpgradeV46() Then GoTo SortieFonction
-        If Version < 47 AndAlso Not UpgradeV47() Then GoTo SortieFonction
-        If Version < 48 AndAlso Not UpgradeV48() Then GoTo SortieFonction
-        If Version < 49 AndAlso Not UpgradeV49() Then GoTo SortieFonction
-        If Version < 50 AndAlso Not UpgradeV50() Then GoTo SortieFonction
-        If Version < 51 AndAlso Not UpgradeV51() Then GoTo SortieFonction
-        If Version < 52 AndAlso Not UpgradeV52() Then GoTo SortieFonction
-        If Version < 53 AndAlso Not UpgradeV53() Then GoTo SortieFonction
         If Version < 54 AndAlso Not UpgradeV54() Then GoTo SortieFonction
 
         If Version < 55 AndAlso Not UpgradeV55() Then GoTo SortieFonction

@@ -128,7 +128,7 @@ Partial Public Class CollectiviteIdfRenmemex
                             ' receivables that have none.
                             If Not DRC.HasSubventionVariable(rCreance("Creance_Id"), iSubvVarId) Then
                                 'La créance ne comporte pas d'aide variable. Création ?
-                                Dim iSubventionMotifID As Integer = DRC.GetIdSubventionMotif()
+                                Dim iSubventionMotifID As Integer = DRC.GetIdSubventionMotif("")
                                 'Calcul du montant de la subvention variable
                                 Dim iMntSubvVar As Integer = DRC.CalculerMntSubventionVar(rCreance("Creance_Id"), iSubvDRCId)
                                 If iMntSubvVar < 0 Then
@@ -201,7 +201,7 @@ Partial Public Class CollectiviteIdfRenmemex
         Dim oInfosGeneralesFoyerTS As Bareme.InfosFoyer
         Dim iCreanceId As Integer
         For Each r As DataRow In ds.Tables("AnomaliesBaremes").Rows
-            iBareme = Bareme.GetIdTrancheBaremeLaPlusBasse(r("HoteInfos_Revenu_Fiscal"), r("HoteInfos_Nb_Enfants_Charge"))
+            iBareme = Bareme.GetIdTrancheBaremeLaPlusBasse(r("HoteInfos_Revenu_Fiscal"), r("HoteInfos_Nb_Enfants_Charge"), False)
             iBaremeActuel = r("Bareme_Id")
             ' Only households whose stored bracket differs from the lowest matching bracket
             ' are rewritten.

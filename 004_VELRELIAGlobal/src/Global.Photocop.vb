@@ -331,7 +331,7 @@ Public Class Photocop
     End Function
 
     Public Shared Function SaveAnomalie( _
-        ByVal _BDD As Database.BddNpgsql, _
+        ByVal _BDD As VELRELIA.Database.BddNpgsql, _
         ByVal _MessageErreur As Boolean, _
         ByVal _Hote_Id As Integer, _
         ByVal _Acte As Acte, _
@@ -448,7 +448,7 @@ Public Class Photocop
     End Function
 
     Public Shared Function SavePassage( _
-        ByVal _BDD As Database.BddNpgsql, _
+        ByVal _BDD As VELRELIA.Database.BddNpgsql, _
         ByVal _MessageErreur As Boolean, _
         ByVal _Hote_Id As Integer, _
         ByVal _Acte As Acte, _

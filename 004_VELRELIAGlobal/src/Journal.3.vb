@@ -27,7 +27,6 @@ Imports VELRELIA.Global.Variables
 
 Partial Public Class Journal
 
-    Private Shared rmAnomalie As Resources.ResourceManager
     ' -- Permet la vérification de quota au moment d'encaisser
     ' -- ou de valider une réservation
     '

@@ -131,12 +131,12 @@ Partial Public Class Journal
     ''' <param name="_Quota_Borne">Condition du quota</param>
     ''' <returns>Nombre de passages total</returns>
     ''' <remarks>Cette fonction ne tient pas compte des ventes ainsi que du gratuit</remarks>
-    Private Shared Function GetNbPassages(ByVal _Appli As Variables.Appli, ByVal _Hote_Id As Integer, ByVal _Usage As Systeme.Usage, ByVal _DateDebut As Date, ByVal _DateFin As Date, ByVal _Quota_Borne As Object) As Integer
+    Private Shared Function GetNbPassages(ByVal _Appli As Appli, ByVal _Hote_Id As Integer, ByVal _Usage As Usage, ByVal _DateDebut As Date, ByVal _DateFin As Date, ByVal _Quota_Borne As Object) As Integer
         ' Any application not listed below returns 0.
         GetNbPassages = 0
 
         Select Case _Appli
-            Case Variables.Appli.Self, Variables.Appli.Cafeteria
+            Case Appli.Self, Appli.Cafeteria
                 Dim _Acte As Acte
 
                 _Acte = Data.GetActe(_Appli)
@@ -152,7 +152,7 @@ Partial Public Class Journal
                     Next
                 End If
 
-            Case Variables.Appli.Acces
+            Case Appli.Acces
                 If IsDBNull(_Quota_Borne) = True OrElse _Quota_Borne = 0 Then
                     GetNbPassages = Acces.GetNbPassages(_Hote_Id, _DateDebut, _DateFin)
                 Else
@@ -160,10 +160,10 @@ Partial Public Class Journal
                 End If
 
             ' Late passages ignore both usage and the quota filter.
-            Case Variables.Appli.Retard
+            Case Appli.Retard
                 GetNbPassages = Retard.GetNbPassages(_Hote_Id, _DateDebut, _DateFin)
 
-            Case Variables.Appli.Photocopie
+            Case Appli.Photocopie
                 If IsDBNull(_Quota_Borne) = True OrElse _Quota_Borne = 0 Then
                     ' For photocopies, the sum is the quantity of copies, not the number of
                     ' passages.
@@ -188,7 +188,7 @@ Partial Public Class Journal
     ''' <param name="_DateFin">Date de fin de la recherche (exlus)</param>
     ''' <param name="_Quota_Borne">Condition du quota</param>
     ''' <returns>Montant des passages total</returns>
-    Private Shared Function GetTotal(ByVal _Appli As Variables.Appli, ByVal _Hote_Id As Integer, ByVal _Usage As Usage, ByVal _DateDebut As Date, ByVal _DateFin As Date, ByVal _Quota_Borne As Object) As Integer
+    Private Shared Function GetTotal(ByVal _Appli As Appli, ByVal _Hote_Id As Integer, ByVal _Usage As Usage, ByVal _DateDebut As Date, ByVal _DateFin As Date, ByVal _Quota_Borne As Object) As Integer
         Dim SQL As String
         Dim Join As String
         Dim Where As String
@@ -198,7 +198,7 @@ Partial Public Class Journal
         Where = ""
 
         Select Case _Appli
-            Case Variables.Appli.Self, Variables.Appli.Cafeteria
+            Case Appli.Self, Appli.Cafeteria
                 Join += "	INNER JOIN TSC_JournalResto ON TSC_Journal.Journal_Id = TSC_JournalResto.Journal_Id "
                 If IsDBNull(_Quota_Borne) = True OrElse _Quota_Borne = 0 Then
                     Where = ""
@@ -218,7 +218,7 @@ Partial Public Class Journal
                     Where = Where & IIf(Where = "", "", ") ")
                 End If
 
-            Case Variables.Appli.Acces
+            Case Appli.Acces
                 Join += "	INNER JOIN ACC_Passage ON TSC_Journal.Journal_Num_Serie = ACC_Passage.Passage_Num_Serie "
                 If IsDBNull(_Quota_Borne) = True OrElse _Quota_Borne = 0 Then
                     Where = ""
@@ -228,7 +228,7 @@ Partial Public Class Journal
                     Where = "	AND ACC_Passage.Lecteur_Id = " & _Quota_Borne & " "
                 End If
 
-            Case Variables.Appli.Photocopie
+            Case Appli.Photocopie
                 Join += "	INNER JOIN TSC_JournalPhotocopie ON TSC_Journal.Journal_Id = TSC_JournalPhotocopie.Journal_Id "
                 If IsDBNull(_Quota_Borne) = True OrElse _Quota_Borne = 0 Then
                     Where = ""
@@ -253,13 +253,13 @@ Partial Public Class Journal
         SQL += "WHERE TSC_Journal.Journal_Passage_Ok "
         SQL += "	AND TSC_Journal.Hote_Id = " & _Hote_Id & " "
         Select Case _Appli
-            Case Variables.Appli.Cafeteria
+            Case Appli.Cafeteria
                 SQL += " AND TSC_Journal.Journal_Acte = " & Acte.Restaurant
-            Case Variables.Appli.Self
+            Case Appli.Self
                 SQL += " AND TSC_Journal.Journal_Acte = " & Acte.Self
-            Case Variables.Appli.Photocopie
+            Case Appli.Photocopie
                 SQL += " AND TSC_Journal.Journal_Acte = " & Acte.Photocopie
-            Case Variables.Appli.Acces
+            Case Appli.Acces
                 SQL += " AND TSC_Journal.Journal_Acte = " & Acte.Acces
         End Select
         ' Both -1 and Usage.Tous mean no filter on usage.

@@ -18,6 +18,7 @@ Public Class Kiosk
     Public Enum MoyenPaiement
         Monnayeur = 0
         CB = 1
+        Espece = 5 ' account class of cash (Data.GetMntEncaissAttente/GetMntPrelevAttente)
     End Enum
 #End Region
 

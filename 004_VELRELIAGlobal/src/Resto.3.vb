@@ -305,7 +305,7 @@ Partial Public Class Resto
         Dim precommande As DataRow
         Dim ds As New DataSet
         Dim hoteId As Integer
-        Dim hoteMode As VELRELIA.Config.Mode
+        Dim hoteMode As Mode
         Dim hoteprofilFose As Integer
         Dim isJourFose As Object
 
@@ -327,7 +327,7 @@ Partial Public Class Resto
         ' Borne n is bit n-1 of Passage_Borne_Self. For example, borne 3 gives mask 4, and the row
         ' is kept only when that bit is set.
         conditions &= " AND (Passage_Borne_Self & " & 2 ^ (numBorneCafet - 1) & " = " & 2 ^ (numBorneCafet - 1) & ")"
-        conditions &= " AND Rsv_Passage.Appli_Id = " & VELRELIA.Config.Appli.Cafeteria
+        conditions &= " AND Rsv_Passage.Appli_Id = " & Appli.Cafeteria
 
         If Not String.IsNullOrEmpty(listUsage) Then conditions &= " AND Passage_Usage IN (" & listUsage & ")"
 
@@ -471,7 +471,7 @@ Partial Public Class Resto
         If precommandeId = -1 Then
             strSQL &= " WHERE " & conditions
             If Not String.IsNullOrEmpty(listUsage) Then strSQL &= " AND Prix_Usage IN (" & listUsage & ")"
-            strSQL &= " AND HoteTarifPrix.Appli_Id = " & VELRELIA.Config.Appli.Cafeteria
+            strSQL &= " AND HoteTarifPrix.Appli_Id = " & Appli.Cafeteria
             strSQL &= " AND (Prix_Borne & " & numBorneCafet & " = " & numBorneCafet & ")"
         Else
             strSQL &= " WHERE CFT_Precommande.Precommande_Id = " & precommandeId
@@ -491,7 +491,7 @@ Partial Public Class Resto
     ' the result into 1..Config_Nb_Semaine, which must be positive or the first loop never ends.
     ' For example, current 2, change week 10, 4 weeks and calendar week 13 give 2+3=5, which wraps
     ' to 1.
-    Dim WeekNumber As Integer = DateTime.DateTime.GetWeekOfYear(_Jour, DayOfWeek.Monday)
+    Dim WeekNumber As Integer = DateHeure.DateHeure.GetWeekOfYear(_Jour, DayOfWeek.Monday)
     Dim Semaine As Integer = ConfigGeneral.Config_Semaine_Actuel
 
     Semaine = Semaine + (WeekNumber - ConfigGeneral.Config_Semaine_Changement)

@@ -27,8 +27,8 @@ Partial Public Class Resto
     ''' Every check below reads its report text from these two managers, so both must be set
     ''' before any check runs.
     ''' </summary>
-    Private Shared rmAnomalie As System.Resources.ResourceManager
-    Private Shared rmErreur As System.Resources.ResourceManager
+    Private Shared rmAnomalie As New System.Resources.ResourceManager("VELRELIA.Ressources.Anomalie", GetType(VELRELIA.Ressources.Ressources).Assembly)
+    Private Shared rmErreur As New System.Resources.ResourceManager("VELRELIA.Ressources.Rapport", GetType(VELRELIA.Ressources.Ressources).Assembly)
 
 #Region "RECUPERATION DES REPAS"
 
@@ -158,7 +158,7 @@ Partial Public Class Resto
 
         ' Split(" ") produces empty entries for repeated spaces, so they are dropped. A
         ' non-numeric token makes Convert.ToInt32 throw.
-        Dim intArray As Integer() = aStr.Where(Function(s) Not String.IsNullOrEmpty(s)).Select(Function(s) Convert.ToInt32(s)).ToArray()
+        Dim intArray As Integer() = aStr.Where(Function(s) Not String.IsNullOrEmpty(s)).Select(Function(s) System.Convert.ToInt32(s)).ToArray()
 
         'on verifie si au moins l'un des usage restauration cafeteria (2,3,4,7,17)ou Self(0,5,6,11,13,14,18,20) est autorisé
         Dim resultSelf As Integer = intArray.Intersect(New Integer() {0, 5, 6, 11, 13, 14, 18, 20}).Count()
@@ -201,7 +201,7 @@ Partial Public Class Resto
 
             Data.GetRepasPrevu(_Hote_Id, _Jour, _Usage, _Etab_Id, 1, oRepasPrevuCollection)
 
-            If IsRepasPrevu(oRepasPrevuCollection, False) = False Then 'PARAMETRE
+            If IsRepasPrevu(_Hote_Id, _Jour, _Usage, _NumBorne, oRepasPrevu.RepasPrevu_Semaine, Appli.Cafeteria) = False Then 'PARAMETRE
                 'Ajout 11/01/2016
                 Variables.Rapport.Add(rmAnomalie.GetString(CInt(Anomalie.UsageKO)), Color.Red)
                 If Not _WithRapport Then Return False
@@ -277,7 +277,7 @@ Partial Public Class Resto
                         End Select
 
                         ' Récupération du solde du compte de l'hote
-                        Solde = Journal.GetSoldeCompte(Data.GetDefaultCompte(_Etab_Id, cptAffecte, CType(Type.Argent, Integer)), _Hote_Id)
+                        Solde = Journal.GetSoldeCompte(Data.GetDefaultCompte(_Etab_Id, cptAffecte, CType(DroitDAccesAuCompte.Utilisation, Integer)), _Hote_Id)
 
                         ' Si le montant est inférieur à 0 alors echec du controle
                         ConsoPeriodique = Solde <= 0
@@ -301,7 +301,7 @@ Partial Public Class Resto
                             Case TypeHote.Stagiaire : cptAffecteCalc = CompteAffecte.CafetStagiaires
                         End Select
                         ' Récupération du solde du compte de l'hote
-                        Solde = Journal.GetSoldeCompte(Data.GetDefaultCompte(_Etab_Id, cptAffecteCalc, CType(Type.Argent, Integer)), _Hote_Id)
+                        Solde = Journal.GetSoldeCompte(Data.GetDefaultCompte(_Etab_Id, cptAffecteCalc, CType(DroitDAccesAuCompte.Utilisation, Integer)), _Hote_Id)
 
                         ' Si le montant est inférieur à 0 alors echec du controle
                         ConsoPeriodique = Solde <= 0
@@ -385,7 +385,7 @@ Partial Public Class Resto
         End If
 
         ' The week number feeds both the planned-meal check and the time-slot check.
-        Dim numSemaine As Integer = Data.GetSemaine(_Jour)
+        Dim numSemaine As Integer = Resto.GetSemaine(_Jour)
 
         'Recherche de l'objet exploitSelf de la borne concern2
         oExploitSelf = Variables.ListExploitSelf.Item(_Etab_Id)
@@ -558,7 +558,7 @@ Partial Public Class Resto
 
             End Select
             'Solde 
-            Solde = Journal.GetSoldeCompte(Data.GetDefaultCompte(_Etab_Id, cptAffecteEx, CType(Type.Argent, Integer)), _Hote_Id)
+            Solde = Journal.GetSoldeCompte(Data.GetDefaultCompte(_Etab_Id, cptAffecteEx, CType(DroitDAccesAuCompte.Utilisation, Integer)), _Hote_Id)
 
             ' This overwrites the tariff read above. The earlier lookup only drives the
             ' missing-tariff report, and the balance test uses this price. A price of 0 never

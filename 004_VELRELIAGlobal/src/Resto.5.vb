@@ -150,7 +150,7 @@ Partial Public Class Resto
                                 Case Usage.Gouter : Heure_Min = #3:00:00 PM#
                                 Case Usage.Diner : Heure_Min = #5:00:00 PM#
                             End Select
-                            bRetour = Conversion.Convert.IsBitTrue(sGrille, DateTime.DateTime.GetNumMinute(_Jour, 5, Heure_Min))
+                            bRetour = Conversion.Convert.IsBitTrue(sGrille, DateHeure.DateHeure.GetNumMinute(_Jour, 5, Heure_Min))
                         Case Appli.Cafeteria
                             bRetour = sGrille.StartsWith("1")
                     End Select
@@ -200,7 +200,7 @@ Partial Public Class Resto
         Dim Nb_Repas As Int32
         Dim Limite_Couvert As Int32
 
-        Date_Debut = New Date(Year(_DateRepas), Month(_DateRepas), Day(_DateRepas))
+        Date_Debut = New Date(Year(_DateRepas), Month(_DateRepas), _DateRepas.Day)
         Date_Fin = Date_Debut.AddDays(1)
         Limite_Couvert = GetLimiteCouvert(_Appli, _Usage, _Borne, _DateRepas.DayOfWeek)
         If Limite_Couvert = 0 Then Return 0

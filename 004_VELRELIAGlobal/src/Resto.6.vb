@@ -115,7 +115,7 @@ Partial Public Class Resto
                         DByyyy = _DSHoteAide.Tables(0).Rows(0).Item("Etab_Id")
                         ' Counts this host's passages from the visit day at
                         ' GetHeureDebutRepas(_Usage) up to the visit itself.
-                        Nb_Repas_Total = GetNbPassages(_Hote_Id, _Acte, _Usage, DateTime.DateTime.GetDateTime(_Date_Passage, GetHeureDebutRepas(_Usage)), _Date_Passage)
+                        Nb_Repas_Total = GetNbPassages(_Hote_Id, _Acte, _Usage, DateHeure.DateHeure.GetDateTime(_Date_Passage, GetHeureDebutRepas(_Usage)), _Date_Passage)
 
                     End If
 

@@ -116,7 +116,7 @@ Partial Public Class Resto
                             End Select
                             ' For the self-service, the day string is tested at the position that
                             ' GetNumMinute returns for _Jour from the meal's start hour.
-                            IsValide = Conversion.Convert.IsBitTrue(sValue, DateTime.DateTime.GetNumMinute(_Jour, 5, dtStart))
+                            IsValide = Conversion.Convert.IsBitTrue(sValue, DateHeure.DateHeure.GetNumMinute(_Jour, 5, dtStart))
                         Case Appli.Cafeteria
                             ' The cafeteria checks only the first character of the day string, not
                             ' the time.

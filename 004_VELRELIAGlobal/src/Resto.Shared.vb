@@ -248,7 +248,7 @@ Partial Public Class Resto
 	''' committed only after both inserts succeed. With _MessageErreur False nothing is shown and
 	''' only the False return reports a failure.
 	''' </summary>
-	Public Shared Function SaveAnomalie(ByVal _BDD As Database.BddNpgsql, ByVal _MessageErreur As Boolean, ByVal _Hote_Id As Integer, ByVal _Acte As Acte, ByVal _Usage As Usage, ByVal _Date_Passage As Date, _
+	Public Shared Function SaveAnomalie(ByVal _BDD As VELRELIA.Database.BddNpgsql, ByVal _MessageErreur As Boolean, ByVal _Hote_Id As Integer, ByVal _Acte As Acte, ByVal _Usage As Usage, ByVal _Date_Passage As Date, _
 					  ByVal _Hote_Mode As Mode, ByVal _Regime_Id As Integer, ByVal _Num_Borne As Integer, ByVal _Anomalie As Long, ByVal Local As Boolean, ByVal _NumSerie As String) As Boolean
 
 		Dim DsInserted As DataSet

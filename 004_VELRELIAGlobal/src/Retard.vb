@@ -3,7 +3,7 @@ Imports VELRELIA.Database
 Imports System.Resources
 Imports VELRELIA.Ressources
 Imports VELRELIA.Conversion.Convert
-Imports VELRELIA.DateTime.DateTime
+Imports VELRELIA.DateHeure.DateHeure
 
 Public Class Retard
     Private Shared rmAnomalie As New ResourceManager("VELRELIA.Ressources.Anomalie", GetType(Ressources.Ressources).Assembly)
