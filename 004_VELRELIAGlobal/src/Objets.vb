@@ -64,7 +64,7 @@ End Class
 ''' <summary>
 ''' Amounts of the debts (DRC_Creance) of a diner for a period, summed over its debts: forfait,
 ''' RO, and the RP and rate subsidies Z to D worked out by DRC.CalculSoldeCreanceEtInitMontantTaux
-''' (RP rate = current variable discount, DRC_RMVar in hundredths of a percent). With
+''' (RP rate = current variable discount of DRC_RMVar; rates in hundredths of a percent). With
 ''' bAvances, lstAvance holds per advance type the aid granted under it (subsidy amounts before
 ''' and after RP, and the rate subsidies of that type) as SoldeMax.
 ''' </summary>
@@ -84,7 +84,7 @@ Public Class CreanceHisto
             DRC.GetTotauxSubvention(id, sAv, sAp, sSep, tZ, tA, tB, tC, tD)
             DRC.GetTotauxBourse(id, bAv, bAp, bSep)
             DRC.GetTotauxRappel(id, rAv, rAp, rSep)
-            Dim tRP As Integer = DRC.GetTotalTauxRemiseVariable(id, RemiseSelonTranche.ActuellementAvecTrancheActuelle) * 100
+            Dim tRP As Integer = DRC.GetTotalTauxRemiseVariable(id, RemiseSelonTranche.ActuellementAvecTrancheActuelle)
             DRC.CalculSoldeCreanceEtInitMontantTaux(forfait, ro, tZ, bAv, tA, sAv, tB, rAv, tRP, bAp, tC, sAp, tD, rAp, 0, 0, 0, 0, 0, z, a, b, rp, c, d)
             mntForfait += forfait : mntRO += ro : mntRP += rp
             mntSubvTauxZ += z : mntSubvTauxA += a : mntSubvTauxB += b : mntSubvTauxC += c : mntSubvTauxD += d
