@@ -8,7 +8,7 @@ Public Class CBM750
     'Largeur ticket : 36 cars
     Private Const NB_CHAR_LINE As Integer = 36
 
-    Public Overrides Function PreparerLigne(ByVal Ligne As String, ByVal Style As FontStyle, ByVal Taille As FontTaille, ByVal Couleur As FontCouleur, Optional ByVal AlignementLigne As Alignement = Alignement.Gauche) As String
+    Public Overrides Function PreparerLigne(ByVal Ligne As String, Optional ByVal Style As FontStyle = FontStyle.Normal, Optional ByVal Taille As FontTaille = FontTaille.Normal, Optional ByVal Couleur As FontCouleur = FontCouleur.Noir, Optional ByVal AlignementLigne As Alignement = Alignement.Gauche) As String
         Dim sStyle As String = ""
         Dim sCouleur As String = ""
         Dim sTaille As String = ""

@@ -73,5 +73,8 @@ Public Class TransEventArgs
         ''' transaction carries no remote command.
         ''' </summary>
         [Nothing]
+        None = [Nothing]
+        Up
+        Down
     End Enum
 End Class

@@ -103,7 +103,7 @@ Partial Public Class frmTransPIC
             'SAUT de ligne
             'Pour aérer le tout
             TexteLigne = ""
-            Stb.Append(Printer.PreparerLigne(TexteLigne, VELRELIA.Printer.FontStyle.Normal, VELRELIA.Printer.FontTaille.Normal, VELRELIA.Printer.FontCouleur.Noir, VELRELIA.Printer.Alignement.Gauche))
+            Stb.Append(Printer.PreparerLigne(TexteLigne, Printer.FontStyle.Normal, Printer.FontTaille.Normal, Printer.FontCouleur.Noir, Printer.Alignement.Gauche))
             '***************************
 
 
@@ -196,7 +196,7 @@ Partial Public Class frmTransPIC
                             Stb.Append(Printer.PreparerLigne(TexteLigne, Printer.FontStyle.Normal, Printer.FontTaille.Normal, Printer.FontCouleur.Noir, Printer.Alignement.Gauche))
 
                             TexteLigne = Space(4) & drCdt("Nb_Article") & " x " & Convert.AmountToDecimal(Article_Nb_Points) & "||" & Convert.AmountToDecimal(potArticle)
-                            Stb.Append(Printer.PreparerLigne(TexteLigne, VELRELIA.Printer.FontStyle.Normal, VELRELIA.Printer.FontTaille.Normal, VELRELIA.Printer.FontCouleur.Noir, VELRELIA.Printer.Alignement.Justifier))
+                            Stb.Append(Printer.PreparerLigne(TexteLigne, Printer.FontStyle.Normal, Printer.FontTaille.Normal, Printer.FontCouleur.Noir, Printer.Alignement.Justifier))
                         End If
 
                         ' The formula price is counted once, on its header row. potArticle is
@@ -225,17 +225,17 @@ Partial Public Class frmTransPIC
                     Else
                         TexteLigne = GetCafetFormule(FormulesId, False, CType(drCdt("Article_Lib"), String), Convert.AmountToDecimal(potArticle))
                     End If
-                    Stb.Append(Printer.PreparerLigne(TexteLigne, VELRELIA.Printer.FontStyle.Normal, VELRELIA.Printer.FontTaille.Normal, VELRELIA.Printer.FontCouleur.Noir, VELRELIA.Printer.Alignement.Justifier))
+                    Stb.Append(Printer.PreparerLigne(TexteLigne, Printer.FontStyle.Normal, Printer.FontTaille.Normal, Printer.FontCouleur.Noir, Printer.Alignement.Justifier))
                 Else
 
                     TexteLigne = drCdt("Article_Lib")
-                    Stb.Append(Printer.PreparerLigne(TexteLigne, VELRELIA.Printer.FontStyle.Normal, VELRELIA.Printer.FontTaille.Normal, VELRELIA.Printer.FontCouleur.Noir, VELRELIA.Printer.Alignement.Gauche))
+                    Stb.Append(Printer.PreparerLigne(TexteLigne, Printer.FontStyle.Normal, Printer.FontTaille.Normal, Printer.FontCouleur.Noir, Printer.Alignement.Gauche))
 
                     'ligne de la quantite pour l article hors formule
                     TexteLigne = Space(4) & drCdt("Nb_Article") & " x " & Convert.AmountToDecimal(Article_Nb_Points) & "||" & Convert.AmountToDecimal(potArticle)
 
 
-                    Stb.Append(Printer.PreparerLigne(TexteLigne, VELRELIA.Printer.FontStyle.Normal, VELRELIA.Printer.FontTaille.Normal, VELRELIA.Printer.FontCouleur.Noir, VELRELIA.Printer.Alignement.Justifier))
+                    Stb.Append(Printer.PreparerLigne(TexteLigne, Printer.FontStyle.Normal, Printer.FontTaille.Normal, Printer.FontCouleur.Noir, Printer.Alignement.Justifier))
                 End If
 
 
@@ -284,22 +284,22 @@ Partial Public Class frmTransPIC
 
             'Sast de ligne
             TexteLigne = ""
-            Stb.Append(Printer.PreparerLigne(TexteLigne, VELRELIA.Printer.FontStyle.Normal, VELRELIA.Printer.FontTaille.Normal, VELRELIA.Printer.FontCouleur.Noir, VELRELIA.Printer.Alignement.Gauche))
+            Stb.Append(Printer.PreparerLigne(TexteLigne, Printer.FontStyle.Normal, Printer.FontTaille.Normal, Printer.FontCouleur.Noir, Printer.Alignement.Gauche))
 
             ''''''message Precommande
             TexteLigne = "Ce montant sera débité lors de" & ControlChars.CrLf
             TexteLigne &= "votre passage à la cafétéria."
 
-            Stb.Append(Printer.PreparerLigne(TexteLigne, Printer.FontStyle.Gras, Printer.FontTaille.Normal, Printer.FontCouleur.Noir, VELRELIA.Printer.Alignement.Gauche))
+            Stb.Append(Printer.PreparerLigne(TexteLigne, Printer.FontStyle.Gras, Printer.FontTaille.Normal, Printer.FontCouleur.Noir, Printer.Alignement.Gauche))
 
             TexteLigne = ""
-            Stb.Append(Printer.PreparerLigne(TexteLigne, Printer.FontStyle.Normal, Printer.FontTaille.Normal, Printer.FontCouleur.Noir, VELRELIA.Printer.Alignement.Gauche))
+            Stb.Append(Printer.PreparerLigne(TexteLigne, Printer.FontStyle.Normal, Printer.FontTaille.Normal, Printer.FontCouleur.Noir, Printer.Alignement.Gauche))
 
 
             If hasArticleOffert Then
 
                 TexteLigne = "* = article offert"
-                Stb.Append(Printer.PreparerLigne(TexteLigne, Printer.FontStyle.Normal, Printer.FontTaille.Normal, Printer.FontCouleur.Noir, VELRELIA.Printer.Alignement.Gauche))
+                Stb.Append(Printer.PreparerLigne(TexteLigne, Printer.FontStyle.Normal, Printer.FontTaille.Normal, Printer.FontCouleur.Noir, Printer.Alignement.Gauche))
 
             End If
 
@@ -339,7 +339,7 @@ Partial Public Class frmTransPIC
 
             'Impression de la date
             TexteLigne = "Le " & Date.Now.ToString("ddd dd/MM/yy HH:mm:ss")
-            Stb.Append(Printer.PreparerLigne(TexteLigne, Printer.FontStyle.Normal, Printer.FontTaille.Normal, Printer.FontCouleur.Noir, VELRELIA.Printer.Alignement.Gauche))
+            Stb.Append(Printer.PreparerLigne(TexteLigne, Printer.FontStyle.Normal, Printer.FontTaille.Normal, Printer.FontCouleur.Noir, Printer.Alignement.Gauche))
 
             'Gestion de la coupure papier
             Stb.Append(Printer.PreparerCoupure(Printer.CoupurePapier.Partiel))
@@ -371,14 +371,14 @@ Partial Public Class frmTransPIC
 
 
         Ligne = "Familles / "
-        Stb.Append(Printer.PreparerLigne(Ligne, VELRELIA.Printer.FontStyle.Gras, VELRELIA.Printer.FontTaille.Normal, VELRELIA.Printer.FontCouleur.Noir, VELRELIA.Printer.Alignement.Gauche))
+        Stb.Append(Printer.PreparerLigne(Ligne, Printer.FontStyle.Gras, Printer.FontTaille.Normal, Printer.FontCouleur.Noir, Printer.Alignement.Gauche))
 
         ' Header widths 22+5+4 and row widths 23+3+5 both total 31, the same width a formula
         ' component takes alone, so the columns line up.
         Ligne = "Articles" & "|" & 22 & "||"
         Ligne &= "Tch." & "|" & 5 & "||"
         Ligne &= "Pts." & "|" & 4 & "||"
-        Stb.Append(Printer.PreparerLigne(Ligne, Printer.FontStyle.Gras, Printer.FontTaille.Normal, Printer.FontCouleur.Noir, VELRELIA.Printer.Alignement.Justifier))
+        Stb.Append(Printer.PreparerLigne(Ligne, Printer.FontStyle.Gras, Printer.FontTaille.Normal, Printer.FontCouleur.Noir, Printer.Alignement.Justifier))
         Dim num_clavier As String = ""
         Dim Famille_Id_Prec As String = ""
         Dim Formule_Id_Prec As String = ""
@@ -408,7 +408,7 @@ Partial Public Class frmTransPIC
                 ' The heading shows the key code and points of the group's first row.
                 Ligne &= dr("Article_Nb_Points").ToString.Trim & "|" & 5 & "|" & 1 & "|"
 
-                Stb.Append(Printer.PreparerLigne(Ligne, VELRELIA.Printer.FontStyle.Gras, VELRELIA.Printer.FontTaille.Normal, VELRELIA.Printer.FontCouleur.Noir, VELRELIA.Printer.Alignement.Justifier))
+                Stb.Append(Printer.PreparerLigne(Ligne, Printer.FontStyle.Gras, Printer.FontTaille.Normal, Printer.FontCouleur.Noir, Printer.Alignement.Justifier))
                 FamDiff = True
             End If
 
@@ -419,7 +419,7 @@ Partial Public Class frmTransPIC
                 Ligne = IIf(FamDiff, "", vbCrLf)
                 ' An empty family label prints as "SANS FAMILLE".
                 Ligne &= IIf(dr("Famille_Lib").ToString.Trim = "", "SANS FAMILLE", dr("Famille_Lib").ToString.Trim)
-                Stb.Append(Printer.PreparerLigne(Ligne, VELRELIA.Printer.FontStyle.Gras, VELRELIA.Printer.FontTaille.Normal, VELRELIA.Printer.FontCouleur.Noir, VELRELIA.Printer.Alignement.Gauche))
+                Stb.Append(Printer.PreparerLigne(Ligne, Printer.FontStyle.Gras, Printer.FontTaille.Normal, Printer.FontCouleur.Noir, Printer.Alignement.Gauche))
                 FamDiff = False
             End If
 
@@ -436,7 +436,7 @@ Partial Public Class frmTransPIC
                 Ligne &= dr("Article_Nb_Points").ToString.Trim & "|" & 5 & "|" & 1 & "|"
             End If
 
-            Stb.Append(Printer.PreparerLigne(Ligne, Printer.FontStyle.Normal, Printer.FontTaille.Normal, Printer.FontCouleur.Noir, VELRELIA.Printer.Alignement.Justifier))
+            Stb.Append(Printer.PreparerLigne(Ligne, Printer.FontStyle.Normal, Printer.FontTaille.Normal, Printer.FontCouleur.Noir, Printer.Alignement.Justifier))
 
             'Initialisation des variables precedentes
             Famille_Id_Prec = Convert.SiDbNull(dr("Famille_Id"), Convert.RetourDbNull.One).ToString

@@ -254,32 +254,32 @@ Public Class Convertion
 
         ' The log sits in the application's own directory.
         Dim path = String.Format("{0}\{1}", My.Application.Info.DirectoryPath, FILE_LOG)
-        Dim stream As IO.FileStream
-        Dim sw As IO.StreamWriter
+        Dim stream As System.IO.FileStream
+        Dim sw As System.IO.StreamWriter
 
         Try
             ' ReadWrite sharing lets other readers and writers keep the file open while logging.
-            stream = New IO.FileStream(path, IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.ReadWrite)
+            stream = New System.IO.FileStream(path, System.IO.FileMode.Append, System.IO.FileAccess.Write, System.IO.FileShare.ReadWrite)
             ' Past 500000 bytes the file is renamed with a timestamp and a fresh file is started.
             ' For example, LogVELRELIA-2024-01-31_235959.txt.
             If stream.Length > 500000 Then
                 stream.Close()
                 Dim newpath As String = ""
 
-                newpath = IO.Path.GetDirectoryName(path)
-                newpath &= "\" & IO.Path.GetFileNameWithoutExtension(path)
+                newpath = System.IO.Path.GetDirectoryName(path)
+                newpath &= "\" & System.IO.Path.GetFileNameWithoutExtension(path)
                 newpath &= "-" & Date.Now.ToString("yyyy-MM-dd_HHmmss")
-                newpath &= IO.Path.GetExtension(path)
+                newpath &= System.IO.Path.GetExtension(path)
                 Try
                     ' If the rename fails, the Finally reopens the same path and writing continues
                     ' on the oversized file.
-                    IO.File.Move(path, newpath)
+                    System.IO.File.Move(path, newpath)
                 Catch
                 Finally
-                    stream = New IO.FileStream(path, IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.ReadWrite)
+                    stream = New System.IO.FileStream(path, System.IO.FileMode.Append, System.IO.FileAccess.Write, System.IO.FileShare.ReadWrite)
                 End Try
             End If
-            sw = New IO.StreamWriter(stream)
+            sw = New System.IO.StreamWriter(stream)
             If stream.CanWrite Then
                 sw.Write(Now.ToString & " " & txt & vbCrLf)
             Else
