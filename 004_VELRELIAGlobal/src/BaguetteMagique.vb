@@ -14,6 +14,7 @@ Public Class BaguetteMagique
     Private Const Tables5 As String = "TSF_DroitResto,TSF_DroitRestoGrille,TSF_HoteDroitResto,TSF_RegimeDroitResto,TSC_JournalResto,RSV_Reserv,RSV_Passage,TSF_Preparation,CFT_Precommande,CFT_PrecommandeArticle"
     Private Const Tables6 As String = "ACC_Lecteur,ACC_GroupeLecteur,ACC_HoteLecteur,ACC_Regroupement,ACC_RegroupementLecteur,ACC_Passage,TSC_JournalPhotocopie"
     Private Const Tables2 As String = "COL_NpdcConfig,CFT_Formule,CFT_FormuleArticle,TSC_Or,TSF_PrioriteDivision,WEB_KioskConfig,KSK_MonnayeurConfig,CFT_ArticleDisponibilite,WEB_UserShortcut,WEB_Selection"
+    Private Const Autres As String = Tables2 & "," & Tables3 & "," & Tables4 & "," & Tables5 & "," & Tables6
     ' Every table that comes from the server; those not listed above are filled by importtables1.
     Private Const Distantes As String = "TSF_HoteInscription,COL_IdfConfig,COL_IdfBaremeTarif,COL_AlsaceTarifRegionTarif,COL_EtabConfig,COL_IdfRegimeEleveRegime,ACC_Regroupement,ACC_RegroupementLecteur,ACC_Lecteur,ACC_GroupeLecteur,ACC_HoteLecteur,ACC_Passage,TSF_Preparation,TSF_DroitResto,TSF_DroitRestoGrille,TSF_HoteDroitResto,TSF_RegimeDroitResto,TSF_Groupe,TSF_GroupeHote,TSF_HoteProfil,TSF_Opposition,TSF_Quota,TSC_HoteCompteSolde,INT_CreationCompte,WEB_SelfPassage,WEB_VisionConfig,WEB_SelfConfig,WEB_UserFiltres,TSC_HoteSepa,INT_HoteEspaceNum,TSF_HoteMail,TSF_Hote,AID_HoteAide,BAI_FraisRetenus,BAI_HoteBail,TSF_CarteRemplace,CFT_Interdit,DRC_Creance,DRC_SousCreance,DRC_Ro,DRC_BourseAttrib,DRC_ConstatCreance,DRC_Rappel,DRC_RmFixe,DRC_RmVar,GCL_HoteTypeHote,GCL_Pret,TSF_Document,TSF_Message,TSF_PlanningPresence,TSC_Impaye,TSC_Journal,CFT_Conso,ART_Conso,TSC_JournalEncaiss,TSC_JournalCreance,TSC_JournalPhotocopie,TSC_JournalPrecontrol,TSC_JournalReservation,RSV_Passage,RTD_Presence,RTD_RetardMotif,RTD_Retard,SND_SondageHote,DRC_SubventionAttrib,TSC_Caution,TSC_DiskTG,TSC_Facture,TSC_DetailFacture,TSC_HoteRib,TSC_HoteCompte,TSC_HoteMajoration,TSC_HoteTarif,TSC_JournalResto,TSF_Automatic,TSF_EventFiche,TSF_HotePrioritaireOccas,TSF_HoteMemo,VOY_HoteVoyage,KSK_Encaiss,KSK_JetVendu,KSK_Prelev,TSF_HoteInfos,RTD_Grille,TSF_Division,RTD_Config,TSC_Tva,BAI_ArticleFacture,TSC_Tarif,TSF_Jet,TSC_Prix,CFT_Article,CFT_ArticleEcran,CAN_Config,ART_Article,TSF_HistoDivision,TSF_HistoTarif,TSF_EtabInfos,INT_EtabEspaceNum,INT_CompteSynchro,TSF_Etab,TSF_JetDistrib,TSC_Be,TSC_BFM,CFT_Config,DRC_Cloture,DRC_Constat,DRC_ConstatEnCours,DRC_Forfait,TSC_CptAffect,TSC_Fqe,GCL_Batiment,GCL_Porte,BAI_Bail,GCL_Open,RSV_Config,DRC_StatDrcForfait,TSC_CompteEtab,TSC_EtabCompta,TSC_EtabRib,TSC_EtabTeneurCompte,TSF_EtabConfig,ZZZ_CodageCarte,TSF_ExploitSelf,TSC_AnneeCivile,DRC_SubventionVarTranche_Regime,DRC_SubventionVarTranche,DRC_BaremePeriode,TSC_Periode,DRC_BoursePeriode,DRC_SaisieMultipleHisto,DRC_SubventionPeriode,TSC_AnneeSco,TSF_Vacances,WEB_UserPreferences,TSF_User,TSF_Note,TSF_UsersInGroupe,TSF_GroupeUser,TSF_DroitGroupe,TSF_Regime,TSF_Niveau,TSF_Appli,TSF_LimiteCouvert,RSV_Reserv,TSC_Compte,TSC_Bareme,AID_Source,AID_Aide,TSC_MoyPaiement,TSC_CompteValidation,DRC_EtabConfig,DRC_Source,DRC_Subvention,DRC_TypeAvance,TSC_Majoration,KSK_Monnayeur,KSK_MonnayeurCaisse,TSF_Borne,KSK_Fonction,COL_IdfTypeJustQf,ZZZ_ServeurValeur,ZZZ_ServeurId,ZZZ_Passerelle,ZZZ_Parametre,ZZZ_Config,ZZZ_ConfigOmtLvs,ZZZ_ConfigCharlemagne,ZZZ_Sepa,ZZZ_CarteSpecial"
 
@@ -29,7 +30,7 @@ Public Class BaguetteMagique
 
     Public Shared Function Maj_Function_DeleteTablesDistantes() As Boolean
         Return BDD.ExecuteCommand("CREATE OR REPLACE FUNCTION deletetablesdistantes() RETURNS void AS $BODY$ BEGIN" _
-            & " EXECUTE (SELECT 'TRUNCATE ' || string_agg(t, ', ') FROM unnest(" & Tableau(Liste(Distantes & "," & Tables2)) & ") t WHERE to_regclass(t) IS NOT NULL);" _
+            & " EXECUTE (SELECT 'TRUNCATE ' || string_agg(t, ', ') FROM unnest(" & Tableau(Liste(Distantes & "," & Autres)) & ") t WHERE to_regclass(t) IS NOT NULL);" _
             & " END;$BODY$ LANGUAGE plpgsql VOLATILE;", False)
     End Function
 
@@ -53,7 +54,7 @@ Public Class BaguetteMagique
             & " EXECUTE 'INSERT INTO ' || $2 || ' (' || cols || ') SELECT * FROM dblink(' || quote_literal($1) || ', ' || quote_literal('SELECT ' || cols || ' FROM ' || $2 || cond) || ') AS t(' || defs || ')';" _
             & " END;$BODY$ LANGUAGE plpgsql VOLATILE;"
         If Not BDD.ExecuteCommand(sql, False) Then Return False
-        Dim sAutres As New HashSet(Of String)(Liste(Tables2 & "," & Tables3 & "," & Tables4 & "," & Tables5 & "," & Tables6), StringComparer.OrdinalIgnoreCase)
+        Dim sAutres As New HashSet(Of String)(Liste(Autres), StringComparer.OrdinalIgnoreCase)
         Return CreerImport(1, 2, "NULL, NULL, NULL, NULL", True, Liste(Distantes).Where(Function(t) Not sAutres.Contains(t)))
     End Function
 

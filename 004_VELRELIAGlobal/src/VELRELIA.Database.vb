@@ -121,7 +121,8 @@ Namespace Global.VELRELIA.Database
             If bOuvrir AndAlso Not Open() Then Return False
             Try
                 Journaliser(sql)
-                Using cmd As New NpgsqlCommand(sql, _Cnx)
+                ' PostgreSQL 12 and later have no table OIDs: the older steps' "WITH OIDS" is read as "WITHOUT OIDS".
+                Using cmd As New NpgsqlCommand(System.Text.RegularExpressions.Regex.Replace(sql, "\bWITH\s+OIDS\b", "WITHOUT OIDS", System.Text.RegularExpressions.RegexOptions.IgnoreCase), _Cnx)
                     cmd.CommandTimeout = 0
                     If valeurs IsNot Nothing Then
                         For i As Integer = 0 To valeurs.Length - 1
