@@ -1,0 +1,28 @@
+Imports System.IO
+Imports VELRELIA.Config
+Imports VELRELIA.Global
+Imports Xunit
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>Start of the Global tests: a database made from base.sql, then ConfigTS and GlobalInit as an application does.</summary>
+Friend Module BaseTest
+
+    ''' <summary>Creates database nom from the base schema, runs sql on it, points ConfigTS at it and runs GlobalInit.</summary>
+    Friend Function InitGlobal(ByVal nom As String, Optional ByVal sql As String = "") As VELRELIA.Database.BddNpgsql
+        Dim bdd = GlobalBddTests.CreerBase(nom)
+        If sql <> "" Then Assert.True(bdd.ExecuteCommand(sql), bdd.ErrorMessage)
+        Variables._ConfigDir = Path.Combine(Path.GetTempPath(), "velrelia-config-" & nom)
+        Directory.CreateDirectory(Variables._ConfigDir)
+        Variables.AppDir = Variables._ConfigDir
+        Dim cfg As New XMLConfig(Path.Combine(Variables.ConfigDir, "TS.CFG"))
+        cfg.SetValue("sIpServerBDD", "127.0.0.1")
+        cfg.SetValue("iPortServerBDD", 5432)
+        cfg.SetValue("sNomBDD", nom)
+        cfg.SetValue("sPwdBDD", "postgres", True, True)
+        Variables.ConfigTS = Nothing
+        Assert.True(GlobalInit.InitConnexionBDD(), Variables.BDD.ErrorMessage)
+        Return bdd
+    End Function
+
+End Module
