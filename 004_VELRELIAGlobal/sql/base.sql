@@ -38,7 +38,7 @@ CREATE TABLE tsf_appli (appli_id numeric PRIMARY KEY, appli_lib varchar(50), app
 CREATE TABLE tsf_borne (borne_id numeric PRIMARY KEY, appli_id numeric, borne_num integer, borne_lib varchar(50));
 CREATE TABLE tsf_user (user_id numeric PRIMARY KEY, user_nom varchar(50), user_pwd varchar(50));
 CREATE TABLE tsf_usersingroupe (user_id numeric, groupeuser_id numeric);
-CREATE TABLE tsf_droitgroupe (droitgroupe_id numeric PRIMARY KEY, groupeuser_id numeric, droitgroupe_droit_soft integer, droitgroupe_type_acces integer, droitgroupe_particularite integer);
+CREATE TABLE tsf_droitgroupe (droitgroupe_id numeric PRIMARY KEY, groupeuser_id numeric, droitgroupe_droit_soft integer, droitgroupe_type_acces integer, droitgroupe_particularite text);
 CREATE TABLE tsf_note (note_id numeric PRIMARY KEY, user_id_cree numeric, user_id_destine numeric, note_date_heure timestamp, note_texte text, note_rappel timestamp, note_acquitte boolean DEFAULT false);
 
 -- Establishments

@@ -539,7 +539,7 @@ Public Class CarteJetable
             If dsJet.Tables(0).Rows.Count = 0 Then
                 Return False
             Else
-                Return IsCarteValide(dsJet.Tables(0).Rows(0)("Jet_Active"), Conversion.Convert.SiDbNull(dsJet.Tables(0).Rows(0)("Jet_Brule"), Conversion.Convert.RetourDbNull.MaxValue))
+                Return IsCarteValide(dsJet.Tables(0).Rows(0)("Jet_Active"), Conversion.Convert.SiDbNull(dsJet.Tables(0).Rows(0)("Jet_Brule"), Conversion.Convert.RetourDbNull.DateMin))
             End If
         End If
     End Function

@@ -39,6 +39,8 @@ Public Class GlobalInit
             Variables.ListConfigReserv = Charger(Of Integer, RSV_Config)("SELECT * FROM RSV_Config", "Etab_Id")
             Variables.ListConfigCafet = Charger(Of Integer, CFT_Config)("SELECT * FROM CFT_Config", "Config_Id")
             Variables.ListParametre = Charger(Of String, ZZZ_Parametre)("SELECT * FROM ZZZ_Parametre", "Parametre_Nom")
+            ' Rights of the current user (User_Id) through his groups; Autorisation reads them.
+            Variables.ListDroits = Charger(Of Droit, clsDroit)("SELECT DroitGroupe_Droit_Soft, DroitGroupe_Type_Acces AS TypeAcces, DroitGroupe_Particularite AS Particularite FROM TSF_DroitGroupe INNER JOIN TSF_UsersInGroupe USING (GroupeUser_Id) WHERE User_Id = @p0", "DroitGroupe_Droit_Soft", Variables.User_Id)
             Dim lstConfig = Charger(Of Integer, ZZZ_Config)("SELECT 0 AS Cle, * FROM ZZZ_Config LIMIT 1", "Cle")
             Variables.ConfigGeneral = lstConfig.Values.FirstOrDefault
             Dim ds As New DataSet
@@ -80,9 +82,9 @@ Public Class GlobalInit
     End Function
 
     ''' <summary>Reads the rows of sSql into objects of T keyed by column sCle, filling by column name.</summary>
-    Private Shared Function Charger(Of K, T As New)(ByVal sSql As String, ByVal sCle As String) As Dictionary(Of K, T)
+    Private Shared Function Charger(Of K, T As New)(ByVal sSql As String, ByVal sCle As String, ByVal ParamArray valeurs() As Object) As Dictionary(Of K, T)
         Dim ds As New DataSet
-        If Not Variables.BDD.ExecuteSelect(sSql, "Liste", ds, False) Then Throw New Exception(Variables.BDD.ErrorMessage)
+        If Not Variables.BDD.ExecuteSelect(sSql, "Liste", ds, False, valeurs) Then Throw New Exception(Variables.BDD.ErrorMessage)
         Dim lst As New Dictionary(Of K, T)
         For Each dr As DataRow In ds.Tables("Liste").Rows
             Dim o As New T

@@ -93,11 +93,11 @@ Public Class Impaye
                     iSolde = -99
                     If Not DRC.GetConfigTropPercu(InfosCreancesRow("Creance_Id"), iIdCompteTrp, iSolde) Then Throw New Exception("Erreur dans GetConfigTropPercu")
 
-                    iIdJournalDeb = Journal.InsertDebitJournal(InfosCreancesRow("Hote_Id"), iPieceCompta, InfosCreancesRow("Mnt_Credit"), InfosCreancesRow("Hote_Mode"), Acte.Remboursement, sLibellePaiement, dateInsertion, iSolde)
+                    iIdJournalDeb = Journal.InsertDebitJournal(CInt(InfosCreancesRow("Hote_Id")), iPieceCompta, CInt(InfosCreancesRow("Mnt_Credit")), InfosCreancesRow("Hote_Mode"), Acte.Remboursement, sLibellePaiement, dateInsertion, iSolde)
                 Else
                     ' For the other collection types, the debit goes to the account the original
                     ' payment credited.
-                    iIdJournalDeb = Journal.InsertDebitJournal(InfosCreancesRow("Hote_Id"), iPieceCompta, InfosCreancesRow("Mnt_Credit"), InfosCreancesRow("Hote_Mode"), Acte.Remboursement, sLibellePaiement, dateInsertion, InfosCreancesRow("Compte_Id"))
+                    iIdJournalDeb = Journal.InsertDebitJournal(CInt(InfosCreancesRow("Hote_Id")), iPieceCompta, CInt(InfosCreancesRow("Mnt_Credit")), InfosCreancesRow("Hote_Mode"), Acte.Remboursement, sLibellePaiement, dateInsertion, CInt(InfosCreancesRow("Compte_Id")))
                 End If
                 ' Any identifier below 1 is treated as a failed insert.
                 If iIdJournalDeb < 1 Then
@@ -110,7 +110,7 @@ Public Class Impaye
                 End If
 
                 '-- Au crédit
-                iIdJournalCre = Journal.InsertCreditJournal(InfosCreancesRow("Hote_Id"), iPieceCompta, InfosCreancesRow("Mnt_Credit"), InfosCreancesRow("Hote_Mode"), Acte.Remboursement, sLibellePaiement, dateInsertion, (-3))
+                iIdJournalCre = Journal.InsertCreditJournal(CInt(InfosCreancesRow("Hote_Id")), iPieceCompta, CInt(InfosCreancesRow("Mnt_Credit")), InfosCreancesRow("Hote_Mode"), Acte.Remboursement, sLibellePaiement, dateInsertion, (-3))
                 If iIdJournalCre < 1 Then
                     Throw New Exception(BDD.ErrorMessage)
                 End If

@@ -73,7 +73,7 @@ Fin:
             Dim sDbName As String = GlobalInit.GetDBName()
             ' The whole connection string is wrapped in single quotes so that it reaches the
             ' stored procedures as one text argument; host and port come from the configuration.
-            Dim sPostgresqlLink As String = "'hostaddr=" & Variables.ConfigIPK.Value("sIpReseau") & " port=" & Variables.ConfigIPK.Value("iPortIpReseau") & " dbname=" & sDbName & " user=postgres password=PASSWORD_PLACEHOLDER'"
+            Dim sPostgresqlLink As String = "'hostaddr=" & Variables.ConfigIPK.Value("sIpReseau") & " port=" & Variables.ConfigIPK.Value("iPortIpReseau") & " dbname=" & sDbName & " user=postgres password=" & CStr(ConfigTS.Value("sPwdBDD", "")) & "'"
 
             If Not BDD.Open Then
                 ImportData = False

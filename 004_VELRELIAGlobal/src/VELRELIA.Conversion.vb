@@ -71,10 +71,10 @@ Namespace Global.VELRELIA.Conversion
             End Select
         End Function
 
-        ''' <summary>Text literal: 'value' with quotes doubled (True/False for a Boolean); NULL for DBNull.</summary>
+        ''' <summary>Text literal: 'value' with quotes doubled (True/False for a Boolean); '' for Nothing; NULL for DBNull.</summary>
         Public Function ToTxtBDD(ByVal Valeur As Object) As String
             If IsDBNull(Valeur) Then Return "NULL"
-            Return "'" & CStr(Valeur).Replace("'", "''") & "'"
+            Return "'" & CStr(Valeur)?.Replace("'", "''") & "'"
         End Function
 
         ''' <summary>Timestamp literal 'yyyy-MM-dd HH:mm:ss' of a Date or of a date text in the current culture; NULL when empty.</summary>

@@ -72,13 +72,15 @@ Namespace Global.VELRELIA.Database
             Return True
         End Function
 
-        ''' <summary>Fills (appends to) table tableName of dataSet with the rows of sql.</summary>
-        Public Function ExecuteSelect(ByVal sql As String, ByVal tableName As String, ByVal dataSet As DataSet, Optional ByVal bConnect As Boolean = True) As Boolean
+        ''' <summary>Fills (appends to) table tableName of dataSet with the rows of sql; a dataSet of Nothing is created.</summary>
+        Public Function ExecuteSelect(ByVal sql As String, ByVal tableName As String, ByRef dataSet As DataSet, Optional ByVal bConnect As Boolean = True) As Boolean
+            If dataSet Is Nothing Then dataSet = New DataSet
             Return Executer(sql, bConnect, dataSet, tableName, Nothing)
         End Function
 
         ''' <summary>Same, with the values of @p0, @p1... given as parameters.</summary>
-        Public Function ExecuteSelect(ByVal sql As String, ByVal tableName As String, ByVal dataSet As DataSet, ByVal bConnect As Boolean, ByVal ParamArray valeurs() As Object) As Boolean
+        Public Function ExecuteSelect(ByVal sql As String, ByVal tableName As String, ByRef dataSet As DataSet, ByVal bConnect As Boolean, ByVal ParamArray valeurs() As Object) As Boolean
+            If dataSet Is Nothing Then dataSet = New DataSet
             Return Executer(sql, bConnect, dataSet, tableName, valeurs)
         End Function
 
@@ -100,7 +102,7 @@ Namespace Global.VELRELIA.Database
 
         ''' <summary>
         ''' Runs a database function: "Nom", "Nom(arguments)" or a whole "SELECT Nom(...)". Its
-        ''' result goes to the first table of dataSet when one is given.
+        ''' result goes to the first table of dataSet when one is given, replacing the previous result.
         ''' </summary>
         Public Function ExecuteStoredProcedure(ByVal name As String, Optional ByVal dataSet As DataSet = Nothing, Optional ByVal bConnect As Boolean = True) As Boolean
             Dim sql As String = name.Trim
