@@ -215,9 +215,13 @@ Public Class CafetJobsTests
         Assert.True(encore.IsTicketExists())
         Assert.Equal(65536, encore.NumTicketExist)
         Assert.Equal(65537, encore.NumTicket)
+        Assert.Equal({"11"}, encore.GetTicketsRemplace("", 1, Nothing, Nothing).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("CarteRemplace_Carte_CJ").ToString))
         ' The surcharge: 1.50 credited on 7 and debited on 4 for the kiosk card reason.
         Dim j = Lignes(bdd, "SELECT Compte_Id, COALESCE(Journal_Mnt_Credit, -Journal_Mnt_Debit) AS Mnt FROM TSC_Journal WHERE Journal_Acte = 1014 AND Journal_Majoration = 7 ORDER BY Compte_Id")
         Assert.Equal({"4:-150", "7:150"}, j.Cast(Of DataRow).Select(Function(r) r(0) & ":" & r(1)))
+        ' Withdrawn at the desk: today's ticket is gone.
+        Assert.True(Kiosk.TicketRemplace.DeleteTicketRemplace(1))
+        Assert.False(Kiosk.TicketRemplace.IsTicketExists(1))
     End Sub
 
     <Fact>
