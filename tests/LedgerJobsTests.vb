@@ -1,5 +1,5 @@
 Imports System.Globalization
-Imports System.Reflection
+Imports System.IO
 Imports VELRELIA.Database
 Imports VELRELIA.Global
 Imports D = VELRELIA.Global.Data
@@ -153,24 +153,26 @@ Public Class LedgerJobsTests
         End Sub
     End Class
 
-    ''' <summary>Brings the base to V55 (TSC_Or, TSC_Journal.Or_Id, OR numbers), which the closing writes.</summary>
-    Private Shared Sub PasserEnV55()
-        For Each etape In {"UpgradeV54", "UpgradeV55"}
-            Assert.True(CBool(GetType(VELRELIA.Global.DataBase).GetMethod(etape, BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, Nothing)), Variables.BDD.ErrorMessage)
-        Next
+    ''' <summary>Brings the base to version 57 as an installed site has it: the closing writes TSC_Or, TSC_Journal.Or_Id and the OR numbers of V55.</summary>
+    Private Shared Sub MettreAJour()
+        Directory.CreateDirectory(Path.Combine(Variables.AppDir, "BIN"))
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SauveTS.exe"), Path.Combine(Variables.AppDir, "BIN", "SauveTS.exe"), True)
+        Assert.True(VELRELIA.Global.DataBase.UpgradeDataBase(53), Variables.BDD.ErrorMessage)
     End Sub
 
     <Fact>
     Public Sub Cloture_mensuelle_BFM_OR_et_suppression()
         Init("cloture", Mars)
-        PasserEnV55()
+        MettreAJour()
         Dim fenetre As New FenetreTest
+        Dim detail As New Journal.DetailCloture(New List(Of Date) From {New Date(2024, 3, 1)}, 1, New fCloture, "")
         Variables.fMain = fenetre
-        Dim sErreur As String = ""
-        Dim detail As New Journal.DetailCloture(New List(Of Date) From {New Date(2024, 3, 1)}, 1, New fCloture, sErreur)
-
-        Assert.True(Journal.IsCloturePossible(detail), detail.Error)
-        Assert.True(Journal.Cloture(detail), detail.Error)
+        Try
+            Assert.True(Journal.IsCloturePossible(detail), detail.Error)
+            Assert.True(Journal.Cloture(detail), detail.Error)
+        Finally
+            Variables.fMain = Nothing
+        End Try
         Assert.False(fenetre.ProgressBar.Visible)
         Assert.Single(fenetre.ProgressBar.Messages)
 
@@ -186,7 +188,7 @@ Public Class LedgerJobsTests
 
         Journal.DeleteCloture(New Date(2024, 3, 31, 23, 59, 59), 1)
         Assert.Equal("0|0|0|0", Valeur("SELECT (SELECT COUNT(*) FROM TSC_Bfm) || '|' || (SELECT COUNT(*) FROM TSC_Or) || '|' || (SELECT COUNT(*) FROM TSC_HoteCompte) || '|' || (SELECT COUNT(*) FROM TSC_Journal WHERE Bfm_Id IS NOT NULL OR Or_Id IS NOT NULL)"))
-        Assert.Equal(1112, CInt(Valeur("SELECT MAX(EventSoft_Acte) FROM TSF_EventSoft")))
+        Assert.Equal(1112, CInt(Valeur("SELECT EventSoft_Acte FROM TSF_EventSoft ORDER BY EventSoft_Id DESC LIMIT 1")))
     End Sub
 
     <Fact>

@@ -106,6 +106,7 @@ Namespace Global.VELRELIA.Database
         ''' </summary>
         Public Function ExecuteStoredProcedure(ByVal name As String, Optional ByVal dataSet As DataSet = Nothing, Optional ByVal bConnect As Boolean = True) As Boolean
             Dim sql As String = name.Trim
+            If dataSet IsNot Nothing AndAlso dataSet.Tables.Contains("Table") Then dataSet.Tables("Table").Reset()
             If Not sql.StartsWith("SELECT ", StringComparison.OrdinalIgnoreCase) Then
                 sql = "SELECT " & sql & If(sql.Contains("("), "", "()")
             End If
