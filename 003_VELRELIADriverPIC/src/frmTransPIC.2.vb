@@ -142,6 +142,7 @@ Partial Public Class frmTransPIC
             ' data must contain a comma: text before it is shown in purple, text after it in red,
             ' and the comma itself is dropped.
             Dim index As Integer = data.IndexOf(",")
+            If index < 0 Then data = "," & data : index = 0 ' the ACK and the raw tickets carry no address part
 
             Dim sTrace As String = data.Substring(0, index)
             Dim sError As String = data.Substring(index + 1)

@@ -398,7 +398,7 @@ Partial Public Class frmTransPIC
         Dim heureLocaleMajorante As String
         Dim jour As String = Convert.ToHex(maintenant.Day)
         Dim minute As String
-        Dim mois As String = Convert.Base10To16(maintenant.Month - 1)
+        Dim mois As String = Convert.Base10To16(maintenant.Month - 1, 1)
         annee = Convert.ToHex(maintenant.Year - 1900)
         heureLocaleMajorante = Convert.ToHex(maintenant.Hour)
         minute = Convert.ToHex(maintenant.Minute)

@@ -14,7 +14,8 @@
 '               bus: lines "N text": reader board N answers its next Y polls with these texts ("12345678", "Q1234567",
 '               "FFF00010"), lift N (70-77) takes "b0,b1,b2,b3" (input bits, 0-31 each) as its status, stacker N takes
 '               "code [cards]" ("SD", "S0 5"); printer: "b0,b1,b2,b3,b4,b5", the TG2460 status answered to DLE EOT 14;
-'               depil: "code [cards]"; reader: raw bytes sent to the host as they are.
+'               depil: "code [cards]"; reader: raw bytes sent to the host as they are. A bus line "N !NAK", "N !FULL" or
+'               "N !M" makes board N answer its next frame with a NAK, with 80 bytes and no ETX, or as address M (decimal).
 ' RSDepil line protocol: the host writes "D" (dispense), "E" (state) or "R" (reset) and CR; the dispenser answers its state
 ' code (S0 S1 SA SB SC SD SH SI SU) and CR. A stacker starts with 10 cards in state S0.
 Imports System.IO
@@ -29,7 +30,7 @@ Module Program
     Dim Base, Role As String, Tx As FileStream, PrinterState As Byte() = New Byte(5) {}
 
     Class Board
-        Public Adr As Integer, Kind As Char, Ident As String, Param As String = "", Cards As Integer = 10
+        Public Adr As Integer, Kind As Char, Ident As String, Param As String = "", Cards As Integer = 10, Fault As String = ""
         Public State As String = "Y" ' the idle answer to Y: "Y" for a reader, "Y" + 4 status bytes for a lift, the code for a stacker
         Public ReadOnly Badges As New Queue(Of String)
         Function IsLift() As Boolean
@@ -113,6 +114,10 @@ Module Program
             Return
         End If
         If Not Boards.TryGetValue(adr, b) Then Return ' no board there (254 included): silence
+        Dim fault = b.Fault : b.Fault = ""
+        If fault = "NAK" Then Reply(adr, ChrW(&H15)) : Return
+        If fault = "FULL" Then Send(ChrW(2) & Space(80)) : Return
+        If fault <> "" Then adr = CInt(fault)
         Select Case cf
             Case "Y"c
                 Reply(adr, If(b.Badges.Count > 0, "Y" & b.Badges.Dequeue(), b.State))
@@ -172,7 +177,9 @@ Module Program
                 For Each l In s.Split({ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
                     Dim p = l.Trim().Split({" "c}, 2), b As Board = Nothing
                     If p.Length < 2 OrElse Not Boards.TryGetValue(CInt(p(0)), b) Then Continue For
-                    If b.Kind = "P"c Then
+                    If p(1).StartsWith("!") Then
+                        b.Fault = p(1).Substring(1)
+                    ElseIf b.Kind = "P"c Then
                         b.SetStacker(p(1))
                     ElseIf b.IsLift() Then ' bit 6 set, so no status byte is STX, ETX, ACK or NAK
                         b.State = "Y" & String.Concat(p(1).Split(","c).Select(Function(v) ChrW(64 Or CInt(v))))
