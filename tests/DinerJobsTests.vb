@@ -100,9 +100,9 @@ Public Class DinerJobsTests
         Assert.True(Variables.BDD.CommitTransaction())
 
         ' One piece: aid 100 on the aid's account, 400 to revenue, 300 from the diner's account.
-        Dim lignes = Lire(bdd, "SELECT Compte_Id, Journal_Mnt_Debit, Journal_Mnt_Credit, Journal_Solde_Avant, Aide_Id FROM TSC_Journal WHERE Journal_Num_Serie = " & numSerie &
-                               " AND Journal_Acte = 1006 AND Journal_Piece IS NOT NULL GROUP BY 1, 2, 3, 4, 5, Journal_Piece ORDER BY 1")
-        Assert.Equal({"1 300  1000 ", "2  400  ", "3 100   1"}, lignes.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)))
+        Dim lignes = Lire(bdd, "SELECT Compte_Id, Journal_Mnt_Debit, Journal_Mnt_Credit, Journal_Solde_Avant, Aide_Id, COUNT(*) OVER (PARTITION BY Journal_Piece)" &
+                               " FROM TSC_Journal WHERE Journal_Num_Serie = " & numSerie & " AND Journal_Acte = 1006 ORDER BY 1")
+        Assert.Equal({"1 300  1000  3", "2  400   3", "3 100   1 3"}, lignes.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)))
         Dim ligneResto = Lire(bdd, "SELECT JournalResto_Borne, JournalResto_Mnt_Tarif, Compte_Id FROM TSC_JournalResto JOIN TSC_Journal USING (Journal_Id) WHERE Journal_Id = " & journalId)
         Assert.Equal("1 400 1", String.Join(" ", ligneResto.Rows(0).ItemArray))
         Assert.Equal(700, Solde(bdd, 10))

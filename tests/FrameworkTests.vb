@@ -27,7 +27,7 @@ Public Class FrameworkTests
         Assert.Equal(Date.MinValue, SiDbNull(DBNull.Value, RetourDbNull.ZeroDateMin))
         Assert.Equal(Date.MaxValue, SiDbNull(DBNull.Value, RetourDbNull.SysMaxDate))
         Assert.Equal(False, SiDbNull(DBNull.Value, RetourDbNull.SqlFalse))
-        Assert.Null(SiDbNull(DBNull.Value, RetourDbNull.Vide))
+        Assert.Equal(Date.MinValue, SiDbNull(DBNull.Value, RetourDbNull.Vide))
         ' The numbers the code passes: 1 text, 3 numeric.
         Assert.Equal("", SiDbNull(DBNull.Value, 1))
         Assert.Equal(0D, SiDbNull(DBNull.Value, 3))

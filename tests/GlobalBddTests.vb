@@ -89,9 +89,10 @@ Public Class GlobalBddTests
         Assert.True(bdd.ExecuteSelect("SELECT Etab_Id FROM TSF_Etab", "Etab", ds))
         Assert.Equal(1, ds.Tables("Etab").Rows.Count)
         Assert.Equal(2, CInt(ds.Tables("Etab").Rows(0)(0)))
+        ' A function's result replaces the table: callers read Rows(0) of the same DataSet each time.
         Assert.True(bdd.ExecuteStoredProcedure("NextId('TSF_Etab')", ds))
         Assert.True(bdd.ExecuteStoredProcedure("SELECT NextId('TSF_Etab')", ds))
-        Assert.Equal({1, 2}, ds.Tables("Table").Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))))
+        Assert.Equal(2, CInt(Assert.Single(ds.Tables("Table").Rows.Cast(Of DataRow))(0)))
 
         Dim log As String = File.ReadAllText(bdd.FichierLog)
         Assert.Contains("INSERT INTO TSF_Etab VALUES (2, 'B', NULL)", log)

@@ -114,7 +114,7 @@ Public Class Reserv
         strRequete += "FROM RSV_Reserv "
         strRequete += "WHERE Reserv_Borne_Reserv = " & _NumBorne & " "
         strRequete += "AND Reserv_Elecom = " & _TypeHote & " "
-        strRequete += "AND Reserv_Jour_Reserv = " & _DateHeureReserv.DayOfWeek
+        strRequete += "AND Reserv_Jour_Reserv = " & _DateHeureReserv.DayOfWeek & " "
         strRequete += "AND Reserv_Debut <= '" & _DateHeureReserv.TimeOfDay.ToString & "' "
         strRequete += "AND Reserv_Fin >= '" & _DateHeureReserv.TimeOfDay.ToString & "' "
 
@@ -161,7 +161,7 @@ Public Class Reserv
         Dim strRequete As String = "SELECT * "
         strRequete += "FROM RSV_Reserv "
         strRequete += "WHERE Appli_Id = " & _Appli & " "
-        strRequete += "AND Reserv_Jour_Reserv = " & _Heure.DayOfWeek
+        strRequete += "AND Reserv_Jour_Reserv = " & _Heure.DayOfWeek & " "
         strRequete += "AND Reserv_Debut <= '" & _Heure.TimeOfDay.ToString & "' "
         strRequete += "AND Reserv_Fin >= '" & _Heure.TimeOfDay.ToString & "' "
 

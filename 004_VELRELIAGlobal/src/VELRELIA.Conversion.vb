@@ -34,6 +34,7 @@ Namespace Global.VELRELIA.Conversion
             DateMin = 4
             Dateminimun = 4
             ZeroDateMin = 4
+            Vide = 4            ' an empty date (Data.IsCarteValide: no expiry)
             ''' <summary>Date.MaxValue (an open end date).</summary>
             MaxValue = 5
             SysMaxDate = 5
@@ -44,7 +45,6 @@ Namespace Global.VELRELIA.Conversion
             vrai = 7
             ''' <summary>Nothing.</summary>
             VbNullString = 8
-            Vide = 8
             ''' <summary>Integer.MinValue.</summary>
             MinValeur = 9
             ''' <summary>The Integer 1.</summary>
