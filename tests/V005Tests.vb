@@ -7,6 +7,11 @@ Public Class V005Tests
 
     Private Shared ReadOnly ESC As String = ChrW(&H1B), GS As String = ChrW(&H1D)
 
+    ''' <summary>Mono starts a Forms timer only on a thread that has a message queue, which DoEvents makes.</summary>
+    Public Sub New()
+        Application.DoEvents()
+    End Sub
+
     Private Shared Function Attendre(condition As Func(Of Boolean), Optional ms As Integer = 5000) As Boolean
         Dim fin = Environment.TickCount + ms
         While Not condition() AndAlso Environment.TickCount < fin

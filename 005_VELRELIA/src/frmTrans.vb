@@ -6,8 +6,8 @@
 Friend Class frmTrans
     Inherits System.Windows.Forms.Form
 
-    Friend WithEvents txtTrans As New RichTextBox With {.Dock = DockStyle.Fill, .ReadOnly = True}
-    Friend WithEvents txtPic As New ListBox With {.Dock = DockStyle.Left, .Width = 60}
+    Private ReadOnly txtTrans As New RichTextBox With {.Dock = DockStyle.Fill, .ReadOnly = True}
+    Private ReadOnly txtPic As New ListBox With {.Dock = DockStyle.Left, .Width = 60}
 
     Public Sub New()
         Text = "Trans PIC"
