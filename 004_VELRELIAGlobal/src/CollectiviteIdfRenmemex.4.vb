@@ -121,7 +121,7 @@ Partial Public Class CollectiviteIdfRenmemex
                             bForfaitsDRCModifies = True
                         End If
                         If sInList_UsedBaremes.Length > 0 Then sInList_UsedBaremes += ","
-                        sInList_UsedBaremes += drs(0)("Forfait_Id")
+                        sInList_UsedBaremes &= drs(0)("Forfait_Id")
                     End If
                 Next
 
@@ -156,7 +156,7 @@ Partial Public Class CollectiviteIdfRenmemex
                         bForfaitsDRCModifies = True
                     End If
                     If sInList_UsedBaremes.Length > 0 Then sInList_UsedBaremes += ","
-                    sInList_UsedBaremes += drsSimpleReversee(0)("Forfait_Id")
+                    sInList_UsedBaremes &= drsSimpleReversee(0)("Forfait_Id")
                 End If
 
                 ' 3. suppression des forfaits inutiles (Intra Murros et Divers)

@@ -405,7 +405,7 @@ Partial Public Class DRC
     ''' <summary>
     ''' Works through the fixed deduction order: forfait minus RO, then TauxZ, then before-RP
     ''' amounts, TauxA, TauxB, RP, after-RP amounts, TauxC, TauxD. Each rate applies only to what
-    ''' the earlier steps left. Rates are scaled by 1,000,000, so 1000000 means 100%. The ByRef rate
+    ''' the earlier steps left. Rates are scaled by 10,000 (10000 = 100%): amount x rate / 1,000,000 is in units, which AmountToInteger turns back into cents. The ByRef rate
     ''' amounts are overwritten, and the return value is the créance balance.
     ''' </summary>
     Public Shared Function CalculSoldeCreanceEtInitMontantTaux(ByVal mntForfait As Integer,
@@ -450,8 +450,8 @@ Partial Public Class DRC
         mntSubvTauxB = System.Math.Max(0, Conversion.Convert.AmountToInteger(RestantForfaitAvantSecondeSubvention * txSubvB / 1000000))
         ' Calcul du montant de la RP due
         Dim RestantForfaitAvantRP As Integer = RestantForfaitAvantSecondeSubvention - mntSubvTauxB - mntRappelAvRP
-        ' Example: forfait 1000, RO 200, txSubvZ 500000 and mntBourseAvRP 100 give Z = 400, with
-        ' 300 left. txRP 1000000 then gives RP = 300. With everything else at 0 the balance is
+        ' Example: forfait 1000, RO 200, txSubvZ 5000 and mntBourseAvRP 100 give Z = 400, with
+        ' 300 left. txRP 10000 then gives RP = 300. With everything else at 0 the balance is
         ' -800 + 400 + 100 + 300 = 0.
         mntRP = System.Math.Max(0, Conversion.Convert.AmountToInteger(RestantForfaitAvantRP * txRP / 1000000))
         ' Si des subv et bourse était tombé APRES la RP.. on les additionne

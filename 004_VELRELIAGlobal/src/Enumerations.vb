@@ -87,7 +87,7 @@ Public Enum Acte
     ArticleAVendre = 1103
     DroitsConstates = 1104
     EquilibrageCreance = 1105
-    TropPercuAvance = 1106
+    TropPercuAvance = DroitsConstates ' the DRC lines a funding source gave: DRC.RecalculerCreance deducts them from what it still owes
     Synchro_NpdcFenraren = 1107
     Synchro_IdfRenmemex = 1108
     Synchro_IdfRenmemex_AppliquerInscription = 1109
@@ -168,7 +168,7 @@ End Enum
 ''' <summary>Exchanges with the Npdc/Fenraren platform (EventSynchro_SousActe).</summary>
 Public Enum SousActe
     NpdcFenrarenHote = 1
-    NpdcFenrarenConso = 2
+    NpdcFenrarenConso = 0   ' GetSousActeASynchroniser writes its decision under key 0
     NpdcFenrarenReserv = 3
     NpdcFenrarenPaiement = 4
 End Enum
@@ -276,8 +276,8 @@ End Enum
 
 Public Enum EnumHoteMode
     Externe = Mode.Argent
-    Collectif = Mode.Forfait
-    Famille = Mode.ForfaitModule
+    Collectif = Mode.ForfaitModule  ' as EnumEleveMode.Collectif; CollectiviteIdfRenmemex.AttribuerTarifSelf spells these modes 0 and 2
+    Famille = Mode.Forfait
 End Enum
 
 Public Enum EnumApli

@@ -104,7 +104,7 @@ Partial Public Class CollectiviteIdfRenmemex
                     End If
 
                     'Blocage des créances
-                    iBlocageCreancesId = DRC.GererBlocageCreances(iPeriodeId, iEtabId, "Recalcul des créances suite à modification par la Région Ile de France (RENMEMEX).")
+                    iBlocageCreancesId = DRC.GererBlocageCreances(iPeriodeId, iEtabId, "Recalcul des créances suite à modification par la Région Ile de France (RENMEMEX).", False)
                     ' -1 signals that blocking failed, and the period is then left untouched.
                     If iBlocageCreancesId = -1 Then
                         Throw New Exception("Erreur lors du blocage des créances")
@@ -160,7 +160,7 @@ Partial Public Class CollectiviteIdfRenmemex
                         Next
                         fMain.ProgressBar.Visible = False
                     End If
-                    DRC.DebloquerCreance(iBlocageCreancesId)
+                    DRC.DebloquerCreance(iBlocageCreancesId, False)
                 Next
             End If
         Next

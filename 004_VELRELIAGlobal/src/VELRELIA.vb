@@ -111,7 +111,7 @@ Namespace Global.VELRELIA
         ''' <summary>A value list from a query: DataValue from column ColValeur, text from column ColTexte.</summary>
         Public Function RempliValueList(ByVal Sql As String, ByVal ColValeur As String, ByVal ColTexte As String) As ValueList
             Dim ds As New DataSet
-            If Not Variables.BDD.ExecuteSelect(Sql, "Liste", ds, False) Then Throw New Exception(Variables.BDD.ErrorMessage)
+            If Not Variables.BDD.ExecuteSelect(Sql, "Liste", ds) Then Throw New Exception(Variables.BDD.ErrorMessage)
             Dim lst As New ValueList
             For Each dr As DataRow In ds.Tables("Liste").Rows
                 lst.ValueListItems.Add(dr(ColValeur), dr(ColTexte).ToString)
