@@ -10,6 +10,8 @@ Friend Module BaseTest
 
     ''' <summary>Creates database nom from the base schema, runs sql on it, points ConfigTS at it and runs GlobalInit.</summary>
     Friend Function InitGlobal(ByVal nom As String, Optional ByVal sql As String = "") As VELRELIA.Database.BddNpgsql
+        ' Closes the idle pooled connections of the earlier tests' databases (PostgreSQL allows 100).
+        Npgsql.NpgsqlConnection.ClearAllPools()
         Dim bdd = GlobalBddTests.CreerBase(nom)
         If sql <> "" Then Assert.True(bdd.ExecuteCommand(sql), bdd.ErrorMessage)
         Variables._ConfigDir = Path.Combine(Path.GetTempPath(), "velrelia-config-" & nom)

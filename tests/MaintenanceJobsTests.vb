@@ -48,7 +48,8 @@ Public Class MaintenanceJobsTests
     Public Sub UpgradeDataBase_sauvegarde_puis_passe_de_53_a_57()
         Dim bdd = Base57("velrelia_j09_maj")
         Assert.Equal("57", Version(bdd))
-        Assert.True(New FileInfo(Path.Combine(Variables.AppDir, "Temp", "velrelia_j09_maj_V53.backup")).Length > 0)
+        Dim sauvegarde As New FileInfo(Path.Combine(Variables.AppDir, "Temp", "velrelia_j09_maj_V53.backup"))
+        Assert.True(sauvegarde.Length > 0 AndAlso sauvegarde.LastWriteTime > Now.AddMinutes(-1))
         ' V54 moved the school-year month to the parameters; the synchronisation functions exist.
         Assert.Equal("8", Valeur(bdd, "SELECT Parametre_Valeur FROM ZZZ_Parametre WHERE Parametre_Nom = 'MoisDebutAnneeSco'"))
         Assert.Equal("7", Valeur(bdd, "SELECT COUNT(*) FROM pg_proc WHERE proname LIKE 'importtable%'"))
@@ -61,8 +62,9 @@ Public Class MaintenanceJobsTests
         Outil("SauveTS.exe")
         Assert.False(Global.VELRELIA.Global.DataBase.UpgradeDataBase(53))
         Variables.BDD.Close() ' the failed step leaves its transaction open
+        ' V54 stays applied; nothing of V55 (its notify function) nor of the final repairs (importtable) is there.
         Assert.Equal("54", Version(bdd))
-        Assert.Equal("0", Valeur(bdd, "SELECT COUNT(*) FROM pg_proc WHERE proname LIKE 'importtable%'"))
+        Assert.Equal("0", Valeur(bdd, "SELECT COUNT(*) FROM pg_proc WHERE proname IN ('notify_trigger', 'importtable')"))
     End Sub
 
 #End Region
@@ -76,16 +78,18 @@ Public Class MaintenanceJobsTests
         AddressOf VerifConfig.VerifDRCCompte, AddressOf VerifConfig.VerifDRCTypeAvance, AddressOf VerifConfig.VerifDRCSource, AddressOf VerifConfig.VerifDRCEtab,
         AddressOf VerifConfig.VerifDRCNiveau, AddressOf VerifConfig.VerifDRCPeriode, AddressOf VerifConfig.VerifDRCBourse, AddressOf VerifConfig.VerifDRCAide, AddressOf VerifConfig.VerifDRCForfait}
 
-    ''' <summary>Result of every check, with the key of Message_Global its message comes from.</summary>
+    ''' <summary>Result of every check followed by its message.</summary>
     Private Shared Function Verifier() As String()
-        Dim rm As New Resources.ResourceManager("VELRELIA.Ressources.Message_Global", GetType(VELRELIA.Ressources.Ressources).Assembly)
-        Dim cles = rm.GetResourceSet(Globalization.CultureInfo.InvariantCulture, True, True).Cast(Of DictionaryEntry)
         Return Controles.Select(Function(c)
                                     Dim m As String = ""
-                                    Dim r As R = c(m)
-                                    Dim cle = cles.Where(Function(e) e.Value.ToString <> "" AndAlso m.StartsWith(e.Value.ToString)).Select(Function(e) e.Key.ToString.Replace("VerifConfig.", "")).FirstOrDefault
-                                    Return r.ToString & If(cle Is Nothing, "", " " & cle & m.Substring(rm.GetString("VerifConfig." & cle).Length))
+                                    Return (c(m).ToString & " " & m).Trim
                                 End Function).ToArray
+    End Function
+
+    ''' <summary>"Result Key [rest]" with the message VerifConfig.Key of Message_Global in place of Key.</summary>
+    Private Shared Function Attendus(ByVal ParamArray s() As String) As String()
+        Dim rm As New Resources.ResourceManager("VELRELIA.Ressources.Message_Global", GetType(VELRELIA.Ressources.Ressources).Assembly)
+        Return s.Select(Function(x) String.Join(" ", x.Split({" "c}, 3).Select(Function(p, i) If(i = 1, rm.GetString("VerifConfig." & p), p)))).ToArray
     End Function
 
     <Fact>
@@ -102,8 +106,8 @@ Public Class MaintenanceJobsTests
         Variables.ListAppliTarif = New Infragistics.Win.ValueList
         Variables.ListAppliTarif.ValueListItems.Add(1, "Self")
         Dim self As String = New Resources.ResourceManager("VELRELIA.Ressources.Appli", GetType(VELRELIA.Ressources.Ressources).Assembly).GetString("1")
-        Assert.Equal({"Erreur Compte4", "Erreur", "Erreur", "Erreur TarifIncomplet : " & self, "Erreur", "Erreur", "Erreur", "Erreur", "Erreur Compte4DRC", "Erreur", "Erreur", "Erreur",
-                      "Erreur Niveau", "Erreur Periode", "Erreur Bourse", "Erreur Aide", "Erreur Forfait"}, Verifier())
+        Assert.Equal(Attendus("Erreur Compte4", "Erreur", "Erreur", "Erreur TarifIncomplet : " & self, "Erreur", "Erreur", "Erreur", "Erreur", "Erreur Compte4DRC", "Erreur", "Erreur", "Erreur",
+                      "Erreur Niveau", "Erreur Periode", "Erreur Bourse", "Erreur Aide", "Erreur Forfait"), Verifier())
 
         ' The same site configured: accounts and links, a time slot, a tariff for terminal 1 only, a booking row,
         ' the debts module with a past period and a period of this year without flat fee.
@@ -116,8 +120,8 @@ Public Class MaintenanceJobsTests
             & "INSERT INTO TSC_Periode (Periode_Id, Appli_Id, Periode_Debut, Periode_Fin, AnneeCivile_Id) VALUES (1, 11, '2000-01-01', '2000-03-31', NULL), (2, NULL, now(), now(), 1);" _
             & "INSERT INTO DRC_Bourse (Bourse_Id) VALUES (1); INSERT INTO DRC_Subvention (Subvention_Id) VALUES (1); INSERT INTO DRC_Forfait (Forfait_Id, Periode_Id, Etab_Id) VALUES (1, 1, 7);"), bdd.ErrorMessage)
         Assert.Equal(R.OK, VerifConfig.VerifBDD()) ' reloads the configuration
-        Assert.Equal({"OK", "OK", "OK", "Avertissement BorneSansTarif", "OK", "OK", "OK", "OK", "OK", "OK", "OK", "OK",
-                      "Avertissement NiveauIncomplet", "Avertissement PeriodeCourante", "OK", "OK", "Avertissement ForfaitAnneeCivileCourante"}, Verifier())
+        Assert.Equal(Attendus("OK", "OK", "OK", "Avertissement BorneSansTarif", "OK", "OK", "OK", "OK", "OK", "OK", "OK", "OK",
+                      "Avertissement NiveauIncomplet", "Avertissement PeriodeCourante", "OK", "OK", "Avertissement ForfaitAnneeCivileCourante"), Verifier())
     End Sub
 
 #End Region
@@ -130,6 +134,7 @@ Public Class MaintenanceJobsTests
     ''' this server, so BDDServeur and the name the dblink functions get point at it.
     ''' </summary>
     Private Shared Sub Terminal(ByVal local As String, ByVal central As String)
+        Variables.BDDServeur = New BddNpgsql
         Variables.ConfigIPK = New XMLConfig(Path.Combine(Variables.ConfigDir, "IPK.CFG"))
         Variables.ConfigIPK.SetValue("sIpReseau", "127.0.0.1")
         Variables.ConfigIPK.SetValue("iPortIpReseau", 5432)
@@ -166,13 +171,15 @@ Public Class MaintenanceJobsTests
         Assert.True(local.ExecuteCommand(Passages & "INSERT INTO TSF_Hote (Hote_Id, Etab_Id, Hote_Elenom) VALUES (10, 1, 'CENTRAL');"), local.ErrorMessage)
         Terminal("velrelia_j09_loc", "velrelia_j09_cen")
         Try
+            ' The journal line gets the server's next id and piece (2/2), its meal detail follows it; the other passages are copied.
             Assert.True(ImportExportData.ExportData())
             Assert.Equal("2/2 2 111", Valeur(central, Recus))
             Assert.Equal("0", Valeur(local, Locaux))
 
+            ' The terminal gets the server's hosts and today's passages (server line 1 is no passage).
             Assert.True(ImportExportData.ImportData("1"))
             Assert.Equal("CENTRAL,NOUVEAU", Valeur(local, "SELECT string_agg(Hote_Elenom, ',' ORDER BY Hote_Id) FROM TSF_Hote"))
-            Assert.Equal("1,2", Valeur(local, "SELECT string_agg(Journal_Id::text, ',' ORDER BY Journal_Id) FROM TSC_Journal"))
+            Assert.Equal("2", Valeur(local, "SELECT string_agg(Journal_Id::text, ',' ORDER BY Journal_Id) FROM TSC_Journal"))
         Finally
             FinTerminal()
         End Try
@@ -231,7 +238,7 @@ Public Class MaintenanceJobsTests
             Dim bouton As Object = New Button, fiches As Object = New Button
             Assert.True(Autorisation.AccesControl(Droit.Cafeteria, bouton))
             Assert.False(Autorisation.AccesControl(Droit.Fiches_Eleves, fiches))
-            Assert.Equal({True, False}, {bouton.Enabled, fiches.Enabled})
+            Assert.Equal({True, False}, {CBool(bouton.Enabled), CBool(fiches.Enabled)})
             Dim edition As New ToolBase("mnuEdition"), selfEdition As New ToolBase("mnuSelf")
             Assert.True(Autorisation.AccesMenu(Droit.Cafeteria_Edition, edition, False))
             Assert.False(Autorisation.AccesMenu(Droit.Self_Edition, selfEdition, False))
@@ -262,6 +269,7 @@ Public Class MaintenanceJobsTests
         Dim etat = Path.Combine(Variables.AppDir, "box.state"), journal = Path.Combine(Variables.AppDir, "box.log"), icone = Path.Combine(Variables.AppDir, "Frites.PNG")
         File.WriteAllLines(etat, {"VersionTSAvailable=5.3.0", "VersionTS=5.2.1", "NumUpdateTS=4", "StatutPostgres=1"})
         File.WriteAllBytes(icone, {137, 80, 78, 71})
+        File.Delete(journal)
         ' The share \\127.0.0.1\download is /127.0.0.1/download under Mono.
         Using box = Process.Start(New ProcessStartInfo(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TeamBoxBox.exe"), "--state " & etat & " --log " & journal & " --share /127.0.0.1/download") With {
                 .UseShellExecute = False, .RedirectStandardOutput = True})
@@ -282,7 +290,7 @@ Public Class MaintenanceJobsTests
                 TeamBox.UpdateTeamBox()
                 TeamBox.EnvoyerOrdreMaintenance("REDEMARRER")
                 Assert.Equal(1, TeamBox.DemanderStatusService("StatutPostgres"))
-                Assert.Equal({"1;1", "REDEMARRER"}, File.ReadAllLines(journal).Select(Function(l) l.Split(ControlChars.Tab)(1)).Where(Function(m) Not m.Contains("Version") AndAlso m <> "NumUpdateTS" AndAlso m <> "StatutPostgres"))
+                Assert.Equal({"VersionTSAvailable", "VersionTS", "NumUpdateTS", "1;1", "REDEMARRER", "StatutPostgres"}, File.ReadAllLines(journal).Select(Function(l) l.Split(ControlChars.Tab)(1)))
             Finally
                 box.Kill()
                 Directory.Delete("/127.0.0.1", True)
@@ -306,6 +314,7 @@ Public Class MaintenanceJobsTests
         Dim bdd = InitGlobal("velrelia_j09_bio", "INSERT INTO TSF_Hote (Hote_Id, Hote_Carte) VALUES (1, 1001), (2, 1002)")
         Outil("TSBiometrie.exe")
         Dim lecteurs = Path.Combine(Variables.AppDir, "BIN", "lecteurs")
+        If Directory.Exists(lecteurs) Then Directory.Delete(lecteurs, True)
         Directory.CreateDirectory(lecteurs)
         Dim bio As New Biometrie(3)
 
