@@ -9,16 +9,6 @@ Imports P = VELRELIA.DriverPIC.Printer
 <Collection("ConfigIPK")>
 Public Class DriverPICJobsTests
 
-    ''' <summary>Loads Variables.ConfigIPK with these key/value pairs (and gives the driver its log).</summary>
-    Private Shared Sub Config(ParamArray kv() As Object)
-        Dim x As New VELRELIA.Config.XMLConfig(Path.Combine(Path.GetTempPath(), "pic-" & Guid.NewGuid.ToString("N") & ".xml"))
-        For i = 0 To kv.Length - 1 Step 2
-            x.SetValue(CStr(kv(i)), kv(i + 1), True, False)
-        Next
-        Variables.ConfigIPK = x
-        Variables.Memoire = New VELRELIA.IO.FileRW(Path.Combine(Path.GetTempPath(), "velrelia-memoire.txt"))
-    End Sub
-
     ''' <summary>GridPic keys of boards written "address:type code:application[:key=value...]", then the other pairs.</summary>
     Private Shared Function Cartes(liste() As String, ParamArray kv() As Object) As Object()
         Dim l As New List(Of Object) From {"GridPic_NbCarte", liste.Length}
@@ -76,12 +66,12 @@ Public Class DriverPICJobsTests
     Public Sub L_autoconfiguration_trouve_les_cartes_et_le_mode_test_remonte_l_etat_du_DAP()
         Dim decrire = Function(f As frmTransPIC) f.CartesPIC.Values.Cast(Of CartePIC).OrderBy(Function(c) c.Adresse).Select(
             Function(c) $"{c.Adresse} {CInt(c.Type)} {c.TypeLetter}{If(c.Hybride, "H", "")} {c.Programme}{c.Version} {c.Application}").ToArray()
-        Config(Cartes({"1:0:1", "2:1:1", "3:2:1", "4:3:1", "5:4:1", "6:5:1", "7:6:1", "8:7:1"}))
+        DriverPICTests.Config(Cartes({"1:0:1", "2:1:1", "3:2:1", "4:3:1", "5:4:1", "6:5:1", "7:6:1", "8:7:1"}))
         Using f As New frmTransPIC(0, Appli.GestionRepas)
             Assert.Equal({"1 1 T 00 1", "2 1 R 00 1", "3 2 A 00 1", "4 3 O 00 1", "5 1 H 00 1", "6 4 P 00 1", "7 5 D 00 1", "8 1 B 00 1"}, decrire(f))
             Assert.Equal(4, f.NbLecteurs)
         End Using
-        Config()
+        DriverPICTests.Config()
         Using bus As New BoardBus("COM30", "bus 10:R 11:A 12:B34 13:O 70:D 80:P"), f As New frmTransPIC(30, Appli.GestionRepas)
             Assert.Equal({"10 1 R 11 1", "11 2 A 11 1", "12 1 B 34 1", "13 3 O 11 1", "70 5 D 11 1", "80 4 P 11 1"}, decrire(f))
             Assert.Null(f.LastErrorAutoConf)
@@ -109,7 +99,7 @@ Public Class DriverPICJobsTests
 
     <Fact>
     Public Sub Les_messages_des_afficheurs_et_des_lecteurs_Bluetooth_arrivent_sur_le_bus()
-        Config(Cartes(Afficheurs))
+        DriverPICTests.Config(Cartes(Afficheurs))
         Using bus As New BoardBus("COM31", "bus 10:R 11:A 12:B 13:R"), f = Brancher(New frmTransPIC(0, Appli.GestionRepas), 31)
             Dim n = 0, ctl14 = String.Concat(Enumerable.Repeat("<14>", 20))
             f.AfficherPartout("Bonjour", "Passez la carte")
@@ -141,7 +131,7 @@ Public Class DriverPICJobsTests
 
     <Fact>
     Public Sub Les_bips_suivent_leur_motif_et_se_taisent_sans_duree()
-        Config(Cartes({"10:1:1", "12:1:1"}))
+        DriverPICTests.Config(Cartes({"10:1:1", "12:1:1"}))
         Using bus As New BoardBus("COM32", "bus 10:R 12:R"), f = Brancher(New frmTransPIC(0, Appli.GestionRepas), 32)
             Dim n = 0
             f.BeepBis(10)
@@ -151,7 +141,7 @@ Public Class DriverPICJobsTests
             Assert.Equal(36, Trames(bus, n).Length)
             f.Alarme(10)
             Assert.Equal(Split(Trim(String.Concat(Enumerable.Repeat("0AW 0AV 0AV ", 6)))), Trames(bus, n))
-            Config(Cartes({"10:1:1"}, "iSelfBuzDuree", 0))
+            DriverPICTests.Config(Cartes({"10:1:1"}, "iSelfBuzDuree", 0))
             f.BeepBis(10)
             f.Alarme(10)
             Assert.Empty(Trames(bus, n))
@@ -160,7 +150,7 @@ Public Class DriverPICJobsTests
 
     <Fact>
     Public Sub Les_portiques_relais_et_totalisateurs_recoivent_leurs_commandes()
-        Config(Cartes({"10:1:1", "13:3:1", "14:3:1"}, "iSelfDureeOuverture", 3))
+        DriverPICTests.Config(Cartes({"10:1:1", "13:3:1", "14:3:1"}, "iSelfDureeOuverture", 3))
         Using bus As New BoardBus("COM32", "bus 10:R 13:O 14:O"), f = Brancher(New frmTransPIC(0, Appli.GestionRepas), 32)
             Dim n = 0
             Assert.Equal("S;", f.LaisserPasser(10))
@@ -180,7 +170,7 @@ Public Class DriverPICJobsTests
 
     <Fact>
     Public Sub Le_depileur_de_la_carte_distribue_donne_son_etat_et_se_remet_a_zero()
-        Config(Cartes({"80:5:1"}))
+        DriverPICTests.Config(Cartes({"80:5:1"}))
         Using bus As New BoardBus("COM33", "bus 80:P"), f = Brancher(New frmTransPIC(0, Appli.GestionRepas), 33)
             Dim n = 0, etats As New List(Of String)
             AddHandler f.EtatDepileur, Sub(s, e) etats.Add(e.EtatCBDepil)
@@ -199,7 +189,7 @@ Public Class DriverPICJobsTests
 
     <Fact>
     Public Sub Les_parametres_du_DAP_l_alimentation_des_lecteurs_et_le_mode_transparent_passent_sur_le_bus()
-        Config(Cartes({"70:6:1", "10:1:1"}))
+        DriverPICTests.Config(Cartes({"70:6:1", "10:1:1"}))
         Using bus As New BoardBus("COM33", "bus 70:D 10:R"), f = Brancher(New frmTransPIC(0, Appli.GestionRepas), 33)
             Dim n = 0
             f.SetParametres(70, "0A12")
@@ -248,7 +238,7 @@ Public Class DriverPICJobsTests
         Dim passages = Jeu(Table("Service", "JournalResto_Cft_Service", {1}), Table("Tarif", "JournalResto_Cft_Service,Journal_Num_Tarif,Nb_Tarif", {1, 3, 12}),
                            Table("Elecom", "JournalResto_Cft_Service,Hote_Elecom,Nb_Elecom", {1, "Eleve", 12}))
         Using bus As New BoardBus("COM34", "bus 10:R"), imp As New BoardBus("COM35", "printer")
-            Config(Cartes({"10:1:3"}, "iCFTImpModel", 1))
+            DriverPICTests.Config(Cartes({"10:1:3"}, "iCFTImpModel", 1))
             Using f = Brancher(New frmTransPIC(0, Appli.Cafet), 34)
                 For Each t In tickets
                     champs(C.ArticleCafet) = t.Value(0)
@@ -260,7 +250,7 @@ Public Class DriverPICJobsTests
                     File.Delete("COM34.10.prn")
                 Next
             End Using
-            Config(Cartes({"10:1:3"}, "iCFTImpModel", 1, "iCFTImpPortCom", 35))
+            DriverPICTests.Config(Cartes({"10:1:3"}, "iCFTImpModel", 1, "iCFTImpPortCom", 35))
             Using f = Brancher(New frmTransPIC(0, Appli.Cafet), 34)
                 champs(C.ArticleCafet) = tickets(frmTransPIC.TypeTicketCafet.CoutRevient)(0)
                 f.ImprimerTicketCafet(10, champs, frmTransPIC.TypeTicketCafet.CoutRevient)
@@ -284,7 +274,7 @@ Public Class DriverPICJobsTests
         cb(frmTransPIC.ChampsUtilsTicketCB.Montant) = "12,00"
         Using bus As New BoardBus("COM36", "bus 10:R"), imp As New BoardBus("COM37", "printer")
             For Each com In {0, 37}
-                Config(Cartes({"10:1:1"}, "iKSKImpModel", 5, "iKSKImpPortCom", com, "iSelfImpModel", 1, "iSelfImpPortCom", com, "bSelfTicketCom", True))
+                DriverPICTests.Config(Cartes({"10:1:1"}, "iKSKImpModel", 5, "iKSKImpPortCom", com, "iSelfImpModel", 1, "iSelfImpPortCom", com, "bSelfTicketCom", True))
                 Dim etats As New List(Of String)
                 Using f = Brancher(New frmTransPIC(0, Appli.Kiosk), 36)
                     AddHandler f.EtatPrinter, Sub(s, e) etats.Add($"{e.PasDePapier} {e.BourragePapier} {e.ErreurMsg.Trim}")
@@ -325,7 +315,7 @@ Public Class DriverPICJobsTests
 
     <Fact>
     Public Sub Le_lecteur_RS232_direct_rend_les_badges_et_recoit_les_trames()
-        Config("bSelfLecteurRS232", True)
+        DriverPICTests.Config("bSelfLecteurRS232", True)
         Using rd As New BoardBus("COM38", "reader"), f As New frmTransPIC(38, Appli.Self)
             Dim lire = Function()
                            Threading.Thread.Sleep(200)
@@ -339,7 +329,7 @@ Public Class DriverPICJobsTests
             f.RazLecteurRS232()
             rd.Envoyer("5678")
             Assert.Equal("", lire())
-            Config("bSelfLecteurRS232", True, "bKSKModeAPLON", True, "bKSKLecteurRS232", True, "bKSKRS232Hybride", True)
+            DriverPICTests.Config("bSelfLecteurRS232", True, "bKSKModeAPLON", True, "bKSKLecteurRS232", True, "bKSKRS232Hybride", True)
             rd.Envoyer("AB1234567" & vbCrLf)
             Assert.Equal("5678AB1234567", lire())
             Assert.Equal("BIP", rd.Lire(".out"))
@@ -349,7 +339,7 @@ Public Class DriverPICJobsTests
 
     <Fact>
     Public Sub Les_boutons_de_la_fenetre_de_trace_interrogent_effacent_et_changent_le_format()
-        Config(Cartes({"10:1:1", "12:1:1"}))
+        DriverPICTests.Config(Cartes({"10:1:1", "12:1:1"}))
         Using bus As New BoardBus("COM39", "bus 10:R"), f = Brancher(New frmTransPIC(0, Appli.GestionRepas), 39)
             f.ShowTrans()
             f.GetCarte()
@@ -375,7 +365,7 @@ Public Class DriverPICJobsTests
 
     <Fact>
     Public Sub Les_erreurs_de_ligne_donnent_leur_code_et_une_carte_muette_passe_hors_service()
-        Config(Cartes({"10:1:1", "12:1:1"}))
+        DriverPICTests.Config(Cartes({"10:1:1", "12:1:1"}))
         Using bus As New BoardBus("COM39", "bus 10:R"), f = Brancher(New frmTransPIC(0, Appli.GestionRepas), 39)
             Dim trans As New List(Of String)
             AddHandler f.Trans, Sub(s, e) trans.Add(e.Trame)

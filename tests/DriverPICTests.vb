@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Runtime.CompilerServices
 Imports System.Windows.Forms
 Imports VELRELIA.DriverPIC
 Imports VELRELIA.Global
@@ -8,43 +7,19 @@ Imports VELRELIA.Global
 <Collection("ConfigIPK")>
 Public Class DriverPICTests
 
-    ''' <summary>Loads Variables.ConfigIPK with these key/value pairs.</summary>
-    Private Shared Sub Config(ParamArray kv() As Object)
+    ''' <summary>Loads Variables.ConfigIPK with these key/value pairs (and gives the driver its log).</summary>
+    Friend Shared Sub Config(ParamArray kv() As Object)
         Dim x As New VELRELIA.Config.XMLConfig(Path.Combine(Path.GetTempPath(), "pic-" & Guid.NewGuid.ToString("N") & ".xml"))
         For i = 0 To kv.Length - 1 Step 2
             x.SetValue(CStr(kv(i)), kv(i + 1), True, False)
         Next
         Variables.ConfigIPK = x
+        Variables.Memoire = New VELRELIA.IO.FileRW(Path.Combine(Path.GetTempPath(), "velrelia-memoire.txt"))
     End Sub
 
     ''' <summary>A reader board at 10 (type code 1 = R) and a display at 11, both of application 1.</summary>
     Private Shared ReadOnly Cartes() As Object = {"GridPic_NbCarte", 2, "GridPic0_AdressePic", 10, "GridPic0_Type", 1, "GridPic0_Application", 1,
         "GridPic1_AdressePic", 11, "GridPic1_Type", 2, "GridPic1_Application", 1}
-
-    ''' <summary>stubs/BoardBus on COMn in the working directory (start.sh; BOARDBUS_EXE names the built simulator).</summary>
-    Private Class BoardBus
-        Implements IDisposable
-        Private ReadOnly Proc As Process, Com As String
-        Public Sub New(com As String, args As String, <CallerFilePath> Optional src As String = "")
-            Me.Com = com
-            Dim sh = Path.Combine(Path.GetDirectoryName(Path.GetDirectoryName(src)), "stubs", "BoardBus", "start.sh")
-            Proc = Process.Start(New ProcessStartInfo("sh", String.Join(" ", sh, Environment.CurrentDirectory, com, args)) With {
-                .UseShellExecute = False, .RedirectStandardOutput = True})
-            If Proc.StandardOutput.ReadLine() Is Nothing Then Throw New InvalidOperationException("BoardBus did not start")
-        End Sub
-        ''' <summary>Input for the simulator, taken once it has read the file.</summary>
-        Public Sub Envoyer(s As String)
-            File.WriteAllText(Com & ".tmp", s) : File.Move(Com & ".tmp", Com & ".in")
-            While File.Exists(Com & ".in") : Threading.Thread.Sleep(10) : End While
-        End Sub
-        Public Function Lire(suffixe As String) As String
-            Return File.ReadAllText(Com & suffixe, Text.Encoding.GetEncoding(28591))
-        End Function
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Proc.Kill() : Proc.WaitForExit()
-            For Each f In Directory.GetFiles(".", Com & ".*") : File.Delete(f) : Next
-        End Sub
-    End Class
 
     <Fact>
     Public Sub La_fenetre_de_trace_montre_ses_controles_et_les_cartes_configurees()
