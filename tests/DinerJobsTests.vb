@@ -7,13 +7,13 @@ Imports VELRELIA.Global
 ''' (Data.IsAccesPermis), price and meals left, self-service passage in the ledger, reservations.
 ''' Establishment 1 serves lunch (usage 3) on terminals 1 and 2 at tariff 400; diner 10 (money
 ''' mode) holds 1000 and an aid of 100 a lunch; 11 holds 100; 12 is under opposition; 13 has no
-''' planned meal; 14 is on forfait. Self (1) and aids (4) are activated by their Appli_Azip.
+''' planned meal; 14 is on forfait. Self (1) and aids (4) hold no activation code: no aid is given.
 ''' </summary>
 <Collection("BDD")>
 Public Class DinerJobsTests
 
     Private Const Donnees As String =
-        "UPDATE TSF_Appli SET Appli_Azip = 'CLE', Appli_Nb_Bornes_Used = 2 WHERE Appli_Id IN (1, 4);" &
+        "UPDATE TSF_Appli SET Appli_Nb_Bornes_Used = 2 WHERE Appli_Id IN (1, 4);" &
         "INSERT INTO TSF_Etab VALUES (1, 'Lycée', NULL); INSERT INTO TSF_EtabConfig (Etab_Id) VALUES (1); INSERT INTO TSF_ExploitSelf (Etab_Id) VALUES (1);" &
         "INSERT INTO RSV_Config VALUES (1, 0, 2, 0, 0);" &
         "INSERT INTO TSF_Hote (Hote_Id, Etab_Id, Hote_Elecom, Hote_Elenom, Hote_Mode) VALUES (10, 1, 0, 'ARGENT', 0), (11, 1, 0, 'PAUVRE', 0), (12, 1, 0, 'OPPOSE', 0), (13, 1, 0, 'SANSDROIT', 0), (14, 1, 0, 'FORFAIT', 1);" &
@@ -70,22 +70,22 @@ Public Class DinerJobsTests
     End Sub
 
     <Fact>
-    Public Sub Prix_du_repas_aide_deduite_et_nombre_de_repas_restants()
+    Public Sub Prix_du_repas_sans_aide_hors_module_aides_et_nombre_de_repas_restants()
         InitGlobal("velrelia_j05_prix", Donnees)
         Dim num As Integer, libelle As String = "", montant As Integer = -1
         Data.GetTarif(10, Appli.Self, Usage.Dejeuner, 2, num, libelle, montant)
         Assert.Equal({5, 400}, {num, montant})
         Assert.Equal("Tarif A", libelle)
-        Assert.Equal(100, Data.GetTotalAide(10, Usage.Dejeuner, Midi))
-        Assert.Equal(300, Resto.GetPrixRepas(10, Appli.Self, Usage.Dejeuner, 1, Midi))
+        ' The aids module (4) is not activated: diner 10's aid is not deducted.
+        Assert.Equal(0, Data.GetTotalAide(10, Usage.Dejeuner, Midi))
+        Assert.Equal(400, Resto.GetPrixRepas(10, Appli.Self, Usage.Dejeuner, 1, Midi))
         Dim reste As Integer
-        Assert.Equal(3, Resto.GetNbRepas(10, TypeHote.Eleve, 1, Appli.Self, Usage.Dejeuner, 1, reste))
-        Assert.Equal(100, reste)
-        ' No price on terminal 3, and no aid for diner 11.
+        Assert.Equal(2, Resto.GetNbRepas(10, TypeHote.Eleve, 1, Appli.Self, Usage.Dejeuner, 1, reste))
+        Assert.Equal(200, reste)
+        ' No price on terminal 3.
         montant = -1
         Data.GetTarif(10, Appli.Self, Usage.Dejeuner, 3, montant)
         Assert.Equal(-1, montant)
-        Assert.Equal(400, Resto.GetPrixRepas(11, Appli.Self, Usage.Dejeuner, 1, Midi))
     End Sub
 
     <Fact>
@@ -99,14 +99,14 @@ Public Class DinerJobsTests
                                           cpt4, cpt7, 1000, "5", "Tarif A", 0, "", False, numSerie, True, 0, True, journalId))
         Assert.True(Variables.BDD.CommitTransaction())
 
-        ' One piece: aid 100 on the aid's account, 400 to revenue, 300 from the diner's account.
+        ' One piece: 400 to revenue, 400 from the diner's account (no aid line: aids module not activated).
         Dim lignes = Lire(bdd, "SELECT Compte_Id, Journal_Mnt_Debit, Journal_Mnt_Credit, Journal_Solde_Avant, Aide_Id, COUNT(*) OVER (PARTITION BY Journal_Piece)" &
                                " FROM TSC_Journal WHERE Journal_Num_Serie = " & numSerie & " AND Journal_Acte = 1006 ORDER BY 1")
-        Assert.Equal({"1 300  1000  3", "2  400   3", "3 100   1 3"}, lignes.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)))
+        Assert.Equal({"1 400  1000  2", "2  400   2"}, lignes.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)))
         Dim ligneResto = Lire(bdd, "SELECT JournalResto_Borne, JournalResto_Mnt_Tarif, Compte_Id FROM TSC_JournalResto JOIN TSC_Journal USING (Journal_Id) WHERE Journal_Id = " & journalId)
         Assert.Equal("1 400 1", String.Join(" ", ligneResto.Rows(0).ItemArray))
-        Assert.Equal(700, Solde(bdd, 10))
-        Assert.Equal(2, Resto.GetNbRepas(10, TypeHote.Eleve, 1, Appli.Self, Usage.Dejeuner, 1, Nothing))
+        Assert.Equal(600, Solde(bdd, 10))
+        Assert.Equal(1, Resto.GetNbRepas(10, TypeHote.Eleve, 1, Appli.Self, Usage.Dejeuner, 1, Nothing))
 
         ' A refused passage is traced without money.
         Assert.True(Resto.SaveAnomalie(10, Acte.Self, Usage.Dejeuner, Midi, Mode.Argent, 0, 1, Convert.EncodeToBit(Anomalie.SoldeInsuffisant), False, Utils.GetNumSerie().ToString))

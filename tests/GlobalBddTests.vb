@@ -28,8 +28,7 @@ Public Class GlobalBddTests
     <Fact>
     Public Sub InitConnexionBDD_ouvre_la_base_de_ConfigTS_et_remplit_les_caches()
         Dim bdd = CreerBase("velrelia_t_init")
-        Assert.True(bdd.ExecuteCommand("UPDATE TSF_Appli SET Appli_Azip = 'CLE' WHERE Appli_Id = 1;" _
-            & "INSERT INTO TSF_Etab VALUES (7, 'Lycée Test', NULL); INSERT INTO TSF_EtabConfig (Etab_Id) VALUES (7);" _
+        Assert.True(bdd.ExecuteCommand("INSERT INTO TSF_Etab VALUES (7, 'Lycée Test', NULL); INSERT INTO TSF_EtabConfig (Etab_Id) VALUES (7);" _
             & "INSERT INTO INT_EtabEspaceNum (Etab_Id, EtabEspaceNum_AutoriseReserv) VALUES (7, true);" _
             & "INSERT INTO ZZZ_Pc (Pc_Nom, Pc_Box, Pc_IpAddress) VALUES ('BOX', true, '127.0.0.1:8080');"), bdd.ErrorMessage)
 
@@ -44,8 +43,9 @@ Public Class GlobalBddTests
 
         Assert.True(GlobalInit.InitConnexionBDD(), Variables.BDD.ErrorMessage)
         Assert.Equal("velrelia_t_init", GlobalInit.GetDBName())
-        Assert.True(Variables.ListAppli(1).IsActivate)
-        Assert.False(Variables.ListAppli(3).IsActivate)
+        ' No application is activated without its activation code (the licence check stays in force).
+        Assert.False(Variables.ListAppli(1).IsActivate)
+        Assert.DoesNotContain(Variables.ListAppli.Values, Function(a) a.IsActivate)
         Assert.Equal("53", Variables.ListParametre("VersionBDD").Parametre_Valeur)
         Assert.Equal(New TimeSpan(11, 0, 0), Variables.ConfigGeneral.Config_Dej_Debut.TimeOfDay)
         Assert.True(Variables.ConfigGeneral.Config_Dej_Use)

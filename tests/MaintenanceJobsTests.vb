@@ -95,18 +95,18 @@ Public Class MaintenanceJobsTests
     <Fact>
     Public Sub VerifConfig_chaque_controle_selon_la_base()
         Variables.User_Id = -99
-        ' An establishment with a bad code and no open day, an active Self without tariff nor account links,
+        ' An establishment with a bad code and no open day, a Self (not activated, so its account links are not checked) without tariff,
         ' no meal, a pupil allowed to book online with no booking terminal row, no debts configuration.
         Dim bdd = InitGlobal("velrelia_j09_verif", "INSERT INTO TSF_EtabInfos (EtabInfos_Id, EtabInfos_Code_2p5) VALUES (1, '12A'); INSERT INTO TSF_Etab VALUES (7, 'Lycée', 1);" _
             & "INSERT INTO TSF_EtabConfig (Etab_Id, EtabConfig_J_Ouvres) VALUES (7, 0); INSERT INTO TSF_ExploitSelf (Etab_Id) VALUES (7); INSERT INTO TSF_Division (Division_Id, Etab_Id, Niveau_Id) VALUES (1, 7, 10);" _
             & "INSERT INTO TSF_HoteInfos (HoteInfos_Id) VALUES (1); INSERT INTO TSF_Hote (Hote_Id, Division_Id, Etab_Id, HoteInfos_Id, Hote_Elecom, Hote_Mode) VALUES (1, 1, 7, 1, 0, 0);" _
             & "INSERT INTO TSF_HoteProfil (HoteProfil_Id, Hote_Id) VALUES (1, 1); INSERT INTO INT_HoteEspaceNum (HoteEspaceNum_Id, Hote_Id, HoteEspaceNum_Login, HoteEspaceNum_Pwd, HoteEspaceNum_AutoriseReserv) VALUES (1, 1, 'h', 'p', true);" _
             & "INSERT INTO INT_EtabEspaceNum (Etab_Id, EtabEspaceNum_Login, EtabEspaceNum_Pwd, EtabEspaceNum_AutoriseReserv, EtabEspaceNum_BorneReserv) VALUES (7, 'e', 'p', true, 2);" _
-            & "UPDATE TSF_Appli SET Appli_Azip = 'CLE', Appli_Nb_Bornes_Used = 2 WHERE Appli_Id = 1; UPDATE ZZZ_Config SET Config_Dej_Use = false;")
+            & "UPDATE TSF_Appli SET Appli_Nb_Bornes_Used = 2 WHERE Appli_Id = 1; UPDATE ZZZ_Config SET Config_Dej_Use = false;")
         Variables.ListAppliTarif = New Infragistics.Win.ValueList
         Variables.ListAppliTarif.ValueListItems.Add(1, "Self")
         Dim self As String = New Resources.ResourceManager("VELRELIA.Ressources.Appli", GetType(VELRELIA.Ressources.Ressources).Assembly).GetString("1")
-        Assert.Equal(Attendus("Erreur Compte4", "Erreur", "Erreur", "Erreur TarifIncomplet : " & self, "Erreur", "Erreur", "Erreur", "Erreur", "Erreur Compte4DRC", "Erreur", "Erreur", "Erreur",
+        Assert.Equal(Attendus("Erreur Compte4", "OK", "Erreur", "Erreur TarifIncomplet : " & self, "Erreur", "Erreur", "Erreur", "Erreur", "Erreur Compte4DRC", "Erreur", "Erreur", "Erreur",
                       "Erreur Niveau", "Erreur Periode", "Erreur Bourse", "Erreur Aide", "Erreur Forfait"), Verifier())
 
         ' The same site configured: accounts and links, a time slot, a tariff for terminal 1 only, a booking row,
@@ -149,7 +149,7 @@ Public Class MaintenanceJobsTests
     End Sub
 
     ''' <summary>Passages recorded on the terminal while it was cut off: a self meal, a booking, a late arrival, an access.</summary>
-    Private Const Passages As String = "UPDATE TSF_Appli SET Appli_Azip = 'CLE' WHERE Appli_Id IN (1, 2, 6, 19); INSERT INTO TSF_Etab VALUES (1, 'Lycée', NULL);" _
+    Private Const Passages As String = "INSERT INTO TSF_Etab VALUES (1, 'Lycée', NULL);" _
         & "INSERT INTO TSC_Journal (Journal_Id, Hote_Id, Journal_Piece, Journal_Mnt_Debit, Journal_Date_Heure, Journal_Date_Heure_Action, Journal_Local, Journal_Num_Serie, Journal_Passage_Ok) VALUES (1, 10, 1, 300, now(), now(), true, 123, true);" _
         & "INSERT INTO TSC_JournalResto (JournalResto_Id, Journal_Id, JournalResto_Borne) VALUES (1, 1, 2);" _
         & "INSERT INTO RSV_Passage (Passage_Id, Hote_Id, Passage_Usage, Passage_Reserv_Le, Passage_Reserv_Pour, Appli_Id, Passage_Local, Passage_Num_Serie) VALUES (1, 10, 3, now(), now(), 19, true, 124);" _
@@ -164,17 +164,18 @@ Public Class MaintenanceJobsTests
     Public Sub Synchronisation_export_des_passages_puis_import_du_serveur_central()
         Dim central = Base57("velrelia_j09_cen")
         ' The server already holds journal line 1 (piece 1) and a host the terminal does not know yet.
-        Assert.True(central.ExecuteCommand("UPDATE TSF_Appli SET Appli_Azip = 'CLE' WHERE Appli_Id IN (1, 2, 6, 19); INSERT INTO TSF_Etab VALUES (1, 'Lycée', NULL);" _
+        Assert.True(central.ExecuteCommand("INSERT INTO TSF_Etab VALUES (1, 'Lycée', NULL);" _
             & "INSERT INTO TSF_Hote (Hote_Id, Etab_Id, Hote_Elenom) VALUES (10, 1, 'CENTRAL'), (11, 1, 'NOUVEAU'); INSERT INTO TSC_Journal (Journal_Id, Hote_Id, Journal_Piece) VALUES (1, 10, 1);" _
             & "SELECT NextId('TSC_Journal'), NextValeur('Journal_Piece');"), central.ErrorMessage)
         Dim local = Base57("velrelia_j09_loc")
         Assert.True(local.ExecuteCommand(Passages & "INSERT INTO TSF_Hote (Hote_Id, Etab_Id, Hote_Elenom) VALUES (10, 1, 'CENTRAL');"), local.ErrorMessage)
         Terminal("velrelia_j09_loc", "velrelia_j09_cen")
         Try
-            ' The journal line gets the server's next id and piece (2/2), its meal detail follows it; the other passages are copied.
+            ' The journal line gets the server's next id and piece (2/2), its meal detail follows it; the booking, late arrival
+            ' and access stay local: their applications (19, 2, 6) are not activated, so their exports are skipped.
             Assert.True(ImportExportData.ExportData())
-            Assert.Equal("2/2 2 111", Valeur(central, Recus))
-            Assert.Equal("0", Valeur(local, Locaux))
+            Assert.Equal("2/2 2 000", Valeur(central, Recus))
+            Assert.Equal("3", Valeur(local, Locaux))
 
             ' The terminal gets the server's hosts and today's passages (server line 1 is no passage).
             Assert.True(ImportExportData.ImportData("1"))
@@ -213,7 +214,7 @@ Public Class MaintenanceJobsTests
             ' Started 45 minutes ago: left over from an interrupted run, taken over and released.
             Assert.True(central.ExecuteCommand(String.Format(verrou, Now.AddMinutes(-45))), central.ErrorMessage)
             Assert.True(ImportExportData.ExportData())
-            Assert.Equal("0", Valeur(local, Locaux))
+            Assert.Equal("0", Valeur(local, "SELECT COUNT(*) FROM TSC_Journal WHERE Journal_Local"))
             Assert.Equal("", Valeur(central, "SELECT Parametre_Valeur FROM ZZZ_Parametre WHERE Parametre_Nom = 'SynchroEnCoursDebut'"))
         Finally
             FinTerminal()

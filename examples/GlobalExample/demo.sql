@@ -1,6 +1,6 @@
--- Demo data of the README example (run after 004_VELRELIAGlobal/sql/base.sql): the Self activated on terminal 1,
+-- Demo data of the README example (run after 004_VELRELIAGlobal/sql/base.sql): the Self (not activated) on terminal 1,
 -- establishment 1, diner 10 (pupil, money mode, card 12345678 valid until 2099, 10.00 on his account) allowed every day at tariff A (4.00).
-UPDATE TSF_Appli SET Appli_Azip = 'DEMO', Appli_Nb_Bornes_Used = 1 WHERE Appli_Id = 1;
+UPDATE TSF_Appli SET Appli_Nb_Bornes_Used = 1 WHERE Appli_Id = 1;
 INSERT INTO TSF_Etab VALUES (1, 'Lycée', NULL); INSERT INTO TSF_EtabConfig (Etab_Id) VALUES (1); INSERT INTO TSF_ExploitSelf (Etab_Id) VALUES (1); INSERT INTO RSV_Config VALUES (1, 0, 2, 0, 0);
 INSERT INTO TSF_Hote (Hote_Id, Etab_Id, Hote_Elecom, Hote_Elenom, Hote_Mode, Hote_Carte, Hote_Carte_Expiration) VALUES (10, 1, 0, 'DUPONT', 0, 12345678, '2099-12-31');
 INSERT INTO TSF_HoteProfil (HoteProfil_Id, Hote_Id) VALUES (10, 10);
