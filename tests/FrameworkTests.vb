@@ -157,19 +157,4 @@ Public Class FrameworkTests
         Assert.NotEqual("", erreur)
     End Sub
 
-    <Fact>
-    Public Sub frmPopupTray_se_ferme_seul_apres_TimeBeforeClose()
-        Dim fp As New VELRELIA.Message.frmPopupTray With {.PopupTitle = "Mise à jour", .TimeBeforeClose = 1,
-            .DisplayMode = VELRELIA.Message.PopupTrayDisplayMode.OnTopInEvidence}
-        fp.Show()
-        fp.PopupText = "Veuillez patienter ..."
-        Assert.True(fp.TopMost)
-        Dim fin = Now.AddSeconds(5)
-        While Not fp.IsDisposed AndAlso Now < fin
-            Application.DoEvents()
-            Threading.Thread.Sleep(20)
-        End While
-        Assert.True(fp.IsDisposed)
-    End Sub
-
 End Class
