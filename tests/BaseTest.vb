@@ -27,4 +27,17 @@ Friend Module BaseTest
         Return bdd
     End Function
 
+    ''' <summary>Copies a stand-in tool (built beside the tests) into AppDir\BIN, where the code runs it.</summary>
+    Friend Sub Outil(ByVal exe As String)
+        Directory.CreateDirectory(Path.Combine(Variables.AppDir, "BIN"))
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, exe), Path.Combine(Variables.AppDir, "BIN", exe), True)
+    End Sub
+
+    ''' <summary>Brings the database of InitGlobal to version 57 as an installed site has it; the upgrade first saves it with the backup tool.</summary>
+    Friend Sub MettreA57()
+        Outil("SauveTS.exe")
+        Environment.SetEnvironmentVariable("PGPASSWORD", "postgres") ' pg_dump, run by the backup tool, takes its password from here
+        Assert.True(Global.VELRELIA.Global.DataBase.UpgradeDataBase(53), Variables.BDD.ErrorMessage)
+    End Sub
+
 End Module

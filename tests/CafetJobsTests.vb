@@ -67,9 +67,7 @@ Public Class CafetJobsTests
     Private Function BaseCafet(nom As String) As VELRELIA.Database.BddNpgsql
         Dim bdd = InitGlobal(nom, Commun())
         TeamBoxClientWS.User_Nom = "caisse" : TeamBoxClientWS.User_Pwd = "secret"
-        Directory.CreateDirectory(Path.Combine(Variables.AppDir, "BIN"))
-        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SauveTS.exe"), Path.Combine(Variables.AppDir, "BIN", "SauveTS.exe"), True)
-        Assert.True(Global.VELRELIA.Global.DataBase.UpgradeDataBase(53), Variables.BDD.ErrorMessage)
+        MettreA57()
         Assert.True(bdd.ExecuteCommand("INSERT INTO TSC_Tva VALUES (1, 550);" _
             & "INSERT INTO CFT_Famille (Famille_Id, Famille_Famille_Id, Famille_Lib) VALUES (1, NULL, 'Boissons'), (2, 1, 'Jus'), (-1, 1, 'Plateau');" _
             & "INSERT INTO CFT_Article (Article_Id, Famille_Id, Tva_Id, Article_Lib, Article_Nom, Article_Nb_Points) VALUES (10, -1, 1, 'Menu', 'Menu', 400), (11, 2, 1, 'Sandwich', 'Sandwich', 0), (12, 2, 1, 'Jus', 'Jus', 100);" _

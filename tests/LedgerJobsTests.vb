@@ -153,17 +153,10 @@ Public Class LedgerJobsTests
         End Sub
     End Class
 
-    ''' <summary>Brings the base to version 57 as an installed site has it: the closing writes TSC_Or, TSC_Journal.Or_Id and the OR numbers of V55.</summary>
-    Private Shared Sub MettreAJour()
-        Directory.CreateDirectory(Path.Combine(Variables.AppDir, "BIN"))
-        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SauveTS.exe"), Path.Combine(Variables.AppDir, "BIN", "SauveTS.exe"), True)
-        Assert.True(VELRELIA.Global.DataBase.UpgradeDataBase(53), Variables.BDD.ErrorMessage)
-    End Sub
-
     <Fact>
     Public Sub Cloture_mensuelle_BFM_OR_et_suppression()
         Init("cloture", Mars)
-        MettreAJour()
+        MettreA57() ' the closing writes TSC_Or, TSC_Journal.Or_Id and the OR numbers of V55
         Dim fenetre As New FenetreTest
         Dim detail As New Journal.DetailCloture(New List(Of Date) From {New Date(2024, 3, 1)}, 1, New fCloture, "")
         Variables.fMain = fenetre

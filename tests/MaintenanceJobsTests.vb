@@ -18,12 +18,6 @@ Public Class MaintenanceJobsTests
         Environment.SetEnvironmentVariable("PGPASSWORD", "postgres")
     End Sub
 
-    ''' <summary>Copies a stand-in tool (built beside the tests) into AppDir\BIN, where the code runs it.</summary>
-    Private Shared Sub Outil(ByVal exe As String)
-        Directory.CreateDirectory(Path.Combine(Variables.AppDir, "BIN"))
-        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, exe), Path.Combine(Variables.AppDir, "BIN", exe), True)
-    End Sub
-
     Private Shared Function Valeur(ByVal bdd As BddNpgsql, ByVal sql As String) As String
         Dim ds As New DataSet
         Assert.True(bdd.ExecuteSelect(sql, "T", ds), bdd.ErrorMessage)
@@ -37,8 +31,7 @@ Public Class MaintenanceJobsTests
     ''' <summary>A database from the base script, brought to version 57 by the upgrade, as an installed site has it.</summary>
     Private Shared Function Base57(ByVal nom As String) As BddNpgsql
         Dim bdd = InitGlobal(nom)
-        Outil("SauveTS.exe")
-        Assert.True(Global.VELRELIA.Global.DataBase.UpgradeDataBase(53), Variables.BDD.ErrorMessage)
+        MettreA57()
         Return bdd
     End Function
 
