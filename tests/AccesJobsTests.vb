@@ -12,12 +12,6 @@ Public Class AccesJobsTests
         & "INSERT INTO TSF_Division (Division_Id, Etab_Id, Grille_Id, Division_Divcod) VALUES (1, 1, 1, '2NDE1');" _
         & "INSERT INTO TSF_Hote (Hote_Id, Etab_Id, Division_Id, Hote_Elecom, Hote_Mode, Hote_Elenom) VALUES (10, 1, 1, 0, 0, 'DUPONT');"
 
-    Private Shared Function Valeur(ByVal bdd As BddNpgsql, ByVal sql As String) As Object
-        Dim ds As New DataSet
-        Assert.True(bdd.ExecuteSelect(sql, "T", ds), bdd.ErrorMessage)
-        Return ds.Tables(0).Rows(0)(0)
-    End Function
-
     Private Shared Function Grilles(ByVal prefixe As String, ByVal grille As String) As String
         Return String.Join(", ", {"lun", "mar", "mer", "jeu", "ven", "sam", "dim"}.Select(Function(j) prefixe & j & " = " & grille))
     End Function

@@ -27,6 +27,18 @@ Friend Module BaseTest
         Return bdd
     End Function
 
+    ''' <summary>The rows of a query on bdd.</summary>
+    Friend Function Lire(ByVal bdd As VELRELIA.Database.BddNpgsql, ByVal sql As String) As DataTable
+        Dim ds As New DataSet
+        Assert.True(bdd.ExecuteSelect(sql, "T", ds), bdd.ErrorMessage)
+        Return ds.Tables("T")
+    End Function
+
+    ''' <summary>The first value of a query on bdd.</summary>
+    Friend Function Valeur(ByVal bdd As VELRELIA.Database.BddNpgsql, ByVal sql As String) As Object
+        Return Lire(bdd, sql).Rows(0)(0)
+    End Function
+
     ''' <summary>Copies a stand-in tool (built beside the tests) into AppDir\BIN, where the code runs it.</summary>
     Friend Sub Outil(ByVal exe As String)
         Directory.CreateDirectory(Path.Combine(Variables.AppDir, "BIN"))

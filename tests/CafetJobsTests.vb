@@ -94,9 +94,7 @@ Public Class CafetJobsTests
     End Function
 
     Private Shared Function Lignes(bdd As VELRELIA.Database.BddNpgsql, sql As String) As DataRowCollection
-        Dim ds As New DataSet
-        Assert.True(bdd.ExecuteSelect(sql, "T", ds), bdd.ErrorMessage)
-        Return ds.Tables("T").Rows
+        Return Lire(bdd, sql).Rows
     End Function
 
     <Fact>

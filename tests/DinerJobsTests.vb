@@ -32,12 +32,6 @@ Public Class DinerJobsTests
     ''' <summary>Wednesday 15 January 2025 at noon, lunch time.</summary>
     Private Shared ReadOnly Midi As New Date(2025, 1, 15, 12, 0, 0)
 
-    Private Shared Function Lire(ByVal bdd As BddNpgsql, ByVal sql As String) As DataTable
-        Dim ds As New DataSet
-        Assert.True(bdd.ExecuteSelect(sql, "T", ds), bdd.ErrorMessage)
-        Return ds.Tables("T")
-    End Function
-
     Private Shared Function Solde(ByVal bdd As BddNpgsql, ByVal hote As Integer) As Integer
         Return CInt(Lire(bdd, "SELECT COALESCE(SUM(HoteCompteSolde_Solde), 0) FROM TSC_HoteCompteSolde WHERE Compte_Id = 1 AND Hote_Id = " & hote).Rows(0)(0))
     End Function

@@ -39,9 +39,7 @@ Public Class LedgerJobsTests
     End Sub
 
     Private Function Lire(ByVal sql As String) As DataTable
-        Dim ds As New DataSet
-        Assert.True(_Bdd.ExecuteSelect(sql, "T", ds), _Bdd.ErrorMessage)
-        Return ds.Tables("T")
+        Return BaseTest.Lire(_Bdd, sql)
     End Function
 
     Private Function Valeur(ByVal sql As String) As Object

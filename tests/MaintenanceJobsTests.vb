@@ -19,9 +19,7 @@ Public Class MaintenanceJobsTests
     End Sub
 
     Private Shared Function Valeur(ByVal bdd As BddNpgsql, ByVal sql As String) As String
-        Dim ds As New DataSet
-        Assert.True(bdd.ExecuteSelect(sql, "T", ds), bdd.ErrorMessage)
-        Return ds.Tables("T").Rows(0)(0).ToString
+        Return BaseTest.Valeur(bdd, sql).ToString
     End Function
 
     Private Shared Function Version(ByVal bdd As BddNpgsql) As String
