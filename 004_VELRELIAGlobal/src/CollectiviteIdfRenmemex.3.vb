@@ -98,7 +98,7 @@ Partial Public Class CollectiviteIdfRenmemex
                 sSql = "UPDATE TSC_Prix "
                 sSql &= " SET Prix_Montant = " & ligneTrancheTarifs.Item("TarifTotalArgent")
                 sSql = sSql & " WHERE Tarif_Id = " & iTarifId
-                sSql = sSql & "   AND Prix_Usage = " & Usage.Diner
+                sSql = sSql & "   AND Prix_Usage = " & Usage.Dejeuner
                 If Not BDD.ExecuteUpdate(sSql, False) Then
                     Throw New Exception(BDD.ErrorMessage)
                 End If
