@@ -39,6 +39,10 @@ Public Class SoapServiceHost
         Return New Hote.ExternalTrade With {.Url = Url("BravoNia_Comptes_ExternalTrade")}
     End Function
 
+    Public Shared Function Bookings() As Reserv.ExternalTrade
+        Return New Reserv.ExternalTrade With {.Url = Url("BravoNia_Reserv_ExternalTrade")}
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Proc.Kill()
         Proc.WaitForExit()

@@ -611,7 +611,7 @@ fin2:
         Return oRetour
     End Function
 
-    Public Shared Function SetReserv(ByVal datas As BravoNia.Hote.transaction(), _
+    Public Shared Function SetReserv(ByVal datas As BravoNia.Reserv.transaction(), _
 ByRef sError As String, ByRef result As ReservResult) As Boolean
 
         Dim bIsOk As Boolean = False
@@ -634,12 +634,12 @@ ByRef sError As String, ByRef result As ReservResult) As Boolean
             ' Gives 2 raised to the number of kiosks minus one. For example, 3 kiosks give 4.
             ' With 0 kiosks the result is 0.5, which CInt rounds to 0.
             nbBorne = CInt(Math.Pow(2, nbBorne - 1))
-            For Each tran As BravoNia.Hote.transaction In datas
+            For Each tran As BravoNia.Reserv.transaction In datas
                 If tran.booking IsNot Nothing AndAlso tran.booking.detail IsNot Nothing Then
                     ' When the platform sends no order date, the current time is recorded as
                     ' the order date.
                     Dim dateCommande As Date = If(tran.booking.dateSpecified, tran.booking.date, Date.Now)
-                    For Each resa As BravoNia.Hote.stageDetail In tran.booking.detail
+                    For Each resa As BravoNia.Reserv.stageDetail In tran.booking.detail
                         ' Only usage codes "1" to "5" are accepted. Any other code is counted
                         ' as an error, and that booking is skipped.
                         Select Case resa.internalCode
@@ -744,7 +744,7 @@ ByRef sError As String, ByRef result As ReservResult) As Boolean
                 ' Cancellations with an unknown usage code, a date that does not parse, or a
                 ' bad internal code are skipped without a message or a counter.
                 If tran.undo IsNot Nothing AndAlso tran.undo.detail IsNot Nothing Then
-                    For Each resa As BravoNia.Hote.stageDetail In tran.undo.detail
+                    For Each resa As BravoNia.Reserv.stageDetail In tran.undo.detail
                         Select Case resa.internalCode
                             Case "1", "2", "3", "4", "5" 'petit dej (reput), collation, gouter, dejeuner, diner
                             Case Else

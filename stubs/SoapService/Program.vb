@@ -1,7 +1,9 @@
-' Stand-in for the two remote SOAP services that VELRELIA.BravoNia calls: the catering sales
-' service (ServiceCateringSales: SendSales, GetSales) and the diner accounts and bookings service
-' (ExternalTrade V_2_0: post, get). SOAP 1.1, document/literal wrapped, on 127.0.0.1 only; any
-' path is served, the operation is the body's first element. It keeps what it is sent in memory
+' Stand-in for the three remote SOAP services that VELRELIA.BravoNia calls: the catering sales
+' service (ServiceCateringSales: SendSales, GetSales), the diner accounts service
+' (ExternalTrade V_2_0: post, get) and the bookings service (ExternalTrade V_1_0: get). SOAP 1.1,
+' document/literal wrapped, on 127.0.0.1 only; any path is served, the operation is the body's
+' first element; a path with /V_1_0/ is the bookings service, whose get answers in the V_1_0
+' namespaces. It keeps what it is sent in memory
 ' and answers from it; the bookings and cancellations that get returns come from its command line
 ' and from a file read again at each get.
 '   mono SoapService.exe [port] [--key KEY]... [--file FILE] [booking|undo,yyyy-MM-dd,usage,internalCode1]...
@@ -20,9 +22,6 @@ Module Program
     ReadOnly ContractNs As XNamespace = Sales & ".v1_1.contract"
     Const Ext As String = "http://schemas.datacontract.org/2004/07/TirelSystem.portal.externals"
     ReadOnly ExtNs As XNamespace = Ext
-    ReadOnly V2Ns As XNamespace = Ext & ".V_2_0"
-    ReadOnly PostNs As XNamespace = Ext & ".V_2_0.domains.postContract"
-    ReadOnly GetNs As XNamespace = Ext & ".V_2_0.domains.getContract"
 
     ReadOnly Keys As New List(Of String)
     ReadOnly Entries As New List(Of String)
@@ -62,7 +61,7 @@ Module Program
                     Case "SendSales" : answer = SendSales(op)
                     Case "GetSales" : answer = GetSales(op)
                     Case "post" : answer = Post(op)
-                    Case "get" : answer = [Get](op)
+                    Case "get" : answer = [Get](op, If(ctx.Request.Url.AbsolutePath.Contains("/V_1_0/"), ".V_1_0", ".V_2_0"))
                     Case Else : Throw New InvalidOperationException("Unknown operation " & op.Name.LocalName)
                 End Select
             Catch ex As Exception
@@ -151,7 +150,8 @@ Module Program
 
     ' Bookings and cancellations whose meal date lies between from and to. A diner known from post
     ' comes back with its name and its account.
-    Function [Get](op As XElement) As XElement
+    Function [Get](op As XElement, version As String) As XElement
+        Dim GetNs As XNamespace = Ext & version & ".domains.getContract", PostNs As XNamespace = Ext & version & ".domains.postContract"
         Dim from As Date? = DateOf(Value(op, "from")), [to] As Date? = DateOf(Value(op, "to"))
         Dim lines As New List(Of String)(Entries)
         If EntryFile IsNot Nothing AndAlso File.Exists(EntryFile) Then lines.AddRange(File.ReadAllLines(EntryFile))
@@ -165,11 +165,11 @@ Module Program
             If Levels.ContainsKey(f(3)) Then recipient.Add(New XElement(PostNs + "name", Value(Levels(f(3)), "name")))
             If Accounts.ContainsKey(f(3)) Then stage.Add(New XElement(GetNs + "account", Accounts(f(3)).Elements()))
             stage.Add(New XElement(GetNs + "detail", New XElement(GetNs + "stageDetail",
-                New XElement(PostNs + "internalCode", f(2)), New XElement(GetNs + "extraInformation", f(1)), recipient)))
+                New XElement(If(version = ".V_1_0", GetNs, PostNs) + "internalCode", f(2)), New XElement(GetNs + "extraInformation", f(1)), recipient)))
             trans.Add(New XElement(GetNs + "transaction", stage))
         Next
         Dim answer As XElement = Results("get", ExtNs, trans.Count & " transaction(s)")
-        answer.Add(New XElement(Tempuri + "message", New XElement(V2Ns + "data", trans)))
+        answer.Add(New XElement(Tempuri + "message", New XElement(XNamespace.Get(Ext & version) + "data", trans)))
         Return answer
     End Function
 End Module
