@@ -175,6 +175,8 @@ Public Class AccesJobsTests
         Assert.Equal(3, CInt(action))
         Acces.AjoutSuppressionPresence(2) ' an exit
         Assert.False(Acces.IsPresentMaxAtteint(1, action, adr))
+        Acces.AjoutPresence(5) ' an entry again, known by the reader's PIC address
+        Assert.True(Acces.IsPresentMaxAtteint(1, action, adr))
     End Sub
 
 End Class

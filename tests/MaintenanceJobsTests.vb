@@ -218,13 +218,14 @@ Public Class MaintenanceJobsTests
 
     <Fact>
     Public Sub Autorisation_selon_les_droits_du_groupe_de_l_utilisateur()
-        ' User 5 is in group 2: cafeteria and its edition, self edition without self, no pupil records, establishments 7 and 12.
+        ' User 5 is in group 2: cafeteria and its edition, self edition without self, no pupil records, establishments 7 and 12;
+        ' and in group 3, without the cafeteria: the larger access wins.
         Variables.User_Id = 5
         InitGlobal("velrelia_j09_droits", "INSERT INTO TSF_Etab (Etab_Id, Etab_Nom) VALUES (7, 'A'), (12, 'B'), (15, 'C'), (20, 'D'); INSERT INTO TSF_EtabConfig (Etab_Id) VALUES (7), (12), (15);" _
-            & "INSERT INTO TSF_UsersInGroupe VALUES (5, 2); INSERT INTO TSF_DroitGroupe VALUES (1, 2, 5, 2, NULL), (2, 2, 7, 2, NULL), (3, 2, 3, 2, NULL), (4, 2, 39, 0, NULL), (5, 2, 41, 2, '7,12');")
+            & "INSERT INTO TSF_UsersInGroupe VALUES (5, 2), (5, 3); INSERT INTO TSF_DroitGroupe VALUES (1, 2, 5, 2, NULL), (2, 2, 7, 2, NULL), (3, 2, 3, 2, NULL), (4, 2, 39, 0, NULL), (5, 2, 41, 2, '7,12'), (6, 3, 5, 0, NULL);")
         Try
             Assert.Equal({TypeAcces.AccesTotal, TypeAcces.AucunAcces, TypeAcces.AucunAcces}, {Autorisation.TypeAcces(Droit.Cafeteria), Autorisation.TypeAcces(Droit.Fiches_Eleves), Autorisation.TypeAcces(Droit.Reservation)})
-            Assert.Equal({True, True, False}, {Autorisation.IsEtabAutorised(7), Autorisation.IsEtabAutorised(12), Autorisation.IsEtabAutorised(15)})
+            Assert.Equal({True, True, False, False}, {Autorisation.IsEtabAutorised(7), Autorisation.IsEtabAutorised(12), Autorisation.IsEtabAutorised(15), Autorisation.IsEtabAutorised(2)})
             Assert.False(Autorisation.HasAccessAllEtab()) ' 4 establishments, 3 configured
 
             Dim bouton As Object = New Button, fiches As Object = New Button

@@ -216,8 +216,8 @@ Public Class V005Tests
             t.CommandePIC.SynchroDateTime()
             Assert.True(Attendre(Function() Trames(bus).Length = 2))
             t.CloseCom()
-            ' The display address goes out in decimal; day, month - 1, year - 1900, h, min, s in hex, then counter and brightness.
-            Dim jour = "^11Q" & d.Day.ToString("X2") & (d.Month - 1).ToString("X") & (d.Year - 1900).ToString("X2") & "[0-9A-F]{6}0001$"
+            ' The display address, day, month - 1, year - 1900, h, min, s in hex, then counter and brightness.
+            Dim jour = "^0BQ" & d.Day.ToString("X2") & (d.Month - 1).ToString("X") & (d.Year - 1900).ToString("X2") & "[0-9A-F]{6}0001$"
             Assert.All(Trames(bus), Sub(l) Assert.Matches(jour, l))
         End Using
     End Sub

@@ -66,7 +66,7 @@ Public Class Acces
     Requete = Requete & "	ELSE 0"
     Requete = Requete & " END As Presence"
     Requete = Requete & " FROM ACC_Lecteur"
-    Requete = Requete & " WHERE Lecteur_Id = " & Lecteur_Id & ")"
+    Requete = Requete & If(Lecteur_Id <> -1, " WHERE Lecteur_Id = " & Lecteur_Id, " WHERE Lecteur_Adr_Pic = " & Adresse_Pic) & ")"
 
     ' A reader that belongs to several groupings updates each of them with the same delta.
     Requete = Requete & " WHERE Regroupement_Id IN "
@@ -78,7 +78,7 @@ Public Class Acces
     If Lecteur_Id <> -1 Then
       Requete = Requete & " WHERE Lecteur_Id = " & Lecteur_Id & " )"
     ElseIf Adresse_Pic <> -1 Then
-      Requete = Requete & " WHERE Lecteur_Adr_Pic = " & Adresse_Pic & " )"
+      Requete = Requete & " WHERE Lecteur_Id IN (SELECT Lecteur_Id FROM ACC_Lecteur WHERE Lecteur_Adr_Pic = " & Adresse_Pic & "))"
     End If
 
     BDD.ExecuteUpdate(Requete)

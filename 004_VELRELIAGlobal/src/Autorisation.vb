@@ -350,9 +350,9 @@ Public Class Autorisation
     Public Shared Function IsEtabAutorised(ByVal Etab_Id As Integer) As Boolean
         Dim sListEtab As String
         sListEtab = GetListEtab()
-        ' Both strings get a trailing comma so the last entry of the list matches like the
-        ' others. The list must hold no spaces around its commas.
-        If (sListEtab + ",").IndexOf(Etab_Id.ToString + ",") = -1 Then
+        ' Both strings get commas on both sides so that only whole ids match. The list must
+        ' hold no spaces around its commas.
+        If ("," + sListEtab + ",").IndexOf("," + Etab_Id.ToString + ",") = -1 Then
             Return False
         Else
             Return True

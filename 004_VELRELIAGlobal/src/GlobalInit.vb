@@ -39,8 +39,9 @@ Public Class GlobalInit
             Variables.ListConfigReserv = Charger(Of Integer, RSV_Config)("SELECT * FROM RSV_Config", "Etab_Id")
             Variables.ListConfigCafet = Charger(Of Integer, CFT_Config)("SELECT * FROM CFT_Config", "Config_Id")
             Variables.ListParametre = Charger(Of String, ZZZ_Parametre)("SELECT * FROM ZZZ_Parametre", "Parametre_Nom")
-            ' Rights of the current user (User_Id) through his groups; Autorisation reads them.
-            Variables.ListDroits = Charger(Of Droit, clsDroit)("SELECT DroitGroupe_Droit_Soft, DroitGroupe_Type_Acces AS TypeAcces, DroitGroupe_Particularite AS Particularite FROM TSF_DroitGroupe INNER JOIN TSF_UsersInGroupe USING (GroupeUser_Id) WHERE User_Id = @p0", "DroitGroupe_Droit_Soft", Variables.User_Id)
+            ' Rights of the current user (User_Id) through his groups; Autorisation reads them. Of two
+            ' groups giving the same right, the larger access comes last and wins.
+            Variables.ListDroits = Charger(Of Droit, clsDroit)("SELECT DroitGroupe_Droit_Soft, DroitGroupe_Type_Acces AS TypeAcces, DroitGroupe_Particularite AS Particularite FROM TSF_DroitGroupe INNER JOIN TSF_UsersInGroupe USING (GroupeUser_Id) WHERE User_Id = @p0 ORDER BY DroitGroupe_Type_Acces", "DroitGroupe_Droit_Soft", Variables.User_Id)
             Dim lstConfig = Charger(Of Integer, ZZZ_Config)("SELECT 0 AS Cle, * FROM ZZZ_Config LIMIT 1", "Cle")
             Variables.ConfigGeneral = lstConfig.Values.FirstOrDefault
             Dim ds As New DataSet
@@ -56,10 +57,10 @@ Public Class GlobalInit
         End Try
     End Function
 
-    ''' <summary>Database name: setting sNomBDD of ConfigTS, "TurboSelf" by default.</summary>
+    ''' <summary>Database name: setting sNomBDD of ConfigTS, "velrelia" by default.</summary>
     Public Shared Function GetDBName() As String
-        If Variables.ConfigTS Is Nothing Then Return "TurboSelf"
-        Return CStr(Variables.ConfigTS.Value("sNomBDD", "TurboSelf"))
+        If Variables.ConfigTS Is Nothing Then Return "velrelia"
+        Return CStr(Variables.ConfigTS.Value("sNomBDD", "velrelia"))
     End Function
 
     ''' <summary>Sends the update order to the TeamBox on its command port; throws on failure.</summary>

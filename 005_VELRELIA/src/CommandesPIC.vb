@@ -506,7 +506,7 @@ Public Class CommandesPIC
 
                     Try
                         strTmp = STX
-                        strTmp &= PIC.Afficheur
+                        strTmp &= ConvertBase10To16(PIC.Afficheur, 2)
                         strTmp &= CFtoString(CF.Synchro_Heure)
                         strTmp &= JJ & MM & AA & HH & NN & SS
                         strTmp &= 0   ' compteur defiler
