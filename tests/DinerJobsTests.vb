@@ -29,6 +29,12 @@ Public Class DinerJobsTests
         " VALUES (NextId('TSC_Journal'), 10, 1, 1000, 1001, '2025-01-02', true), (NextId('TSC_Journal'), 11, 1, 100, 1001, '2025-01-02', true);" &
         "INSERT INTO TSF_Opposition VALUES (1, 12, 1, NULL, '2025-01-01', 'Impayé', 0, 0, NULL, NULL);"
 
+    ''' <summary>The cafeteria account of the pupils (20), where diner 10 holds 500.</summary>
+    Private Const Cafeteria As String =
+        "INSERT INTO TSC_Compte VALUES (4, 'Cafétéria élèves', '4112', 2, false); INSERT INTO TSC_CptAffect VALUES (3, 1, 4, 20);" &
+        "INSERT INTO TSC_Journal (Journal_Id, Hote_Id, Compte_Id, Journal_Mnt_Credit, Journal_Acte, Journal_Date_Heure_Action, Journal_Passage_Ok)" &
+        " VALUES (NextId('TSC_Journal'), 10, 4, 500, 1001, '2025-01-02', true);"
+
     ''' <summary>Wednesday 15 January 2025 at noon, lunch time.</summary>
     Private Shared ReadOnly Midi As New Date(2025, 1, 15, 12, 0, 0)
 
@@ -37,18 +43,23 @@ Public Class DinerJobsTests
     End Function
 
     <Fact>
-    Public Sub IsAccesPermis_self_accepte_le_convive_avec_et_sans_rapport()
-        InitGlobal("velrelia_j05_acces", Donnees)
+    Public Sub IsAccesPermis_self_et_cafeteria_acceptent_le_convive_avec_et_sans_rapport()
+        InitGlobal("velrelia_j05_acces", Donnees & Cafeteria)
         Variables.Rapport.Clear()
         Assert.True(Data.IsAccesPermis(10, TypeHote.Eleve, 1, Midi, Appli.Self, Usage.Dejeuner, 1))
         Assert.Empty(Variables.Rapport)
         Assert.True(Data.IsAccesPermis(10, TypeHote.Eleve, 1, Midi, Appli.Self, Usage.Dejeuner, 1, True))
         Assert.Equal("Passage au self autorisé", Variables.Rapport(Variables.Rapport.Count - 1))
+        Variables.Rapport.Clear()
+        Assert.True(Data.IsAccesPermis(10, TypeHote.Eleve, 1, Midi, Appli.Cafeteria, Usage.Tous, 1))
+        Assert.Empty(Variables.Rapport)
+        Assert.True(Data.IsAccesPermis(10, TypeHote.Eleve, 1, Midi, Appli.Cafeteria, Usage.Tous, 1, True))
+        Assert.Equal("Passage à la cafétéria autorisé", Variables.Rapport(Variables.Rapport.Count - 1))
     End Sub
 
     <Fact>
     Public Sub IsAccesPermis_self_refuse_solde_insuffisant_opposition_repas_non_prevu()
-        InitGlobal("velrelia_j05_refus", Donnees)
+        InitGlobal("velrelia_j05_refus", Donnees & Cafeteria)
         For Each cas In {New With {.Hote = 11, .Ligne = "Solde insuffisant (" & Convert.AmountToDecimal(100)},
                          New With {.Hote = 12, .Ligne = "Opposition (opposition à partir du"},
                          New With {.Hote = 13, .Ligne = "Usage non autorisé"}}
@@ -61,6 +72,10 @@ Public Class DinerJobsTests
         Assert.False(Data.IsAccesPermis(12, TypeHote.Eleve, 1, Midi, Appli.Self, Usage.Dejeuner, 1, True))
         Assert.Contains(Variables.Rapport.Cast(Of String), Function(l) l.StartsWith("Solde insuffisant (" & Convert.AmountToDecimal(0)))
         Assert.Equal("Passage au self refusé", Variables.Rapport(Variables.Rapport.Count - 1))
+        ' At the cafeteria diner 11 has nothing on its cafeteria account.
+        Variables.Rapport.Clear()
+        Assert.False(Data.IsAccesPermis(11, TypeHote.Eleve, 1, Midi, Appli.Cafeteria, Usage.Tous, 1, True))
+        Assert.Equal({"Solde insuffisant (" & Convert.AmountToDecimal(0) & ")", "Passage à la cafétéria refusé"}, Variables.Rapport.Cast(Of String))
     End Sub
 
     <Fact>

@@ -45,10 +45,13 @@ Public Class RepasPrevuCollection
     Inherits List(Of RepasPrevu)
 End Class
 
-''' <summary>Profile of a diner: its billing mode (TSF_Hote.Hote_Mode), read by GetProfil.</summary>
+''' <summary>
+''' Profile of a diner, read by GetProfil: the key in the Usage resources ("Mode" and the number
+''' of its billing mode TSF_Hote.Hote_Mode) of the usage codes that the profile allows.
+''' </summary>
 Public Class clsHoteProfil
     Private ReadOnly _Hote_Id As Integer
-    Public Hote_Mode As Mode
+    Public Hote_Mode As String = "Mode" & CInt(Mode.Argent)
 
     Public Sub New(ByVal Hote_Id As Integer)
         _Hote_Id = Hote_Id
@@ -57,7 +60,7 @@ Public Class clsHoteProfil
     Public Sub GetProfil()
         Dim ds As New DataSet
         If Not Variables.BDD.ExecuteSelect("SELECT Hote_Mode FROM TSF_Hote WHERE Hote_Id = @p0", "Hote", ds, True, _Hote_Id) Then Throw New Exception(Variables.BDD.ErrorMessage)
-        If ds.Tables("Hote").Rows.Count > 0 AndAlso Not IsDBNull(ds.Tables("Hote").Rows(0)(0)) Then Hote_Mode = CType(CInt(ds.Tables("Hote").Rows(0)(0)), Mode)
+        If ds.Tables("Hote").Rows.Count > 0 AndAlso Not IsDBNull(ds.Tables("Hote").Rows(0)(0)) Then Hote_Mode = "Mode" & CInt(ds.Tables("Hote").Rows(0)(0))
     End Sub
 End Class
 
