@@ -97,7 +97,7 @@ Public Class TeamBoxClientWS
             If resourceUrl Is Nothing Then Return Nothing
             If Not resourceUrl.Contains("?") AndAlso Not resourceUrl.EndsWith(".rest") Then
                 resourceUrl += ".rest"
-            ElseIf resourceUrl.Contains("?") AndAlso Not resourceUrl.Contains("?.rest") Then
+            ElseIf resourceUrl.Contains("?") AndAlso Not resourceUrl.Contains(".rest?") Then
                 resourceUrl = resourceUrl.Insert(resourceUrl.IndexOf("?"), ".rest")
             End If
             Dim request As HttpWebRequest = DirectCast(HttpWebRequest.Create("http://" & AdresseIp + "/TurboSelf/ws/api" + resourceUrl), HttpWebRequest)
@@ -129,8 +129,10 @@ Public Class TeamBoxClientWS
                 End If
 
                 If status = CType(0, HttpStatusCode) OrElse status = HttpStatusCode.NotFound Then
+                    If resp IsNot Nothing Then resp.Close()
                     Throw New Exception("Ressource introuvable (/TurboSelf/ws/api" + resourceUrl & ")")
                 ElseIf status = HttpStatusCode.Unauthorized Then
+                    resp.Close()
                     Token = Nothing
                     request = DirectCast(HttpWebRequest.Create("http://" + AdresseIp + "/TurboSelf/ws/api" & resourceUrl), HttpWebRequest)
 
