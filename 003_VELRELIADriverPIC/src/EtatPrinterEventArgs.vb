@@ -98,18 +98,18 @@ Public Class EtatPrinterEventArgs
             _htbEtat.Add("ErreurMsg", _ErreurMsg)
             Return True
         End If
-        ' Checks stop at the first differing entry, and only that entry is stored. Entries after
-        ' it keep their old values and are compared again on the next call.
-        If PropertyChanged("PasDePapier", _PasDePapier) Then Return True
-        If PropertyChanged("FinDeRouleau", _FinDeRouleau) Then Return True
-        If PropertyChanged("PapierEnPosition", _PapierEnPosition) Then Return True
-        If PropertyChanged("BourragePapier", _BourragePapier) Then Return True
-        If PropertyChanged("MoteurEnRotation", _MoteurEnRotation) Then Return True
-        If PropertyChanged("BoutonFEED", _BoutonFEED) Then Return True
-        If PropertyChanged("BoutonPRINT", _BoutonPRINT) Then Return True
-        If PropertyChanged("Erreur", _Erreur) Then Return True
-        If PropertyChanged("ErreurMsg", _ErreurMsg) Then Return True
-        Return False
+        ' Every entry is checked, and each differing entry is stored with its new value.
+        Dim changed As Boolean = False
+        changed = PropertyChanged("PasDePapier", _PasDePapier) Or changed
+        changed = PropertyChanged("FinDeRouleau", _FinDeRouleau) Or changed
+        changed = PropertyChanged("PapierEnPosition", _PapierEnPosition) Or changed
+        changed = PropertyChanged("BourragePapier", _BourragePapier) Or changed
+        changed = PropertyChanged("MoteurEnRotation", _MoteurEnRotation) Or changed
+        changed = PropertyChanged("BoutonFEED", _BoutonFEED) Or changed
+        changed = PropertyChanged("BoutonPRINT", _BoutonPRINT) Or changed
+        changed = PropertyChanged("Erreur", _Erreur) Or changed
+        changed = PropertyChanged("ErreurMsg", _ErreurMsg) Or changed
+        Return changed
     End Function
 
     Private Sub InitEtatPrinter()
@@ -176,16 +176,17 @@ Public Class EtatPrinterEventArgs
             Try
                 _COMPrinter.Read(6)
                 out = _COMPrinter.InputStream
-                ' The port is closed after each read attempt. It is reopened only by the next call
-                ' of this function.
-                _COMPrinter.Close()
+                ' The port is closed once a reply is read, or after the deadline. It is reopened
+                ' only by the next call of this function.
                 If Not out Is Nothing AndAlso out.Length > 0 Then
+                    _COMPrinter.Close()
                     Return out
                 End If
             Catch ex As Exception
                 System.Console.WriteLine("GetStatusPrinter : " & ex.Message)
             End Try
         Loop While DateTime.Now <= dtDebut.AddSeconds(1)
+        If _COMPrinter.IsOpen Then _COMPrinter.Close()
         Return Nothing
     End Function
 
