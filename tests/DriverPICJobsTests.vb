@@ -162,7 +162,7 @@ Public Class DriverPICJobsTests
                 f.RelaisRC3(10, r)
             Next
             f.Totaliser(13, 42)
-            Assert.Equal(Split("0AS3 0AS3 0AS0 0AS1 0AT 0AP+ 0AR 0AP- 0AT 0AR 0AP+ 0AR 0DS42"), Trames(bus, n))
+            Assert.Equal(Split("0AS3 0AS3 0AS0 0AS1 0AT 0AP+ 0AR 0AP- 0AT 0AR 0AP+ 0AP- 0DS42"), Trames(bus, n))
             f.Totaliser(7)
             Assert.Equal({"0DS7", "0ES7"}, Trames(bus, n).OrderBy(Function(t) t))
         End Using
@@ -332,6 +332,10 @@ Public Class DriverPICJobsTests
             DriverPICTests.Config("bSelfLecteurRS232", True, "bKSKModeAPLON", True, "bKSKLecteurRS232", True, "bKSKRS232Hybride", True)
             rd.Envoyer("AB1234567" & vbCrLf)
             Assert.Equal("5678AB1234567", lire())
+            rd.Envoyer("AB123456")
+            Assert.Equal("", lire())
+            rd.Envoyer("7" & vbCrLf)
+            Assert.Equal("AB1234567", lire())
             Assert.Equal("BIP", rd.Lire(".out"))
             Assert.Equal("0", f.FermerPortRS232())
         End Using

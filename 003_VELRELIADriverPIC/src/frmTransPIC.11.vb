@@ -359,7 +359,7 @@ Partial Public Class frmTransPIC
 
     ''' <summary>
     ''' Returns a card number once at least 8 characters are buffered, otherwise "". The buffer
-    ''' is emptied whenever a number is attempted.
+    ''' is emptied whenever a number is taken.
     ''' </summary>
     Public Function GetCarteRS232(ByVal COM_RS232 As VELRELIA.Port.RS232) As String
         If COM_RS232 Is Nothing Then Return ""
@@ -372,10 +372,10 @@ Partial Public Class frmTransPIC
 
                 ' In APLON hybrid mode a number is taken only when the buffer ends with LF,
                 ' with CR and LF removed. Otherwise "" is returned and the partial data is
-                ' cleared below.
+                ' kept until the rest arrives.
                 sNumFiche = COM_RS232.BufferIN
                 If Not sNumFiche.EndsWith(vbLf) Then
-                    sNumFiche = ""
+                    Return ""
                 Else
                     sNumFiche = COM_RS232.BufferIN.Replace(vbLf, "").Replace(vbCr, "")
                 End If
@@ -430,7 +430,7 @@ Partial Public Class frmTransPIC
             Case CommandeRelais.Impulsion
                 GetTrans(adr, CFtoString(CF.RelaisRC3_Travail))
                 xWait(GetDureeOuverture(adr) * 300)
-                GetTrans(adr, CFtoString(CF.Relais_Repos))
+                GetTrans(adr, CFtoString(CF.RelaisRC3_Repos))
             Case CommandeRelais.Repos
                 GetTrans(adr, CFtoString(CF.RelaisRC3_Repos))
             Case CommandeRelais.Travail
