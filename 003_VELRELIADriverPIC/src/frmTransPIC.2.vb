@@ -78,9 +78,10 @@ Partial Public Class frmTransPIC
             Dim sError As String = ""
 
             Try
-                ' The reply is split at the first STX (Chr(2)). Without an STX, Substring throws
-                ' and both parts stay empty, so nothing is shown.
+                ' The reply is split at the first STX (Chr(2)). Without an STX, the whole reply
+                ' is shown as trace.
                 index = data.IndexOf(CStr(Chr(2)))
+                If index < 0 Then index = data.Length
                 sTrace = data.Substring(0, index)
                 sError = data.Substring(index)
             Catch
