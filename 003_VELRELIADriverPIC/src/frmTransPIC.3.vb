@@ -139,18 +139,15 @@ Partial Public Class frmTransPIC
                                                       Row("Article_Lib"),
                                                       "")
                     Else
-                        ' TypeTva is reset only for single-unit, non-offered lines. After the
-                        ' loop it reflects only the last such line, and the "+" legend further
-                        ' down depends on it.
-                        TypeTva = ""
-
+                        ' TypeTva is set by any single-unit, non-offered tray line. After the
+                        ' loop it stays set, and the "+" legend further down depends on it.
                         If Row("Article_Plateau") Then
                             TypeTva = "+"
                         End If
 
                         Ligne = GetCafetFormule(Quantite,
                                                 Row("Formule"),
-                                                TypeTva & Row("Article_Lib"),
+                                                If(CBool(Row("Article_Plateau")), "+", "") & Row("Article_Lib"),
                                                 Row("Prix_Montant")
                                                )
                     End If
@@ -196,11 +193,11 @@ Partial Public Class frmTransPIC
             Builder.Append(Printer.PreparerLigne(Ligne))
 
             For Each Key As Integer In Cummul.Keys
-                ' The rate key is applied directly to the summed line amount. For example, a
-                ' total of 1234 at key 550 gives 1234 * 550 / 10000 = 67.87, which becomes 68.
+                ' The included VAT is taken from the summed line amount. For example, a
+                ' total of 1234 at key 550 gives 1234 * 550 / 10550 = 64.33, which becomes 64.
                 ' CType to Integer rounds exact halves to the nearest even value. Hashtable
                 ' key order is unspecified, so the VAT lines can print in any order.
-                MontantTva = CType(Cummul.Item(Key) * Key / 10000, Integer)
+                MontantTva = CType(Cummul.Item(Key) * Key / (10000 + Key), Integer)
 
                 Ligne = "Dont TVA " & AmountToDecimal(Key) &
                         " % = " & AmountToDecimal(MontantTva)
