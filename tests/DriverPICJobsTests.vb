@@ -222,7 +222,8 @@ Public Class DriverPICJobsTests
             {frmTransPIC.TypeTicketCafet.Passage, {Nothing, cbm.PreparerLigne(" Tarif 3..........12"), cbm.PreparerLigne("Total général.....12", P.FontStyle.Gras)}},
             {frmTransPIC.TypeTicketCafet.Synthese, {Jeu(Table("Article", "isFormule,inFormule,Montant,Tva_Taux,Nb_Article,Article_Id,Article_Lib", {False, False, 450, 550, 3, 5, "Café"}),
                 Table("Tarif", "Article_Id,Montant,Journal_Num_Tarif,Nb_Article", {5, 450, 1, 3})),
-                cbm.PreparerLigne("Total TTC : " & D(450), P.FontStyle.Gras, P.FontTaille.Double, , P.Alignement.Droite)}},
+                cbm.PreparerLigne("Total TTC : " & D(450), P.FontStyle.Gras, P.FontTaille.Double, , P.Alignement.Droite),
+                cbm.PreparerLigne("Dont TVA " & D(550) & " % = " & D(23), , , , P.Alignement.Droite)}},
             {frmTransPIC.TypeTicketCafet.CoutRevient, {Table("", "Article_Lib,Nb_Article,Montant,Prix_Revient", {"Café", 3, 450, 120}),
                 cbm.PreparerLigne("Total vendu (Euros) = " & D(450), P.FontStyle.Gras, , , P.Alignement.Droite)}},
             {frmTransPIC.TypeTicketCafet.SyntheseEncaiss, {Jeu(Table("", "Mnt,DateEncaiss", {1200, #12/14/2024 12:30#})),
@@ -249,6 +250,14 @@ Public Class DriverPICJobsTests
                     For Each l In t.Value.Skip(1) : Assert.Contains(CStr(l), prn) : Next
                     File.Delete("COM34.10.prn")
                 Next
+                champs(C.ArticleCafet) = Jeu(Table("Article", "isFormule,inFormule,Montant,Tva_Taux,Nb_Article,Article_Id,Article_Lib",
+                    {True, False, 1055, 550, 1, 5, "Menu"}, {False, False, 1200, 2000, 1, 6, "Vin"}, {False, False, 1055, 550, 1, 7, "Café"}),
+                    Table("Tarif", "Article_Id,Montant,Journal_Num_Tarif,Nb_Article", {5, 1055, 1, 1}))
+                f.ImprimerTicketCafet(10, champs, frmTransPIC.TypeTicketCafet.Synthese)
+                Dim tva = bus.Lire(".10.prn")
+                Assert.Contains(cbm.PreparerLigne("Dont TVA " & D(550) & " % = " & D(110), , , , P.Alignement.Droite), tva)
+                Assert.Contains(cbm.PreparerLigne("Dont TVA " & D(2000) & " % = " & D(200), , , , P.Alignement.Droite), tva)
+                File.Delete("COM34.10.prn")
             End Using
             DriverPICTests.Config(Cartes({"10:1:3"}, "iCFTImpModel", 1, "iCFTImpPortCom", 35))
             Using f = Brancher(New frmTransPIC(0, Appli.Cafet), 34)

@@ -267,12 +267,11 @@ Partial Public Class frmTransPIC
                 ' oldTva to detect a rate change.
                 montantHt = SiDbNull(drwArt("Tva_Taux"), RetourDbNull.Defaut)
 
-                ' The VAT sums assume rows come grouped by rate. When the rate changes to one not
-                ' yet stored, the running sum is filed under the previous rate. The montantTotal >
+                ' Whenever the rate changes, the running sum is added to the sum already stored
+                ' for the previous rate. The montantTotal >
                 ' 0 guard skips the first row, where oldTva still holds its default of 0.
-                ' Hashtable.Add throws if oldTva is already a key.
-                If montantTotal > 0 AndAlso oldTva <> montantHt AndAlso Not CollecTva.Contains(montantHt) Then
-                    CollecTva.Add(oldTva, montantTva)
+                If montantTotal > 0 AndAlso oldTva <> montantHt Then
+                    CollecTva(oldTva) = CInt(CollecTva(oldTva)) + montantTva
                     montantTva = 0
                 End If
 
@@ -334,8 +333,8 @@ Partial Public Class frmTransPIC
                 montant = SiDbNull(drwArt("Montant"), RetourDbNull.Defaut)
                 montantHt = SiDbNull(drwArt("Tva_Taux"), RetourDbNull.Defaut)
 
-                If montantTotal > 0 AndAlso oldTva <> montantHt AndAlso Not CollecTva.Contains(montantHt) Then
-                    CollecTva.Add(oldTva, montantTva)
+                If montantTotal > 0 AndAlso oldTva <> montantHt Then
+                    CollecTva(oldTva) = CInt(CollecTva(oldTva)) + montantTva
                     montantTva = 0
                 End If
 
@@ -383,8 +382,8 @@ Partial Public Class frmTransPIC
         If CBool(Champs(ChampsUtilsTicket.ImprimeTva)) Then
             ' The last rate's running sum is only filed here, so without this step the final rate
             ' would have no VAT line. This happens only when VAT printing is requested.
-            If Not CollecTva.ContainsKey(oldTva) Then
-                CollecTva.Add(oldTva, montantTva)
+            If Not CollecTva.ContainsKey(oldTva) OrElse montantTva <> 0 Then
+                CollecTva(oldTva) = CInt(CollecTva(oldTva)) + montantTva
             End If
 
             Dim tauxTva As Integer
@@ -397,10 +396,11 @@ Partial Public Class frmTransPIC
 
             ' Hashtable key order is unspecified, so the VAT lines need not follow rate order.
             For Each tauxTva In CollecTva.Keys
-                ' Amount times rate, divided by 10000, both as stored integers. For example, 1000
-                ' * 550 / 10000 = 55. The division yields a Double, and assigning it to an Integer
-                ' rounds to nearest, ties to even: 1234 * 550 / 10000 = 67.87 becomes 68.
-                montantTauxTva = (CollecTva(tauxTva) * tauxTva) / 10000
+                ' Tax-inclusive amount times rate, divided by 10000 plus the rate, both as stored
+                ' integers. For example, 1055 * 550 / 10550 = 55. The division yields a Double, and
+                ' assigning it to an Integer rounds to nearest, ties to even: 1234 * 550 / 10550 =
+                ' 64.33 becomes 64.
+                montantTauxTva = (CollecTva(tauxTva) * tauxTva) / (10000 + tauxTva)
                 texte = "Dont TVA " & AmountToDecimal(tauxTva) & " % = " & AmountToDecimal(montantTauxTva)
                 sbTicket.Append(objPrinter.PreparerLigne(texte, _
                                         Printer.FontStyle.Normal, Printer.FontTaille.Normal, Printer.FontCouleur.Noir, Printer.Alignement.Droite))
