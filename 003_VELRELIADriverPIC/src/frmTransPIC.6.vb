@@ -409,7 +409,7 @@ Partial Public Class frmTransPIC
         If _AppliConteneur = Appli.PlateformeAppliquee AndAlso ConfigIPK.Value("iKSKImpPortCom", 0) > 0 Then
             ImprimerTicket(str.ToString)
         Else
-            ImprimerTicket(adr, CType(Printers(Appli.PlateformeAppliquee), Printer), str.ToString)
+            ImprimerTicket(adr, p, str.ToString)
         End If
 
     End Sub
