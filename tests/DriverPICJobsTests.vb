@@ -233,7 +233,8 @@ Public Class DriverPICJobsTests
                 Table("Precommande", "Hote_Id,Tva_Taux,Remise,Formule_Id,Formule_Length,Formule_Nb_Points,Article_Nb_Points,Nb_Article,Article_Nb_Points_Fidelite,Article_Offert,Formule_Lib,Article_Lib",
                     {8, 550, False, DBNull.Value, 0, DBNull.Value, 250, 1, DBNull.Value, False, DBNull.Value, "Sandwich"})),
                 cbm.PreparerLigne("PRECOMMANDE 2109", P.FontStyle.Gras, P.FontTaille.Espace, , P.Alignement.Centrer), cbm.PreparerLigne("75000 Paris", , , , P.Alignement.Centrer),
-                cbm.PreparerLigne("Total TTC : " & D(250), P.FontStyle.Gras, P.FontTaille.Double, , P.Alignement.Droite), cbm.PreparerLigne("DURAND Léa", , , P.FontCouleur.Rouge)}},
+                cbm.PreparerLigne("Total TTC : " & D(250), P.FontStyle.Gras, P.FontTaille.Double, , P.Alignement.Droite), cbm.PreparerLigne("DURAND Léa", , , P.FontCouleur.Rouge),
+                cbm.PreparerLigne("Dont TVA " & D(550) & " % = " & D(13), , , , P.Alignement.Droite)}},
             {frmTransPIC.TypeTicketCafet.SynthesePrecommande, {Table("", "Article_Lib,total", {"Sandwich", 4}),
                 cbm.PreparerLigne("Nombre de précommandes : 4|40|0|", , , , P.Alignement.Justifier), cbm.PreparerLigne("SYNTHESE DES PRECOMMANDES", , , , P.Alignement.Centrer)}}}
         Dim passages = Jeu(Table("Service", "JournalResto_Cft_Service", {1}), Table("Tarif", "JournalResto_Cft_Service,Journal_Num_Tarif,Nb_Tarif", {1, 3, 12}),

@@ -270,10 +270,10 @@ Partial Public Class frmTransPIC
 
             For Each _Tva_Taux_id As Integer In DictTvaPoint.Keys
 
-                ' The rate is applied to the accumulated total and divided by 10000. For
-                ' example, 1234 at rate 550 gives 1234 * 550 / 10000 = 67.87, which the
-                ' conversion to Integer rounds to 68.
-                NbPointsFideliteHote = DictTvaPoint(_Tva_Taux_id) * _Tva_Taux_id / 10000
+                ' The rate is applied to the accumulated total and divided by 10000 plus the
+                ' rate. For example, 1234 at rate 550 gives 1234 * 550 / 10550 = 64.33, which
+                ' the conversion to Integer rounds to 64.
+                NbPointsFideliteHote = DictTvaPoint(_Tva_Taux_id) * _Tva_Taux_id / (10000 + _Tva_Taux_id)
 
                 TexteLigne = "Dont TVA " & Convert.AmountToDecimal(_Tva_Taux_id) & " % = " & Convert.AmountToDecimal(NbPointsFideliteHote)
 
@@ -398,7 +398,7 @@ Partial Public Class frmTransPIC
             isformulePrec = Not IsDBNull(dr("Formule_Id"))
 
             'Ajout du libelle de definition de formule ou hors formule
-            If Convert.SiDbNull(dr("Formule_Id"), Convert.RetourDbNull.One).ToString <> Formule_Id_Prec Then
+            If If(IsDBNull(dr("Formule_Id")), "-", dr("Formule_Id").ToString) <> Formule_Id_Prec Then
                 Ligne = vbCrLf
 
                 Ligne &= IIf(isformulePrec, "FORMULE " & dr("Formule_Lib").ToString.Trim, "HORS FORMULE") & "|" & 23 & "|" & Printer.Alignement.Gauche & "|"
@@ -413,7 +413,7 @@ Partial Public Class frmTransPIC
             End If
 
 
-            If Convert.SiDbNull(dr("Famille_Id"), Convert.RetourDbNull.One).ToString <> Famille_Id_Prec Then
+            If If(IsDBNull(dr("Famille_Id")), "-", dr("Famille_Id").ToString) <> Famille_Id_Prec Then
                 ' A formula heading just printed already opened with a blank line, so the
                 ' family line skips its own.
                 Ligne = IIf(FamDiff, "", vbCrLf)
@@ -439,8 +439,8 @@ Partial Public Class frmTransPIC
             Stb.Append(Printer.PreparerLigne(Ligne, Printer.FontStyle.Normal, Printer.FontTaille.Normal, Printer.FontCouleur.Noir, Printer.Alignement.Justifier))
 
             'Initialisation des variables precedentes
-            Famille_Id_Prec = Convert.SiDbNull(dr("Famille_Id"), Convert.RetourDbNull.One).ToString
-            Formule_Id_Prec = Convert.SiDbNull(dr("Formule_Id"), Convert.RetourDbNull.One).ToString
+            Famille_Id_Prec = If(IsDBNull(dr("Famille_Id")), "-", dr("Famille_Id").ToString)
+            Formule_Id_Prec = If(IsDBNull(dr("Formule_Id")), "-", dr("Formule_Id").ToString)
 
         Next
 
