@@ -314,7 +314,7 @@ Partial Public Class frmTransPIC
             ' key gives the printer that port without opening the display.
             If sPort = -1 AndAlso Variables.ConfigIPK.Value("bCFTActiverAfficheur", True) Then
                 ComImprimante = New Rs232
-                ComImprimante.Port = Variables.ConfigIPK.Value("iCFTAffClientPortCom", 0)
+                ComImprimante.Port = Variables.ConfigIPK.Value("iCFTAffClientPortCom", 1)
                 Exit Sub
             End If
 
