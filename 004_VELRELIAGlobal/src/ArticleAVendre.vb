@@ -181,8 +181,8 @@ Public Class ArticleAVendre
                 SQL = SQL & _Journal_Id & ", "
                 SQL = SQL & Rang.Item("Article_Id") & ", "
                 SQL = SQL & AmountToInteger(Rang.Item("Article_Prix_Vente")) & ", "
-                SQL = SQL & IIf(IsDBNull(Rang.Item("Article_Prix_Revient")), "Null", Rang.Item("Article_Prix_Revient")) & ", "
-                SQL = SQL & IIf(IsDBNull(Rang.Item("Tva_Taux")), "Null", Rang.Item("Tva_Taux"))
+                SQL = SQL & If(IsDBNull(Rang.Item("Article_Prix_Revient")), "Null", CDec(Rang.Item("Article_Prix_Revient")).ToString(System.Globalization.CultureInfo.InvariantCulture)) & ", "
+                SQL = SQL & If(IsDBNull(Rang.Item("Tva_Taux")), "Null", CDec(Rang.Item("Tva_Taux")).ToString(System.Globalization.CultureInfo.InvariantCulture))
                 SQL = SQL & ")"
                 If Not BDD.ExecuteInsert(SQL, False) Then
                     MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
