@@ -318,24 +318,25 @@ Public Class Biometrie
 			' code 0 as success.
 			Dim sArguments As String = " -com " & _PortCom & " -pic " & iPIC & " -cal"
 
-			Dim pApp As Process = Process.Start(sApp, sArguments)
+			Using pApp As Process = Process.Start(sApp, sArguments)
 
-			Dim dateDebut As Date = Now
-			Dim iDelaiMaxEnMsec As Integer = 120000
+				Dim dateDebut As Date = Now
+				Dim iDelaiMaxEnMsec As Integer = 120000
 
-			While (Now - dateDebut).TotalMilliseconds < iDelaiMaxEnMsec
-				' DoEvents keeps the form responsive while waiting, so UI events can run
-				' during the wait.
-				Application.DoEvents()
-				If pApp.HasExited Then Exit While
-			End While
+				While (Now - dateDebut).TotalMilliseconds < iDelaiMaxEnMsec
+					' DoEvents keeps the form responsive while waiting, so UI events can run
+					' during the wait.
+					Application.DoEvents()
+					If pApp.HasExited Then Exit While
+				End While
 
-			If Not pApp.HasExited Then
-				pApp.Kill()
-				bReussi = False
-			Else
-				bReussi = (pApp.ExitCode = 0)
-			End If
+				If Not pApp.HasExited Then
+					pApp.Kill()
+					bReussi = False
+				Else
+					bReussi = (pApp.ExitCode = 0)
+				End If
+			End Using
 
 		Catch ex As Exception
 		End Try
@@ -353,22 +354,23 @@ Public Class Biometrie
 			Dim sApp As String = AppDir & "\BIN\TSBiometrie.exe"
 			Dim sArguments As String = " -com " & _PortCom & " -pic " & iPIC & " -seuil " & iSeuil
 
-			Dim pApp As Process = Process.Start(sApp, sArguments)
+			Using pApp As Process = Process.Start(sApp, sArguments)
 
-			Dim dateDebut As Date = Now
-			Dim iDelaiMaxEnMsec As Integer = 120000
+				Dim dateDebut As Date = Now
+				Dim iDelaiMaxEnMsec As Integer = 120000
 
-			While (Now - dateDebut).TotalMilliseconds < iDelaiMaxEnMsec
-				Application.DoEvents()
-				If pApp.HasExited Then Exit While
-			End While
+				While (Now - dateDebut).TotalMilliseconds < iDelaiMaxEnMsec
+					Application.DoEvents()
+					If pApp.HasExited Then Exit While
+				End While
 
-			If Not pApp.HasExited Then
-				pApp.Kill()
-				bReussi = False
-			Else
-				bReussi = (pApp.ExitCode = 0)
-			End If
+				If Not pApp.HasExited Then
+					pApp.Kill()
+					bReussi = False
+				Else
+					bReussi = (pApp.ExitCode = 0)
+				End If
+			End Using
 
 		Catch ex As Exception
 		End Try
@@ -385,22 +387,23 @@ Public Class Biometrie
 			Dim sApp As String = AppDir & "\BIN\TSBiometrie.exe"
 			Dim sArguments As String = " -com " & _PortCom & " -pic " & iPIC & " -dblc"
 
-			Dim pApp As Process = Process.Start(sApp, sArguments)
+			Using pApp As Process = Process.Start(sApp, sArguments)
 
-			Dim dateDebut As Date = Now
-			Dim iDelaiMaxEnMsec As Integer = 120000
+				Dim dateDebut As Date = Now
+				Dim iDelaiMaxEnMsec As Integer = 120000
 
-			While (Now - dateDebut).TotalMilliseconds < iDelaiMaxEnMsec
-				Application.DoEvents()
-				If pApp.HasExited Then Exit While
-			End While
+				While (Now - dateDebut).TotalMilliseconds < iDelaiMaxEnMsec
+					Application.DoEvents()
+					If pApp.HasExited Then Exit While
+				End While
 
-			If Not pApp.HasExited Then
-				pApp.Kill()
-				bReussi = False
-			Else
-				bReussi = (pApp.ExitCode = 0)
-			End If
+				If Not pApp.HasExited Then
+					pApp.Kill()
+					bReussi = False
+				Else
+					bReussi = (pApp.ExitCode = 0)
+				End If
+			End Using
 
 		Catch ex As Exception
 		End Try
@@ -422,7 +425,7 @@ Public Class Biometrie
 		If Not BDD.ExecuteSelect(sSQL, "Hote", dsCurrentNumCarte) Then Return False
 
 		If dsCurrentNumCarte.Tables("Hote").Rows.Count > 0 Then
-			Dim iCurrentNumCarte As Integer = dsCurrentNumCarte.Tables("Hote").Rows(0)("Hote_Carte")
+			Dim iCurrentNumCarte As Integer = If(IsDBNull(dsCurrentNumCarte.Tables("Hote").Rows(0)("Hote_Carte")), 0, CInt(dsCurrentNumCarte.Tables("Hote").Rows(0)("Hote_Carte")))
 
 			If iCurrentNumCarte <> 0 Then
 				' Taking the card away deletes the hand templates stored under the old number.
@@ -810,22 +813,23 @@ Public Class Biometrie
 			Dim sApp As String = AppDir & "\BIN\TSBiometrie.exe"
 			Dim sArguments As String = " -com " & _PortCom & " -pic " & iPIC & " -svg " & Chr(34) & sCheminSauvegarde & Chr(34)
 
-			Dim pApp As Process = Process.Start(sApp, sArguments)
+			Using pApp As Process = Process.Start(sApp, sArguments)
 
-			Dim dateDebut As Date = Now
-			Dim iDelaiMaxEnMsec As Integer = 120000
+				Dim dateDebut As Date = Now
+				Dim iDelaiMaxEnMsec As Integer = 120000
 
-			While (Now - dateDebut).TotalMilliseconds < iDelaiMaxEnMsec
-				Application.DoEvents()
-				If pApp.HasExited Then Exit While
-			End While
+				While (Now - dateDebut).TotalMilliseconds < iDelaiMaxEnMsec
+					Application.DoEvents()
+					If pApp.HasExited Then Exit While
+				End While
 
-			If Not pApp.HasExited Then
-				pApp.Kill()
-				bReussi = False
-			Else
-				bReussi = (pApp.ExitCode = 0)
-			End If
+				If Not pApp.HasExited Then
+					pApp.Kill()
+					bReussi = False
+				Else
+					bReussi = (pApp.ExitCode = 0)
+				End If
+			End Using
 
 		Catch ex As Exception
 		End Try
@@ -842,24 +846,25 @@ Public Class Biometrie
 			Dim sApp As String = AppDir & "\BIN\TSBiometrie.exe"
 			Dim sArguments As String = " -com " & _PortCom & " -pic " & iPIC & " -restauMpm " & Chr(34) & sFichierMains & Chr(34)
 
-			Dim pApp As Process = Process.Start(sApp, sArguments)
+			Using pApp As Process = Process.Start(sApp, sArguments)
 
-			Dim dateDebut As Date = Now
-			' 1200000 ms is 20 minutes. This is the longest wait, used for the per-template
-			' transfer.
-			Dim iDelaiMaxEnMsec As Integer = 1200000
+				Dim dateDebut As Date = Now
+				' 1200000 ms is 20 minutes. This is the longest wait, used for the per-template
+				' transfer.
+				Dim iDelaiMaxEnMsec As Integer = 1200000
 
-			While (Now - dateDebut).TotalMilliseconds < iDelaiMaxEnMsec
-				Application.DoEvents()
-				If pApp.HasExited Then Exit While
-			End While
+				While (Now - dateDebut).TotalMilliseconds < iDelaiMaxEnMsec
+					Application.DoEvents()
+					If pApp.HasExited Then Exit While
+				End While
 
-			If Not pApp.HasExited Then
-				pApp.Kill()
-				bReussi = False
-			Else
-				bReussi = (pApp.ExitCode = 0)
-			End If
+				If Not pApp.HasExited Then
+					pApp.Kill()
+					bReussi = False
+				Else
+					bReussi = (pApp.ExitCode = 0)
+				End If
+			End Using
 
 		Catch ex As Exception
 		End Try
@@ -876,22 +881,23 @@ Public Class Biometrie
 			Dim sApp As String = AppDir & "\BIN\TSBiometrie.exe"
 			Dim sArguments As String = " -com " & _PortCom & " -pic " & iPIC & " -restauBloc " & Chr(34) & sFichierMains & Chr(34)
 
-			Dim pApp As Process = Process.Start(sApp, sArguments)
+			Using pApp As Process = Process.Start(sApp, sArguments)
 
-			Dim dateDebut As Date = Now
-			Dim iDelaiMaxEnMsec As Integer = 600000 '10 min
+				Dim dateDebut As Date = Now
+				Dim iDelaiMaxEnMsec As Integer = 600000 '10 min
 
-			While (Now - dateDebut).TotalMilliseconds < iDelaiMaxEnMsec
-				Application.DoEvents()
-				If pApp.HasExited Then Exit While
-			End While
+				While (Now - dateDebut).TotalMilliseconds < iDelaiMaxEnMsec
+					Application.DoEvents()
+					If pApp.HasExited Then Exit While
+				End While
 
-			If Not pApp.HasExited Then
-				pApp.Kill()
-				bReussi = False
-			Else
-				bReussi = (pApp.ExitCode = 0)
-			End If
+				If Not pApp.HasExited Then
+					pApp.Kill()
+					bReussi = False
+				Else
+					bReussi = (pApp.ExitCode = 0)
+				End If
+			End Using
 
 		Catch ex As Exception
 		End Try
@@ -912,22 +918,23 @@ Public Class Biometrie
 			Dim sApp As String = AppDir & "\BIN\TSBiometrie.exe"
 			Dim sArguments As String = " -com " & _PortCom & " -pic " & iPIC & " -enroll " & iMain
 
-			Dim pApp As Process = Process.Start(sApp, sArguments)
+			Using pApp As Process = Process.Start(sApp, sArguments)
 
-			Dim dateDebut As Date = Now
-			Dim iDelaiMaxEnMsec As Integer = 120000
+				Dim dateDebut As Date = Now
+				Dim iDelaiMaxEnMsec As Integer = 120000
 
-			While (Now - dateDebut).TotalMilliseconds < iDelaiMaxEnMsec
-				Application.DoEvents()
-				If pApp.HasExited Then Exit While
-			End While
+				While (Now - dateDebut).TotalMilliseconds < iDelaiMaxEnMsec
+					Application.DoEvents()
+					If pApp.HasExited Then Exit While
+				End While
 
-			If Not pApp.HasExited Then
-				pApp.Kill()
-				Return False
-			Else
-				bReussi = (pApp.ExitCode = 0)
-			End If
+				If Not pApp.HasExited Then
+					pApp.Kill()
+					Return False
+				Else
+					bReussi = (pApp.ExitCode = 0)
+				End If
+			End Using
 
 		Catch ex As Exception
 		End Try
