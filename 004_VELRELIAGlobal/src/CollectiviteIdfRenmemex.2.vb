@@ -169,6 +169,7 @@ Partial Public Class CollectiviteIdfRenmemex
 
         'On vérifie si la config Idf existe :
         If Not BDD.ExecuteSelect("SELECT * FROM COL_IdfConfig", "IdfConfig", dtsResultat, False) Then Throw New Exception(BDD.ErrorMessage)
+        If dtsResultat.Tables("IdfConfig").Rows.Count = 0 Then Throw New Exception("Configuration Idf non renseignée.")
         If IsDBNull(dtsResultat.Tables("IdfConfig").Rows(0).Item("Tarif_Id")) Then Throw New Exception("Tarif Self par défaut non renseigné.")
         If IsDBNull(dtsResultat.Tables("IdfConfig").Rows(0).Item("Source_Id")) Then Throw New Exception("Aide Self non renseignée.")
         If IsDBNull(dtsResultat.Tables("IdfConfig").Rows(0).Item("SubventionVar_Id")) Then Throw New Exception("Aide variable DRC non renseignée.")
