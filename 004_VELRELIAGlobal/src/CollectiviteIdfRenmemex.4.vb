@@ -125,6 +125,9 @@ Partial Public Class CollectiviteIdfRenmemex
                     End If
                 Next
 
+                iMontantForfaitJour = iMontantMaxForfaitJourPlein
+                iMontantForfaitSimpleReversee = iMontantMaxForfaitRepasSimpleSolidaire
+
                 ' -- Test : 'Forfait Avec Bareme - REVERSEMENT Forfait simple'
                 Dim drsSimpleReversee() As DataRow = ds2.Tables("ForfaitPeriode").Select("Regime_Id = " & iRegimeId & " AND Categorie_Id = " & ToTxtBDD(sCategorie) & " AND Bareme_Id IS NULL " & " AND Etab_Id = " & iEtabId)
                 If drsSimpleReversee.Length = 0 Then
