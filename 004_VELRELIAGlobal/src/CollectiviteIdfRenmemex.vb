@@ -335,7 +335,7 @@ Partial Public Class CollectiviteIdfRenmemex
 
                 For Each drASupp As DataRow In dsASupp.Tables(0).Rows
                     If Not AppliquerInscriptionVide(drASupp("Hote_Id"), sAnneeSco) Then
-                        Throw New Exception(sError)
+                        Throw New Exception("Erreur lors du vidage du dossier de l'élève " & CStr(drASupp("Hote_Id")) & ".")
                     End If
 
                     iDossiersASupprimerCpt += 1
@@ -540,7 +540,7 @@ Partial Public Class CollectiviteIdfRenmemex
 
                     ' MODIFICATION DE LA DIVISION LIEE A UN DROIT DU DOSSIER
                     ' pour affectation du droit
-                    If bModifierDivision Then
+                    If sDivision.Length > 0 AndAlso bModifierDivision Then
                         DRC.ModifierDivisionCreance(sDivision, iCreanceId, True)
                     End If
 
