@@ -131,14 +131,19 @@ ByRef sError As String, ByVal bAfficherMessage As Boolean) As BravoNia.Hote.post
                 ' diner 7 give "123.00042.7". IsCodeInterneOk and UpdateDateDataEnvoye split
                 ' this same format back apart, so all three places must change together.
                 Dim sCodeInterne As String = _
-                            ListEtabConfig(Etab_Id).EtabInfos_Code_2p5 & "." & _
+                            ListEtabConfig(CInt(rowHote("Etab_Id"))).EtabInfos_Code_2p5 & "." & _
                             rowHote("Hote_Carte").ToString.PadLeft(5, "0"c) & "." & _
                             rowHote("Hote_Id").ToString
                 If Not listEtabId.Contains(CInt(rowHote("Etab_Id"))) Then
+                    If lvlEtab IsNot Nothing AndAlso Not listRacine.Contains(lvlEtab) Then
+                        listRacine.Add(lvlEtab)
+                    End If
                     listEtabId.Add(CInt(rowHote("Etab_Id")))
+                    listDivId.Clear()
+                    listDivs.Clear()
                     lvlEtab = New BravoNia.Hote.level
                     lvlEtab.name = rowHote("Etab_Nom")
-                    lvlEtab.internalCode1 = GetCodeInterneEtab(Etab_Id)
+                    lvlEtab.internalCode1 = GetCodeInterneEtab(CInt(rowHote("Etab_Id")))
                 End If
 
                 If IsDBNull(rowHote("Division_Id")) OrElse IsDBNull(rowHote("Division_Divcod")) Then
@@ -163,6 +168,9 @@ ByRef sError As String, ByVal bAfficherMessage As Boolean) As BravoNia.Hote.post
                     lvlGrp.internalCode1 = rowHote("Division_Divcod").ToString
                     listDivs.Add(lvlGrp)
                     listHotes = New List(Of BravoNia.Hote.level)
+                Else
+                    lvlGrp = listDivs(listDivId.IndexOf(sGrpKey))
+                    listHotes = New List(Of BravoNia.Hote.level)(lvlGrp.childsLevel)
                 End If
 
                 'les informations de l'hote
@@ -512,7 +520,7 @@ ByRef sError As String, ByVal bAfficherMessage As Boolean) As BravoNia.Conso.Sal
                        Evenement.GetLastEventSynchroReussie(Acte.Synchro_NpdcFenraren, SousActe.NpdcFenrarenConso)
 
                 If dtLastDateSynchro <> Nothing Then
-                    If dtCurentDate < dtLastDateSynchro.Date.AddMinutes(15) Then GoTo fin
+                    If dtCurentDate < dtLastDateSynchro.AddMinutes(15) Then GoTo fin
                 End If
 
                 'récuperation du type d'usage ouvert
