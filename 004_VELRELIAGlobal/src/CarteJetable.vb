@@ -64,6 +64,7 @@ Public Class CarteJetable
 
         If Not BDD.BeginTransaction(False) Then
             MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            BDD.Close()
             Return -1
         End If
 

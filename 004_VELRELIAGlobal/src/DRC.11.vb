@@ -384,6 +384,7 @@ Partial Public Class DRC
             End If
             If Not BDD.BeginTransaction(False) Then
                 msgBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                BDD.Close()
                 Return -1
             End If
             bOuvert = True

@@ -92,6 +92,7 @@ Partial Public Class Data
             End If
             If Not BDD.BeginTransaction(False) Then
                 MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                BDD.Close()
                 Exit Function
             End If
         End If
