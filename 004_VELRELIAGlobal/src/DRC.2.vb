@@ -65,7 +65,7 @@ Partial Public Class DRC
             msgBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Exit Function
         End If
-        If Data.Tables(0).Rows.Count = 0 Then
+        If Data.Tables("EtabConfig").Rows.Count = 0 Then
             msgBox.Show("Veuillez vérifier la configuration droits constatés de votre établissement", Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Exit Function
         End If
