@@ -478,6 +478,7 @@ Partial Public Class DRC
             End If
             If Not BDD.BeginTransaction(False) Then
                 msgBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                BDD.Close()
                 Return blnSuccessfull
             End If
         End If
