@@ -438,9 +438,7 @@ Partial Public Class Bareme
         strsql = "  UPDATE TSF_HoteInfos "
         strsql &= " SET "
         strsql &= "   HoteInfos_Revenu_Fiscal = " & IIf(newInfosFoyer.iRevenuFiscal = -1, "Null", newInfosFoyer.iRevenuFiscal)
-        ' The child count is nulled when the income is -1, not when the count itself is -1, so the
-        ' two columns are cleared together.
-        strsql &= " , HoteInfos_Nb_Enfants_Charge = " & IIf(newInfosFoyer.iRevenuFiscal = -1, "Null", newInfosFoyer.iNbEnfantsCharge)
+        strsql &= " , HoteInfos_Nb_Enfants_Charge = " & IIf(newInfosFoyer.iNbEnfantsCharge = -1, "Null", newInfosFoyer.iNbEnfantsCharge)
         ' Concatenating a Boolean writes its text form, "True" or "False", into the statement.
         strsql &= " , HoteInfos_Infos_Foyer_Forcees = " & newInfosFoyer.bInfosFoyerForcees
         strsql &= " , HoteInfos_TypeJustQf = " & IIf(String.IsNullOrEmpty(newInfosFoyer.sTypeJustQf), "Null", Conversion.Convert.ToTxtBDD(newInfosFoyer.sTypeJustQf))

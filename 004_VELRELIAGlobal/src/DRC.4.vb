@@ -221,7 +221,7 @@ Partial Public Class DRC
         ' -1 is written as Null, and empty or Nothing strings for TypeJustQf and Statut also
         ' become Null. This mirrors the defaults that GetInfosFoyerCreance returns.
         sSql &= "   Creance_Revenu_Fiscal = " & IIf(newInfosFoyer.iRevenuFiscal = -1, "Null", newInfosFoyer.iRevenuFiscal)
-        sSql &= " , Creance_Nb_Enfants_Charge = " & IIf(newInfosFoyer.iRevenuFiscal = -1, "Null", newInfosFoyer.iNbEnfantsCharge)
+        sSql &= " , Creance_Nb_Enfants_Charge = " & IIf(newInfosFoyer.iNbEnfantsCharge = -1, "Null", newInfosFoyer.iNbEnfantsCharge)
         sSql &= " , Creance_Infos_Foyer_Forcees = " & newInfosFoyer.bInfosFoyerForcees
         sSql &= " , Creance_TypeJustQf = " & IIf(newInfosFoyer.sTypeJustQf Is Nothing OrElse newInfosFoyer.sTypeJustQf.Length = 0, "Null", ToTxtBDD(newInfosFoyer.sTypeJustQf))
         sSql &= " , Creance_Nom_Utilisateur = " & ToTxtBDD(newInfosFoyer.sNomUtilisateur)
