@@ -295,8 +295,8 @@ Partial Public Class DRC
         str &= "   INNER JOIN DRC_Bourse ON DRC_Bourse.Bourse_Id = DRC_BourseAttrib.Bourse_Id "
         str &= " WHERE Creance_Id = " & Creance_Id
         ' Only one attribution is recalculated. Among the rows, the order prefers the validation
-        ' date, then the most parts, then the most days.
-        str &= " ORDER BY BourseAttrib_Constat DESC, BourseAttrib_Nb_Part DESC, BourseAttrib_Nb_Jour DESC "
+        ' date, then the most recent row.
+        str &= " ORDER BY BourseAttrib_Constat DESC, BourseAttrib_Id DESC "
         str &= " LIMIT 1 "
 
         If Not BDD.ExecuteSelect(str, "BourseAttrib", ds, False) Then

@@ -67,15 +67,15 @@ Partial Public Class DRC
         RQ &= " FROM DRC_BourseAttrib "
         RQ &= " WHERE Creance_Id = " & Creance_Id
 
-        RQ &= " ORDER BY BourseAttrib_Constat DESC, BourseAttrib_Nb_Part DESC "
+        RQ &= " ORDER BY BourseAttrib_Constat DESC, BourseAttrib_Id DESC "
         RQ &= " LIMIT 1 "
         If Not BDD.ExecuteSelect(RQ, "Bourse", ds, False) Then
             msgBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
         End If
 
-        ' A negative part count marks a reversal record. Sorting by part count descending puts a
-        ' positive record ahead of a reversal with the same constat, so a grant that was last
+        ' A negative part count marks a reversal record. Sorting by id descending puts the most
+        ' recent record ahead of older ones with the same constat, so a grant that was last
         ' reversed counts as absent.
         If ds.Tables("Bourse").Rows.Count = 0 OrElse ds.Tables("Bourse").Rows(0).Item("BourseAttrib_Nb_Part") < 0 Then
             'Pas de bourse
