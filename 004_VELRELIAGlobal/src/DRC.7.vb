@@ -103,7 +103,7 @@ Partial Public Class DRC
             If sDepartement.Trim.Length > 0 Then
               ' Departments match as postal-code prefixes, so "92" matches "92100". One matching
               ' entry is enough.
-              If sCodePostal.StartsWith(sDepartement) Then
+              If sCodePostal.StartsWith(sDepartement.Trim) Then
                 bDepartementTrouve = True
                 Exit For
               End If
