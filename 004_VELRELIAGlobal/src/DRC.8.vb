@@ -88,6 +88,7 @@ Partial Public Class DRC
         ' to zero is not seen.
         Dim Ds_Subvention As DataSet
         Ds_Subvention = SelectListeSubventionMnt(_Creance_Id)
+        If Ds_Subvention Is Nothing Then Return False
 
         For Each row As System.Data.DataRow In Ds_Subvention.Tables("SubventionMnt").Rows
             If Not IsDBNull(row("SubventionVar_Id")) Then
@@ -118,6 +119,7 @@ Partial Public Class DRC
         Ds_Subvention = SelectListeSubventionMnt(_Creance_Id)
 
         Dim Trouve As Boolean = False
+        If Ds_Subvention Is Nothing Then Return False
 
         ' Each matching row costs one more query. The loop stops at the first variable type
         ' without surplus.

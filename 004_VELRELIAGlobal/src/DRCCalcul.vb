@@ -336,6 +336,7 @@ next_sous_creance:
     ''' </summary>
     Private Shared Function RecalculerSubventionVariable(ByVal Creance_Id As Integer, ByVal Periode_Id As Integer) As Boolean
         Dim dstSubvention As DataSet = SelectListeSubventionMnt(Creance_Id)
+        If dstSubvention Is Nothing Then Return False
         Dim MntChoixConduiteTAV As Integer = 0
         Dim MntChoixConduiteTAVRecalcule As Integer = 0
 
