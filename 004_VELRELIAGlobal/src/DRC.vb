@@ -282,6 +282,7 @@ Partial Public Class DRC
             End If
             If Not BDD.BeginTransaction(False) Then
                 msgBox.Show(Variables.BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                BDD.Close()
                 Return False
             End If
             bTransaction = True
