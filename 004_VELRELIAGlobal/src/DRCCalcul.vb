@@ -136,7 +136,7 @@ There_is_new_sous_creance:
             End If
 
             'Récupération du montant du RO pour 1 jour
-            Sql = "  SELECT (Forfait_Mnt_1jRO::float8 / 100) As Forfait_Mnt_1jRO, (Forfait_Mnt_Forfait/(Forfait_Nb_Jour*100))::Numeric As MontantParJour "
+            Sql = "  SELECT (Forfait_Mnt_1jRO::float8 / 100) As Forfait_Mnt_1jRO, (Forfait_Mnt_Forfait::float8/(Forfait_Nb_Jour*100))::Numeric As MontantParJour "
             Sql += " FROM DRC_Forfait "
             Sql += " WHERE Forfait_Id = " & drSousCreance("Forfait_Id")
             If Not BDD.ExecuteSelect(Sql, "Forfait", dst, False) Then
@@ -286,7 +286,7 @@ There_is_new_sous_creance:
             Dim JourTotAnte As Integer
             JourTotAnte = drSousCreance("SousCreance_Nb_Jour")
             'Sélection du nombre de jour et du montant forfaitaire
-            Sql = "  SELECT SUM(RO_Jour) AS Total_RO_Jour, SUM(RO_Mnt_Ro) AS Total_RO_Mnt_Ro "
+            Sql = "  SELECT COALESCE(SUM(RO_Jour), 0) AS Total_RO_Jour, COALESCE(SUM(RO_Mnt_Ro), 0) AS Total_RO_Mnt_Ro "
             Sql += " FROM DRC_RO "
             Sql += " WHERE SousCreance_Id = " & SousCreance_Id_changed
             ' Only positive-day ROs count toward the totals.
