@@ -31,9 +31,12 @@ Partial Public Class Data
 					dsTag.ReadXml(New System.IO.StringReader(CStr(oConfigTag)))
 					If dsTag.Tables.Contains("config") AndAlso dsTag.Tables("config").Rows.Count > 0 Then
 						Dim iBorne As Short
-						Dim iClientId As Integer = CInt(dsTag.Tables("config").Rows(0)("clientId"))
-						Dim sClientKey As String = CStr(dsTag.Tables("config").Rows(0)("clientKey"))
-						iBorne = CShort(dsTag.Tables("config").Rows(0)("borneResaMySodexo"))
+						Dim sClientId As String = V57_LireValeurConfig(dsTag.Tables("config").Rows(0), "clientId")
+						Dim sBorne As String = V57_LireValeurConfig(dsTag.Tables("config").Rows(0), "borneResaMySodexo")
+						Dim iClientId As Integer
+						If sClientId.Trim() <> "" Then iClientId = CInt(sClientId)
+						Dim sClientKey As String = V57_LireValeurConfig(dsTag.Tables("config").Rows(0), "clientKey")
+						If sBorne.Trim() <> "" Then iBorne = CShort(sBorne)
 
 						' A zero id, blank key or zero kiosk value skips that column's update, so
 						' the value already stored is kept, not cleared.
@@ -54,6 +57,13 @@ Partial Public Class Data
 			Next
 		End If
 		Return True
+	End Function
+
+	Private Shared Function V57_LireValeurConfig(ByVal row As DataRow, ByVal sColonne As String) As String
+		If Not row.Table.Columns.Contains(sColonne) OrElse IsDBNull(row(sColonne)) Then
+			Return ""
+		End If
+		Return CStr(row(sColonne))
 	End Function
 
 #End Region
