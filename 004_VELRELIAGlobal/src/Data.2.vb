@@ -97,6 +97,8 @@ Partial Public Class Data
             End If
         End If
 
+        ' The code is cut to 50 characters before the lookup and the insert.
+        If Divcod.Length > 50 Then Divcod = Divcod.Substring(0, 50)
         ' Vérifie si la division en cours appartient déjà à la base
         Sql = " SELECT Division_Id, Etab_Id, Division_Divcod "
         Sql &= " FROM TSF_Division "
@@ -108,6 +110,7 @@ Partial Public Class Data
             Variables.Trace.AddToLogFile("GetDivisionId1 - " & Sql)
         Else
             If ds.Tables(0).Rows.Count > 0 Then 'Si la Division existe déjà, donc on retourne son Id
+                If Connect Then BDD.CommitTransaction(False) : BDD.Close()
                 Return ds.Tables(0).Rows(0).Item("Division_Id") 'Sortie
             Else
                 ' The key is reserved through NextId before the insert. The dataset is reused,
@@ -123,6 +126,7 @@ Partial Public Class Data
                         If Not BDD.ExecuteSelect("SELECT Min(Etab_Id) FROM TSF_Etab", "Etab_Id", ds, False) Then
                             MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Warning)
                             Variables.Trace.AddToLogFile("SelectEtabId - " & Sql)
+                            If Connect Then BDD.RollbackTransaction(False) : BDD.Close()
                             Exit Function
                         Else
                             If ds.Tables("Etab_Id").Rows.Count > 0 Then 'Si on a un établissement dans la base
@@ -138,9 +142,6 @@ Partial Public Class Data
                     ' label.
                     If Divcod.Length > 20 Then 'On a une division qui est trop longue pour tenir dans le champ Divlib  
                         LibMax = Divcod.Substring(0, 20)
-                        If Divcod.Length > 50 Then
-                            Divcod = Divcod.Substring(0, 50)
-                        End If
                     End If
 
                     'Maintenant ajouter cette division à la base
@@ -176,6 +177,7 @@ Partial Public Class Data
             End If
         End If
         ' -1 is returned when a select or the insert failed.
+        If Connect Then BDD.RollbackTransaction(False) : BDD.Close()
         Return -1
     End Function
 

@@ -569,7 +569,7 @@ Partial Public Class Data
     ''' <summary>
     ''' Returns the regime id for an exact label and creates the regime when it is missing. With
     ''' Connect, the connection and transaction are opened here, and they are committed and
-    ''' closed after an insert.
+    ''' closed before the function returns.
     ''' </summary>
     Public Shared Function GetRegimeId(ByVal Regime_Lib As String, Optional ByVal Connect As Boolean = False) As Integer
 
@@ -590,6 +590,8 @@ Partial Public Class Data
             End If
         End If
 
+        ' The label is cut to 30 characters before the lookup and the insert.
+        If Regime_Lib.Length > 30 Then Regime_Lib = Regime_Lib.Substring(0, 30)
         req = " SELECT Regime_Id, Regime_Lib "
         req += " FROM TSF_Regime "
         req += " WHERE Regime_Lib = " & Convert.ToTxtBDD(Regime_Lib)
@@ -598,7 +600,22 @@ Partial Public Class Data
             Variables.Trace.AddToLogFile("GetRegimeId1 - " & req)
         Else
             ' 3- on recupere le Regime_Id si trouvé
-            If ds.Tables(0).Rows.Count > 0 Then Return ds.Tables(0).Rows(0).Item("regime_Id")
+            If ds.Tables(0).Rows.Count > 0 Then
+                Regime_Id = ds.Tables(0).Rows(0).Item("regime_Id")
+                If Connect Then
+                    'commit transaction
+                    If Not BDD.CommitTransaction(False) Then
+                        MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        Return -1
+                    End If
+                    'close connexion
+                    If Not BDD.Close Then
+                        MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        Return -1
+                    End If
+                End If
+                Return Regime_Id
+            End If
             ' 4- Regime inexistant, on le créé et on recupere son Regime_Id
             If Not BDD.ExecuteSelect("SELECT NextId('TSF_Regime')", "Regime_Id", ds, False) Then
                 MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
@@ -607,8 +624,6 @@ Partial Public Class Data
                 ' ds may still hold the lookup table, so the new id is read by table name
                 ' rather than by index.
                 Regime_Id = ds.Tables("Regime_Id").Rows(0).Item(0)
-                ' The label is cut to 30 characters before the insert.
-                If Regime_Lib.Length > 30 Then Regime_Lib = Regime_Lib.Substring(0, 30)
                 req = " INSERT INTO TSF_Regime (Regime_Id, Regime_Lib "
                 req += "  ) VALUES ("
                 req += Regime_Id & ","
@@ -635,6 +650,10 @@ Partial Public Class Data
         End If
 
         ' Every failure path that only logs ends here with -1.
+        If Connect Then
+            BDD.RollbackTransaction(False)
+            BDD.Close()
+        End If
         Return -1
 
     End Function
