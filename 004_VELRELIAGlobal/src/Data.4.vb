@@ -193,6 +193,7 @@ Partial Public Class Data
         _Sql &= " WHERE Journal_Piece IS NOT Null "
         _Sql &= "   AND Bfm_Id IS Null "
         _Sql &= "   AND Hote_Id = " & Hote_Id & " "
+        _Sql &= " ORDER BY Journal_Date_Heure_Action, Journal_Piece "
         If Not BDD.ExecuteSelect(_Sql, "Liste", _Result) Then
             MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return TypeSuppression.NonSupprimable
