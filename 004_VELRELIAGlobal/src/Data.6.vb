@@ -262,7 +262,7 @@ Partial Public Class Data
 #Region "GetHeureTraitementParDefaut"
   Public Shared Function GetHeureTraitementParDefaut() As String
     ' The string "0000" converts to 0. With no establishment configured, the default time is
-    ' therefore 02:00.
+    ' therefore 01:00.
     Dim Code2p5 As Integer = "0000"
     Dim ListeEtab As Dictionary(Of Int64, TSF_EtabConfig)
 
@@ -280,11 +280,10 @@ Partial Public Class Data
       ' l'heure pile). Cette heure est calculée à partir du code du premier établissement.
       Dim LesSecondes As Integer
       Dim LHeure_De_Traitement As Date
-      ' The base time is already 01:00 and 3600 more seconds are added on top, so the result is
-      ' 02:00 plus 3 seconds per code unit. For example, code 120 gives 3600 + 360 = 3960 s, which
-      ' is 02:06. "HH:mm" keeps only the time of day, so a total of 24 h or more wraps past
-      ' midnight.
-      LesSecondes = 3600 + 3 * Code2p5
+      ' The base time is 01:00, so the result is 01:00 plus 3 seconds per code unit. For example,
+      ' code 120 gives 360 s, which is 01:06. "HH:mm" keeps only the time of day, so a total of
+      ' 24 h or more wraps past midnight.
+      LesSecondes = 3 * Code2p5
       LHeure_De_Traitement = New Date(1, 1, 1, 1, 0, 0)
       GetHeureTraitementParDefaut = LHeure_De_Traitement.AddSeconds(LesSecondes).ToString("HH:mm")
     Catch ex As Exception
