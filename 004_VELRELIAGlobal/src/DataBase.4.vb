@@ -129,7 +129,7 @@ Partial Public Class DataBase
         ' the letters plus a new random number until no TSF_Hote row matches.
         sSQL &= " LOOP" & vbNewLine
         sSQL &= "   --Test si le mot de passe n'est pas déjà attribué" & vbNewLine
-        sSQL &= "   SELECT Hote_Pwd INTO Result FROM TSF_Hote WHERE Hote_Pwd = quote_ident(sPassWord);" & vbNewLine
+        sSQL &= "   SELECT Hote_Pwd INTO Result FROM TSF_Hote WHERE Hote_Pwd = sPassWord;" & vbNewLine
         sSQL &= "   --Sortie si mot de passe non attribué" & vbNewLine
         sSQL &= "   EXIT WHEN Result IS NULL;" & vbNewLine
         sSQL &= "   --Regénère un numéro aléatoire" & vbNewLine
