@@ -174,10 +174,10 @@ Partial Public Class DataBase
         sSQL.AppendLine("SELECT Hote_Pwd INTO Result FROM TSF_Hote WHERE Hote_Pwd = sPassWord; ")
         sSQL.AppendLine("   ELSIF UPPER(_fieldName) = UPPER('HoteEspaceNum_Pwd') OR UPPER(_fieldName) = UPPER('HoteEspaceNum_Login') THEN ")
         sSQL.AppendLine("--Test si le mot de passe n'est pas déjà attribué")
-        sSQL.AppendLine("SELECT _fieldName INTO Result FROM INT_HoteEspaceNum WHERE _fieldName = sPassWord; ")
+        sSQL.AppendLine("EXECUTE 'SELECT ' || quote_ident(lower(_fieldName)) || ' FROM INT_HoteEspaceNum WHERE ' || quote_ident(lower(_fieldName)) || ' = $1' INTO Result USING sPassWord; ")
         sSQL.AppendLine("ELSIF UPPER(_fieldName) = UPPER('NpdcHote_Pwd') OR UPPER(_fieldName) = UPPER('NpdcHote_Login') THEN ")
         sSQL.AppendLine("--Test si le mot de passe n'est pas déjà attribué")
-        sSQL.AppendLine("SELECT _fieldName INTO Result FROM COL_NpdcHote WHERE _fieldName = sPassWord;")
+        sSQL.AppendLine("EXECUTE 'SELECT ' || quote_ident(lower(_fieldName)) || ' FROM COL_NpdcHote WHERE ' || quote_ident(lower(_fieldName)) || ' = $1' INTO Result USING sPassWord;")
         sSQL.AppendLine("   ELSE ")
         ' An unrecognised field name leaves the loop at once, and the function returns an empty
         ' string.
