@@ -37,13 +37,16 @@ Public Class MaintenanceJobsTests
 
     <Fact>
     Public Sub UpgradeDataBase_sauvegarde_puis_passe_de_53_a_57()
-        Dim bdd = Base57("velrelia_j09_maj")
+        Dim bdd = InitGlobal("velrelia_j09_maj", "CREATE INDEX ix_etab_nom1 ON TSF_Etab (Etab_Nom); CREATE INDEX ix_etab_nom2 ON TSF_Etab (Etab_Nom)")
+        MettreA57()
         Assert.Equal("57", Version(bdd))
         Dim sauvegarde As New FileInfo(Path.Combine(Variables.AppDir, "Temp", "velrelia_j09_maj_V53.backup"))
         Assert.True(sauvegarde.Length > 0 AndAlso sauvegarde.LastWriteTime > Now.AddMinutes(-1))
         ' V54 moved the school-year month to the parameters; the synchronisation functions exist.
         Assert.Equal("8", Valeur(bdd, "SELECT Parametre_Valeur FROM ZZZ_Parametre WHERE Parametre_Nom = 'MoisDebutAnneeSco'"))
         Assert.Equal("7", Valeur(bdd, "SELECT COUNT(*) FROM pg_proc WHERE proname LIKE 'importtable%'"))
+        ' Of two identical indexes one stays; the index V54 adds beside the primary key of COL_IdfBaremeTarif goes.
+        Assert.Equal("ix_etab_nom1", Valeur(bdd, "SELECT string_agg(indexname, ',') FROM pg_indexes WHERE indexname IN ('ix_etab_nom1', 'ix_etab_nom2', 'fki_col_idfbaremetarif__tsc_bareme')"))
     End Sub
 
     <Fact>
@@ -51,6 +54,11 @@ Public Class MaintenanceJobsTests
         ' The rights counter lags behind TSF_DroitGroupe: the id V55 draws is taken.
         Dim bdd = InitGlobal("velrelia_j09_majko", "INSERT INTO TSF_DroitGroupe VALUES (1, 1, 180, 2, NULL)")
         Outil("SauveTS.exe")
+        ' The backup tool fails (pg_dump refused): no step runs.
+        Environment.SetEnvironmentVariable("PGPASSWORD", "faux")
+        Assert.False(Global.VELRELIA.Global.DataBase.UpgradeDataBase(53))
+        Environment.SetEnvironmentVariable("PGPASSWORD", "postgres")
+        Assert.Equal("53", Version(bdd))
         Assert.False(Global.VELRELIA.Global.DataBase.UpgradeDataBase(53))
         Variables.BDD.Close() ' the failed step leaves its transaction open
         ' V54 stays applied; nothing of V55 (its notify function) nor of the final repairs (importtable) is there.

@@ -39,8 +39,12 @@ Partial Public Class DataBase
         ' This blocks until the backup tool exits, so no upgrade step starts while the backup file
         ' is still being written.
         pSave.WaitForExit()
+        Dim nCodeSortie As Integer = pSave.ExitCode
+        pSave.Dispose()
 
         If Not (VELRELIA.Global.Variables.fMain Is Nothing) Then VELRELIA.Global.Variables.fMain.SetStatusMessage("")
+
+        If nCodeSortie <> 0 Then Throw New Exception("La sauvegarde de la base a échoué.")
 
         Return sNomComplet
     End Function
@@ -90,8 +94,8 @@ Partial Public Class DataBase
         If Version < 57 AndAlso Not UpgradeV57() Then GoTo SortieFonction
 
 
-        If Not VELRELIA.Global.Variables.BDD.Open() Then Return False
-        If Not VELRELIA.Global.Variables.BDD.BeginTransaction(False) Then Return False
+        If Not VELRELIA.Global.Variables.BDD.Open() Then GoTo SortieFonction
+        If Not VELRELIA.Global.Variables.BDD.BeginTransaction(False) Then GoTo SortieFonction
 
         ' Deleting the remote tables and the six imports share one transaction, and tables are
         ' deleted before they are imported. A failure jumps out before the commit.
@@ -103,8 +107,8 @@ Partial Public Class DataBase
         If Not BaguetteMagique.Maj_Function_ImportTables5() Then GoTo SortieFonction
         If Not BaguetteMagique.Maj_Function_ImportTables6() Then GoTo SortieFonction
 
-        If Not VELRELIA.Global.Variables.BDD.CommitTransaction() Then Return False
-        If Not VELRELIA.Global.Variables.BDD.Close() Then Return False
+        If Not VELRELIA.Global.Variables.BDD.CommitTransaction() Then GoTo SortieFonction
+        If Not VELRELIA.Global.Variables.BDD.Close() Then GoTo SortieFonction
 
         'Il faut enlever les index en double ( dû à la fonction ci-dessus)
         If Not SupprimerIndexEnDouble() Then GoTo SortieFonction
@@ -234,9 +238,16 @@ SortieFonction:
         sSQL &= "         HAVING COUNT(*) > 1"
         sSQL &= "       )"
         ' Indexes that back a constraint, such as primary keys and unique constraints, are left
-        ' out because PostgreSQL refuses DROP INDEX on them. Every other member of a duplicate
-        ' group is selected, not all but one.
+        ' out because PostgreSQL refuses DROP INDEX on them. In a duplicate group with no such
+        ' index, the index with the smallest name is kept.
         sSQL &= "   AND i.indexname NOT IN (SELECT conname FROM pg_constraint)"
+        sSQL &= "   AND i.indexname NOT IN"
+        sSQL &= "       ( SELECT MIN(indexname)"
+        sSQL &= "         FROM pg_indexes"
+        sSQL &= "         WHERE schemaname = 'public'"
+        sSQL &= "         GROUP BY tablename, substring(indexdef from POSITION('USING btree (' IN indexdef) + 4)"
+        sSQL &= "         HAVING bool_and(indexname NOT IN (SELECT conname FROM pg_constraint))"
+        sSQL &= "       )"
         If Not VELRELIA.Global.Variables.BDD.ExecuteSelect(sSQL, "IndexASupprimer", ds, False) Then
             Return False
         End If
