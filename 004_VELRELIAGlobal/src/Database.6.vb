@@ -740,7 +740,7 @@ Partial Public Class DataBase
         sql.AppendLine("FROM dblink(Connect, 'SELECT * FROM COL_IdfTypeJustQf')")
         sql.AppendLine("AS Table1(")
         sql.AppendLine("  code varchar(10),")
-        sql.AppendLine("  libelle varchar(10)")
+        sql.AppendLine("  libelle varchar(100)")
         sql.AppendLine(");")
         sql.AppendLine(" INSERT INTO RTD_Config")
         sql.AppendLine(" SELECT *")
