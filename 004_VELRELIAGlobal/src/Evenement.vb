@@ -199,7 +199,7 @@ Public Class Evenement
     End Function
 
     Public Shared Function SetNote(ByVal _sNote As String) As Boolean
-        SetNote(0, _sNote)
+        Return SetNote(0, _sNote)
     End Function
 
     Public Shared Function SetNote(ByVal _IdNote As Integer, ByVal _sNote As String) As Boolean
