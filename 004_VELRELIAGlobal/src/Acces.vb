@@ -1302,6 +1302,7 @@ PassageKo:
       If _MessageErreur Then
         MessageBox.Show(_BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
       End If
+      _BDD.Close()
       Return False
     End If
 
@@ -1324,6 +1325,7 @@ PassageKo:
       If _MessageErreur Then
         MessageBox.Show(_BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
       End If
+      _BDD.Close()
       Return False
     End If
 

@@ -361,6 +361,7 @@ Public Class Photocop
             If _MessageErreur = True Then
                 MessageBox.Show(_BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             End If
+            _BDD.Close()
             Return False
         End If
 
@@ -370,6 +371,7 @@ Public Class Photocop
             If _MessageErreur = True Then
                 MessageBox.Show(_BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             End If
+            _BDD.Close()
             Return False
         Else
             JournalId = DSet.Tables(0).Rows(0).Item(0)
@@ -404,6 +406,7 @@ Public Class Photocop
             If _MessageErreur = True Then
                 MessageBox.Show(_BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             End If
+            _BDD.Close()
             Return False
         End If
 
