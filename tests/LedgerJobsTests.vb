@@ -286,6 +286,10 @@ Public Class LedgerJobsTests
     Public Sub Nouveau_compte_bancaire_principal_supprime_la_RUM()
         Init("rib", Mandat & "UPDATE TSC_HoteSepa SET HoteSepa_Rum = 'FR12ZZZ123456-100-240902120000', HoteSepa_PreviousRum = 'FR12ZZZ123456-100-240902120000';")
         Assert.True(Variables.BDD.Open())
+        ' A refused BIC leaves the principal account and the mandate as they were.
+        Assert.False(Hote.ModifierCoordonneesBancairesPrincipales(100, "30004000010001234567830", "FR7630004000010001234567830", "BNPA", "MARTIN Léa", -1, "BNP PARIBAS", False))
+        Assert.True(Sepa.HasRum(100))
+        Assert.Equal(True, Valeur("SELECT HoteRib_Rib_Principal FROM TSC_HoteRib WHERE HoteRib_Id = 901"))
         Assert.True(Hote.ModifierCoordonneesBancairesPrincipales(100, "30004000010001234567830", "FR7630004000010001234567830", "BNPAFRPPXXX", "MARTIN Léa", -1, "BNP PARIBAS", False))
         Assert.True(Variables.BDD.Close())
 

@@ -370,21 +370,6 @@ Public Class Hote
 				End If
 			Next
 
-			' The principal flag is cleared on all of this person's rows only when the entry
-			' matches no row or matches a row that is not already principal. Re-saving the current
-			' principal RIB leaves the flags and the RUM alone.
-			If drLigne Is Nothing OrElse drLigne.Item("HoteRib_Rib_Principal") = False Then
-				' le RIB qu'on va set principal n'est pas modifié !
-				If Not BDD.ExecuteUpdate("UPDATE TSC_HoteRib SET HoteRib_Rib_Principal = False WHERE Hote_Id = " & Hote_Id, False) Then Throw New Exception(BDD.ErrorMessage)
-				' The RUM is deleted if the person already had at least one RIB row, or if
-				' Sepa.IsRumDifferenteDePreviousRum returns False. With no rows and a True result,
-				' it is kept.
-				If dsRib.Tables("HoteRib").Rows.Count > 0 OrElse Not Sepa.IsRumDifferenteDePreviousRum(Hote_Id) Then
-					' il y a un RIB principal, on supprime donc le RUM
-					If Not Sepa.SupprimerRUM(Hote_Id) Then Throw New Exception(BDD.ErrorMessage)
-				End If
-			End If
-
 			' A RIB of exactly 23 characters is required only when the IBAN is a 27-character
 			' French one.
 			If sRIB.Length <> 23 And sIBAN.Length = 27 And sIBAN.StartsWith("FR") Then Throw New Exception("'" & sRIB & "' n'est pas un RIB valide.")
@@ -409,6 +394,21 @@ Public Class Hote
 			' other checks.
 			EtabPayeurId = Data.GetEtabPayeurId(EtabPayeur_Lib, sBIC, CInt(sRIB.Substring(0, 5)), True)
 			If EtabPayeurId < 1 Then Throw New Exception("Erreur lors de la préparation de l'établissement payeur '" & EtabPayeur_Lib & "'")
+
+			' The principal flag is cleared on all of this person's rows only when the entry
+			' matches no row or matches a row that is not already principal. Re-saving the current
+			' principal RIB leaves the flags and the RUM alone.
+			If drLigne Is Nothing OrElse drLigne.Item("HoteRib_Rib_Principal") = False Then
+				' le RIB qu'on va set principal n'est pas modifié !
+				If Not BDD.ExecuteUpdate("UPDATE TSC_HoteRib SET HoteRib_Rib_Principal = False WHERE Hote_Id = " & Hote_Id, False) Then Throw New Exception(BDD.ErrorMessage)
+				' The RUM is deleted if the person already had at least one RIB row, or if
+				' Sepa.IsRumDifferenteDePreviousRum returns False. With no rows and a True result,
+				' it is kept.
+				If dsRib.Tables("HoteRib").Rows.Count > 0 OrElse Not Sepa.IsRumDifferenteDePreviousRum(Hote_Id) Then
+					' il y a un RIB principal, on supprime donc le RUM
+					If Not Sepa.SupprimerRUM(Hote_Id) Then Throw New Exception(BDD.ErrorMessage)
+				End If
+			End If
 
 			' A new row becomes the principal one, with a NULL payment code and both Cmc7 and
 			' direct debit authorisation set to False.
@@ -621,7 +621,7 @@ Public Class Hote
 				sSQL &= "   INNER JOIN TSC_Tarif USING (Tarif_Id) "
 				sSQL &= " WHERE Appli_Id = " & 3
 				sSQL &= " AND Hote_Id = " & Hote_Id
-				If Not BDD.ExecuteSelect(sSQL, "HoteTarif", dsHoteTarifs, False) Then Return False
+				If Not BDD.ExecuteSelect(sSQL, "HoteTarif", dsHoteTarifs, False) Then Throw New Exception(BDD.ErrorMessage)
 
 				' Si l'élève n'a pas de tarif espace numerique
 				If dsHoteTarifs.Tables(0).Rows.Count = 0 Then
@@ -629,7 +629,7 @@ Public Class Hote
 					sSQL &= " FROM TSC_Tarif "
 					sSQL &= "   INNER JOIN TSC_Prix USING (Tarif_Id) "
 					sSQL &= " WHERE Appli_Id = " & 3
-					If Not BDD.ExecuteSelect(sSQL, "ListeTarif", dsTarifs, False) Then Return False
+					If Not BDD.ExecuteSelect(sSQL, "ListeTarif", dsTarifs, False) Then Throw New Exception(BDD.ErrorMessage)
 
 					'Par défaut le tarif 100%
 					Tarif_Id = -1
@@ -652,7 +652,7 @@ Public Class Hote
 						sSQL &= " ) VALUES ("
 						sSQL &= Hote_Id & "," & Tarif_Id & ")"
 
-						If Not BDD.ExecuteInsert(sSQL, False) Then Return False
+						If Not BDD.ExecuteInsert(sSQL, False) Then Throw New Exception(BDD.ErrorMessage)
 					End If
 				End If
 			End If
