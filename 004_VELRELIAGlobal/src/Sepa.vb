@@ -289,6 +289,7 @@ Public Class Sepa
         If bTransactionOuverte Then
             If Not BDD.RollbackTransaction(False) Then
                 MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                BDD.Close()
                 Return False
             End If
 
