@@ -77,6 +77,12 @@ Public Class LedgerJobsTests
         Assert.Equal(2000, Journal.GetSoldeCompte(41, 100, New Date(2024, 3, 6)))
         Assert.Equal(-2000, Journal.GetSoldeCompte(cpt5, 100))
         Assert.Equal(1650, Journal.GetSolde(100, Nothing))
+
+        ' Each account's movements count from its own last snapshot: 41 from 5 March, 42 from 1 March.
+        Assert.True(_Bdd.ExecuteInsert("INSERT INTO TSC_Compte (Compte_Id, Compte_Lib, Compte_Cpt_Affect) VALUES (42, 'Aides', '4112');" &
+            "INSERT INTO TSC_HoteCompte (Compte_Id, Hote_Id, HoteCompte_Solde, HoteCompte_Date) VALUES (41, 100, 2000, '2024-03-05'), (42, 100, 0, '2024-03-01');" &
+            "INSERT INTO TSC_Journal (Journal_Id, Hote_Id, Journal_Piece, Journal_Mnt_Credit, Journal_Acte, Journal_Date_Heure_Action, Compte_Id) VALUES (990, 100, 90, 500, 1001, '2024-03-03 10:00', 42);"), _Bdd.ErrorMessage)
+        Assert.Equal(2150, Journal.GetSolde(100, Nothing))
     End Sub
 
     <Fact>

@@ -113,7 +113,16 @@ Partial Public Class Journal
       sSql &= " AND Journal_Date_Heure_Action < " & VELRELIA.Conversion.Convert.ToDateBDD(_DateSolde)
     End If
     If Not IsDBNull(dsDateSoldePrecedent.Tables(0).Rows(0).Item(0)) Then
-      sSql &= " AND Journal_Date_Heure_Action >= " & VELRELIA.Conversion.Convert.ToDateBDD(CDate(dsDateSoldePrecedent.Tables(0).Rows(0).Item(0)).AddDays(1)) & " "
+      sSql &= " AND Journal_Date_Heure_Action >= COALESCE( "
+      sSql &= "   (SELECT MAX(HC.HoteCompte_Date)+1 "
+      sSql &= "    FROM TSC_HoteCompte AS HC "
+      sSql &= "    WHERE HC.Compte_Id = TSC_Journal.Compte_Id "
+      sSql &= "      AND HC.Hote_Id = TSC_Journal.Hote_Id "
+      If _DateSolde <> Nothing Then
+        sSql &= "      AND HC.HoteCompte_Date < " & VELRELIA.Conversion.Convert.ToDateBDD(_DateSolde)
+      End If
+      sSql &= "   ) "
+      sSql &= "   , '0001-01-01 00:00:00') "
     End If
 
     Dim dsDebitCredit As New DataSet
@@ -353,7 +362,7 @@ Fin:
     sSql &= "   AND Hote_Id = " & _Hote_Id & " "
     sSql &= "   AND JournalCreance_Id IS Null "
     sSql &= " GROUP BY Compte_Lib, TSC_Compte.Compte_Id, Compte_Cpt_Affect, Compte_Lib) "
-    sSql &= " UNION "
+    sSql &= " UNION ALL "
     sSql &= " (SELECT (TSC_Compte.Compte_Lib || ' - ' || TSC_Compte.Compte_Cpt_Affect) As Compte_Lib, TSC_Compte.Compte_Id, "
     sSql &= "         SUM(Journal_Mnt_Credit) AS Credit, SUM(Journal_Mnt_Debit) AS Debit "
     sSql &= " FROM TSC_Journal "
