@@ -145,7 +145,7 @@ Partial Public Class Journal
                                 '-- Vérification par montant
                                 Dim _iMntConso As Integer
 
-                                _iMntConso = GetTotal(_Appli, _Hote_Id, _Usage, _dateDebutQuota, _dateFinQuota, row("Quota_Borne"))
+                                _iMntConso = GetTotal(_Appli, _Hote_Id, iUsage, _dateDebutQuota, _dateFinQuota, row("Quota_Borne"))
 
                                 If iUsage = -1 Then
                                     _Montant = Math.Max(_Montant, _MontantTous)
