@@ -83,6 +83,12 @@ Public Class LedgerJobsTests
             "INSERT INTO TSC_HoteCompte (Compte_Id, Hote_Id, HoteCompte_Solde, HoteCompte_Date) VALUES (41, 100, 2000, '2024-03-05'), (42, 100, 0, '2024-03-01');" &
             "INSERT INTO TSC_Journal (Journal_Id, Hote_Id, Journal_Piece, Journal_Mnt_Credit, Journal_Acte, Journal_Date_Heure_Action, Compte_Id) VALUES (990, 100, 90, 500, 1001, '2024-03-03 10:00', 42);"), _Bdd.ErrorMessage)
         Assert.Equal(2150, Journal.GetSolde(100, Nothing))
+
+        ' A refund on a past day: both halves of the piece carry that day.
+        Assert.True(Variables.BDD.BeginTransaction())
+        Dim pieceRemb As Integer = Journal.InsertRemboursementSimple(100, 500, 0, "Remboursement", New Date(2024, 3, 7), 41, cpt5)
+        Assert.True(Variables.BDD.CommitTransaction())
+        Assert.Equal("2024-03-07 00:00:00|2", Valeur("SELECT MIN(Journal_Date_Heure_Action)::text || '|' || COUNT(*) FROM TSC_Journal WHERE Journal_Piece = " & pieceRemb & " AND Journal_Date_Heure_Action = '2024-03-07'"))
     End Sub
 
     <Fact>

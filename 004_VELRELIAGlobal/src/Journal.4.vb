@@ -110,7 +110,7 @@ Partial Public Class Journal
         Dim _NumPiece As Integer = rsPiece.Tables(0).Rows(0).Item(0)
 
         If InsertDebitJournal(_Hote_Id, _NumPiece, MontantRemboursement, HoteMode, Acte.Remboursement, Detail, DateAction, Compte_A_Debiter, &H7C7B, 0) < 1 Then Return -1
-        If InsertCreditJournal(_Hote_Id, _NumPiece, MontantRemboursement, HoteMode, Acte.Remboursement, Detail, Now, Compte_A_Crediter, &H7C7B, 0) < 1 Then Return -1
+        If InsertCreditJournal(_Hote_Id, _NumPiece, MontantRemboursement, HoteMode, Acte.Remboursement, Detail, DateAction, Compte_A_Crediter, &H7C7B, 0) < 1 Then Return -1
 
         Evenement.SetEvenFiche(_Hote_Id, Acte.Remboursement, "Remboursement de " & Convert.AmountToDecimal(MontantRemboursement) & " " & VELRELIA.Environnement.Environnement.GetCurrencySymbol() & " (Pièce : " & _NumPiece & ")")
 
