@@ -62,21 +62,21 @@ Partial Public Class Journal
         '----------------------------------------------------------------------------------------------------------------
         Sql = "  UPDATE TSF_Jet "
         Sql &= " SET "
-        Sql &= "   Tarif_Mnt = (SELECT TSC_Prix.Prix_Montant "
+        Sql &= "   Tarif_Mnt = COALESCE((SELECT TSC_Prix.Prix_Montant "
         Sql &= "                FROM TSC_Prix "
         Sql &= "                WHERE TSC_Prix.Tarif_Id = TSF_Jet.Tarif_Id "
         ' The quota subquery must return at most one row per card, or the statement fails.
-        ' With no matching price or quota the result is NULL.
+        ' With no matching price or quota the current price is kept.
         Sql &= "                  AND TSC_Prix.Prix_Usage = (SELECT TSF_Quota.Quota_Usage FROM TSF_Quota WHERE TSF_Quota.Jet_Id = TSF_Jet.Jet_Id) "
         Sql &= "                ORDER BY Prix_Id "
-        Sql &= "                LIMIT 1) "
+        Sql &= "                LIMIT 1), TSF_Jet.Tarif_Mnt) "
         If Not Variables.BDD.ExecuteUpdate(Sql, False) Then
             MessageBox.Show(Variables.BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
         End If
 
         ' From here on Tarif_Mnt can never be NULL. The statement fails, and the routine
-        ' stops, if the price update above left any card without a matching price or quota.
+        ' stops, if any card still has no price after the price update above.
         ' Later updates keep the old value with COALESCE instead of writing NULL.
         Sql = " ALTER TABLE tsf_jet ALTER COLUMN tarif_mnt SET NOT NULL;" & vbCrLf
         If Not Variables.BDD.ExecuteCommand(Sql, False) Then
@@ -260,13 +260,13 @@ Partial Public Class Journal
             Sql &= VELRELIA.Conversion.Convert.ToDateBDD(CStr(drJournal("Journal_Date_Heure"))) & ", "
             Sql &= VELRELIA.Conversion.Convert.ToDateBDD(CStr(drJournal("Journal_Date_Heure_Action"))) & ", "
             Sql &= drJournal("Jet_Id") & ", "
-            ' NULL values are written through SiDbNull rather than as NULL.
-            Sql &= VELRELIA.Conversion.Convert.SiDbNull(drJournal("Hote_Id"), VELRELIA.Conversion.Convert.RetourDbNull.Zero) & ", "
+            ' NULL values of Hote_Id and Bfm_Id stay NULL; the other columns go through SiDbNull.
+            Sql &= IIf(IsDBNull(drJournal("Hote_Id")), "Null", drJournal("Hote_Id")) & ", "
             Sql &= VELRELIA.Conversion.Convert.SiDbNull(drJournal("Journal_Anomalie"), VELRELIA.Conversion.Convert.RetourDbNull.Zero) & ", "
             Sql &= VELRELIA.Conversion.Convert.SiDbNull(drJournal("Journal_Local"), VELRELIA.Conversion.Convert.RetourDbNull.Zero) & ", "
             Sql &= VELRELIA.Conversion.Convert.SiDbNull(drJournal("Journal_Num_Serie"), VELRELIA.Conversion.Convert.RetourDbNull.Zero) & ", "
             Sql &= drJournal("Journal_Passage_Ok") & ", "
-            Sql &= VELRELIA.Conversion.Convert.SiDbNull(drJournal("Bfm_Id"), VELRELIA.Conversion.Convert.RetourDbNull.Zero) & " "
+            Sql &= IIf(IsDBNull(drJournal("Bfm_Id")), "Null", drJournal("Bfm_Id")) & " "
             Sql &= " ) "
             If Not Variables.BDD.ExecuteInsert(Sql, False) Then
                 MessageBox.Show(Variables.BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
