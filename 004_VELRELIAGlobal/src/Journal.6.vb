@@ -103,7 +103,7 @@ Partial Public Class Journal
             If CType(System.Convert.ChangeType(detailClo.Frm, detailClo.Frm.GetType), Object).resetTraitement Then
                 detailClo.Error = "Annulation du traitement en cours"
                 AnnulationCloture()
-                Exit Function
+                GoTo FinCloture
             End If
             '-----------------------------------------------------------------------------------
             ' Mise à jour du numéro du BFM dans TSC_EtabCompta
@@ -497,6 +497,8 @@ FinCloture:
 
                 If type = TypeHote.Stagiaire AndAlso CBool(Variables.ListParametre.Item("UseStagiaire").Parametre_Valeur) Then
                     'c'est ok, on vérifie ensuite
+                ElseIf type = TypeHote.Stagiaire Then
+                    Continue For
                 ElseIf type = TypeHote.TiersPayant Then
                     'les tiers payants sont traiter par la facturation en générale et n'ont rien a voir ici
                     Continue For
@@ -558,6 +560,7 @@ FinCloture:
 
             If BDD.ExecuteSelect(strSql, "DiskTG", myDbSet) = False Then
                 dCloture.Error = BDD.ErrorMessage
+                BDD.Close()
                 Return False
             End If
 
@@ -593,6 +596,7 @@ FinCloture:
                 End With
 
                 dCloture.Error = Message & vbCrLf & "Cloture impossible."
+                BDD.Close()
                 Return False
             End If
 
