@@ -344,6 +344,7 @@ Partial Public Class Journal
 
         Dim strSQL As String = "SELECT TSF_Hote.Hote_EleNom, TSF_Hote.Hote_ElePre, TSF_Hote.Hote_Carte, TSF_Hote.Hote_Carte2, TSF_Hote.Hote_EleCom, TSF_Etab.Etab_Nom, TSF_Division.Division_Divcod " & _
             "FROM TSC_Journal " & _
+            "INNER JOIN TSC_JournalResto ON TSC_Journal.Journal_Id = TSC_JournalResto.Journal_Id " & _
             "INNER JOIN TSF_Hote ON TSC_Journal.Hote_Id = TSF_Hote.Hote_Id " & _
             "INNER JOIN TSF_Etab ON TSF_Hote.Etab_Id = TSF_Etab.Etab_Id " & _
             "LEFT JOIN TSF_Division ON TSF_Hote.Division_Id = TSF_Division.Division_Id " & _
@@ -354,6 +355,8 @@ Partial Public Class Journal
         "AND TSC_Journal.Journal_Acte = " & Acte.ACCONTRCHARGE & " "
         strSQL = strSQL & _
         "AND TSC_Journal.Journal_Usage = " & _Usage & " "
+        strSQL = strSQL & _
+        "AND TSC_JournalResto.JournalResto_Borne = " & _Borne & " "
         ' Combined with the next condition, this gives the window [day, day + 1), which covers the
         ' whole day whatever the time part of _DateRepas.
         strSQL = strSQL & _
@@ -369,8 +372,8 @@ Partial Public Class Journal
         If Not BDD.ExecuteSelect(strSQL, "Passage", dtsData) Then
             MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End If
-        ' With no passage, the outputs are blanked and the type is reset to Eleve.
-        If dtsData.Tables(0).Rows.Count = 0 Then
+        ' With no passage or a failed read, the outputs are blanked and the type is reset to Eleve.
+        If dtsData.Tables.Count = 0 OrElse dtsData.Tables(0).Rows.Count = 0 Then
             _Hote_EleNom = ""
             _Hote_ElePre = ""
             _Hote_Carte = 0
