@@ -420,6 +420,7 @@ Public Class Kiosk
         ' Démarrer la transaction
         If Not BDD.BeginTransaction() Then
             MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            BDD.Close()
             Return 0
         End If
 
@@ -524,6 +525,7 @@ Public Class Kiosk
                     ' Close the database connection
                     If Not BDD.Close() Then
                         MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        Return Id
                     Else
 
                         Return Id ' Reussite 
@@ -536,6 +538,7 @@ Public Class Kiosk
         ' Annuler la transaction
         If Not BDD.RollbackTransaction(False) Then
             MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            BDD.Close()
             Return -1
         End If
 
@@ -908,6 +911,7 @@ Public Class Kiosk
                 If Not BDD.Open Then
                     Throw New Exception(BDD.ErrorMessage)
                 End If
+                Try
                 If Not BDD.BeginTransaction() Then
                     Throw New Exception(BDD.ErrorMessage)
                 End If
@@ -932,6 +936,11 @@ Public Class Kiosk
                 If Not BDD.CommitTransaction Then
                     Throw New Exception(BDD.ErrorMessage)
                 End If
+                Catch
+                    BDD.RollbackTransaction(False)
+                    BDD.Close()
+                    Throw
+                End Try
                 If Not BDD.Close Then
                     Throw New Exception(BDD.ErrorMessage)
                 End If

@@ -1613,6 +1613,7 @@ Public Class Reserv
             If _MessageErreur Then
                 MessageBox.Show(_BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             End If
+            _BDD.Close()
             Return False
         End If
 

@@ -264,6 +264,7 @@ Partial Public Class Resto
 		'Aller chercher l'Id de la dernière sauvegarde pour journal
 		If _BDD.BeginTransaction(False) = False Then
 			If _MessageErreur = True Then MessageBox.Show(_BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+			_BDD.Close()
 			Return False
 		End If
 
