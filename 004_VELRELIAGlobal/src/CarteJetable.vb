@@ -778,8 +778,8 @@ Public Class CarteJetable
         strSQL &= "                                      END "
         strSQL &= "                               FROM TSF_Jet WHERE TSF_Jet.Jet_Id = TSF_Quota.Jet_Id), Quota_Debut) "
 
-        If Not BDD.ExecuteUpdate(strSQL, False) Then
-            MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+        If Not _BDD.ExecuteUpdate(strSQL, False) Then
+            MessageBox.Show(_BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
         End If
 

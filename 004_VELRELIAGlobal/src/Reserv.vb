@@ -994,7 +994,7 @@ Public Class Reserv
                 ' charged against the balance. Bit = DayOfWeek + 1, so Sunday is bit 1 and
                 ' Saturday bit 7. This holds even when Hote_Mode is 0.
                 For Each repas As Date In dtReserv
-                    If IsBitTrue(dsHote.Tables(0).Rows(0)("HoteProfil_Forfait_Module"), repas.DayOfWeek + 1) Then
+                    If IsBitTrue(SiDbNull(dsHote.Tables(0).Rows(0)("HoteProfil_Forfait_Module"), RetourDbNull.Zero), repas.DayOfWeek + 1) Then
                         totalRepasReserv += 1
                     End If
                 Next
@@ -1513,7 +1513,7 @@ Public Class Reserv
 
         If Not _BDD.ExecuteStoredProcedure("SELECT NextId('RSV_Passage')", dsNextId, False) Then
             If _MessageErreur Then
-                MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                MessageBox.Show(_BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             End If
             Return False
         End If
