@@ -484,11 +484,10 @@ Partial Public Class Resto
         ' A price of 0, which equals Nothing, skips the division and hands the whole balance back
         ' in _ResteSolde.
         If _Tarif <> Nothing Then
-            ' Assigning the Double quotient to an Integer rounds to the nearest whole, ties to
-            ' even. A balance of 10 is 1000 centimes: a price of 300 gives 3, 400 gives 2 (2.5
-            ' rounds down), and 600 gives 2.
-            _NbPoints = _SoldeCompteCentimes / _Tarif
-            _ResteSolde = _NbPoints - _Tarif
+            ' Integer division drops any fraction of a meal. A balance of 10 is 1000 centimes: a
+            ' price of 300 gives 3, 400 gives 2, and 600 gives 1.
+            _NbPoints = _SoldeCompteCentimes \ _Tarif
+            _ResteSolde = (_SoldeCompteCentimes - _NbPoints * _Tarif) \ 100
         Else
             _NbPoints = 0
             _ResteSolde = _SoldeCompteCentimes / 100
