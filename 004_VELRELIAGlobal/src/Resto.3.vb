@@ -472,7 +472,7 @@ Partial Public Class Resto
             strSQL &= " WHERE " & conditions
             If Not String.IsNullOrEmpty(listUsage) Then strSQL &= " AND Prix_Usage IN (" & listUsage & ")"
             strSQL &= " AND HoteTarifPrix.Appli_Id = " & Appli.Cafeteria
-            strSQL &= " AND (Prix_Borne & " & numBorneCafet & " = " & numBorneCafet & ")"
+            strSQL &= " AND (Prix_Borne & " & 2 ^ (numBorneCafet - 1) & " = " & 2 ^ (numBorneCafet - 1) & ")"
         Else
             strSQL &= " WHERE CFT_Precommande.Precommande_Id = " & precommandeId
         End If
