@@ -35,6 +35,16 @@ Public Class DinerJobsTests
         "INSERT INTO TSC_Journal (Journal_Id, Hote_Id, Compte_Id, Journal_Mnt_Credit, Journal_Acte, Journal_Date_Heure_Action, Journal_Passage_Ok)" &
         " VALUES (NextId('TSC_Journal'), 10, 4, 500, 1001, '2025-01-02', true);"
 
+    ''' <summary>Quotas on: none allowed this week at the cafeteria for diner 10 (card enabled there, lunch at 3.00) nor at the self for 14, who both ate on Monday.</summary>
+    Private Const Quotas As String =
+        "UPDATE ZZZ_Parametre SET Parametre_Valeur = 'True' WHERE Parametre_Nom = 'UseQuota'; UPDATE TSF_HoteProfil SET HoteProfil_Cafeteria = 1 WHERE Hote_Id = 10;" &
+        "INSERT INTO TSC_Tarif VALUES (2, NULL, 3, 6, 'Cafet', NULL); INSERT INTO TSC_Prix VALUES (2, 2, 3, 300, 3); INSERT INTO TSC_HoteTarif VALUES (2, 10);" &
+        "INSERT INTO TSF_DroitResto VALUES (2, 3, 0, true, 3, NULL, 'Cafet'); INSERT INTO TSF_DroitRestoGrille SELECT 2, 2, 3, 3, g, g, g, g, g, g, g FROM repeat('1', 168) g; INSERT INTO TSF_HoteDroitResto VALUES (2, 10);" &
+        "INSERT INTO TSF_Quota (Quota_Id, Hote_Id, Appli_Id, Quota_Qte, Quota_Usage, Quota_Frequence) VALUES (1, 10, 3, 0, 3, 4), (2, 14, 1, 0, 3, 4);" &
+        "INSERT INTO TSC_Journal (Journal_Id, Hote_Id, Journal_Acte, Journal_Usage, Journal_Date_Heure_Action, Journal_Num_Serie, Journal_Passage_Ok)" &
+        " VALUES (NextId('TSC_Journal'), 10, 1008, 3, '2025-01-13 12:00', 501, true), (NextId('TSC_Journal'), 14, 1006, 3, '2025-01-13 12:00', 502, true);" &
+        "INSERT INTO TSC_JournalResto (JournalResto_Id, Journal_Id, JournalResto_Borne) SELECT NextId('TSC_JournalResto'), Journal_Id, 1 FROM TSC_Journal WHERE Journal_Acte IN (1006, 1008);"
+
     ''' <summary>Wednesday 15 January 2025 at noon, lunch time.</summary>
     Private Shared ReadOnly Midi As New Date(2025, 1, 15, 12, 0, 0)
 
@@ -59,7 +69,7 @@ Public Class DinerJobsTests
 
     <Fact>
     Public Sub IsAccesPermis_self_refuse_solde_insuffisant_opposition_repas_non_prevu()
-        InitGlobal("velrelia_j05_refus", Donnees & Cafeteria)
+        InitGlobal("velrelia_j05_refus", Donnees & Cafeteria & Quotas)
         For Each cas In {New With {.Hote = 11, .Ligne = "Solde insuffisant (" & Convert.AmountToDecimal(100)},
                          New With {.Hote = 12, .Ligne = "Opposition (opposition à partir du"},
                          New With {.Hote = 13, .Ligne = "Usage non autorisé"}}
@@ -76,6 +86,12 @@ Public Class DinerJobsTests
         Variables.Rapport.Clear()
         Assert.False(Data.IsAccesPermis(11, TypeHote.Eleve, 1, Midi, Appli.Cafeteria, Usage.Tous, 1, True))
         Assert.Equal({"Solde insuffisant (" & Convert.AmountToDecimal(0) & ")", "Passage à la cafétéria refusé"}, Variables.Rapport.Cast(Of String))
+        ' Over the quota, without the report too: diner 10 at the cafeteria, 14 (forfait, no balance check) at the self.
+        For Each cas In {New With {.Hote = 10, .Appli = Appli.Cafeteria}, New With {.Hote = 14, .Appli = Appli.Self}}
+            Variables.Rapport.Clear()
+            Assert.False(Data.IsAccesPermis(cas.Hote, TypeHote.Eleve, 1, Midi, cas.Appli, Usage.Dejeuner, 1))
+            Assert.StartsWith("Quota atteint (1/0)", CStr(Variables.Rapport(Variables.Rapport.Count - 1)))
+        Next
     End Sub
 
     <Fact>

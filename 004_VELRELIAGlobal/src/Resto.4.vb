@@ -321,7 +321,7 @@ Partial Public Class Resto
         If _Usage <> Usage.Tous Then
             ' A quota failure adds no report line in this method.
             If Not Journal.IsQuotaOK(_Hote_Id, _Jour, Appli.Cafeteria, _Usage, _NumBorne) Then 'PARAMETRE
-                If Not _WithRapport Then Return ConsoPeriodique
+                If Not _WithRapport Then Return False
                 nbErreur = nbErreur + 1
             End If
         End If
@@ -494,7 +494,7 @@ Partial Public Class Resto
 
         'Verifit si le'l'usage n'est pas OUT hors conso
         If _Usage <> Usage.Tous AndAlso _
-            (mydataset.Tables(0).Rows(0).Item("Hote_Mode") = 0 OrElse (mydataset.Tables(0).Rows(0).Item("Hote_Mode") = 2 AndAlso IsBitTrue(CInt(mydataset.Tables(0).Rows(0).Item("HoteProfil_Forfait_Module")), CInt(_Jour.DayOfWeek) + 1))) Then
+            (mydataset.Tables(0).Rows(0).Item("Hote_Mode") = 0 OrElse (mydataset.Tables(0).Rows(0).Item("Hote_Mode") = 2 AndAlso IsBitTrue(CInt(SiDbNull(mydataset.Tables(0).Rows(0).Item("HoteProfil_Forfait_Module"), 0)), CInt(_Jour.DayOfWeek) + 1))) Then
 
             ConsoPeriodiqueOut = True
         Else
@@ -593,11 +593,11 @@ Partial Public Class Resto
             End If
         End If
 
-        ' The raw module column is passed through; it is converted to Integer by the call.
+        ' A null module column is passed as 0, the same value the overload without a module uses.
         If _Usage <> Usage.Tous AndAlso _
             IsAnomaliePassageMultiple(_Hote_Id, CType(mydataset.Tables(0).Rows(0).Item("Hote_EleCom"), TypeHote), CType(mydataset.Tables(0).Rows(0).Item("Hote_Mode"), Mode), _
             CInt(SiDbNull(mydataset.Tables(0).Rows(0).Item("HoteProfil_Self"), 2)), _Jour, _Usage, oExploitSelf, _
-            mydataset.Tables(0).Rows(0).Item("HoteProfil_Forfait_Module")) Then
+            CInt(SiDbNull(mydataset.Tables(0).Rows(0).Item("HoteProfil_Forfait_Module"), 0))) Then
 
             If Not _WithRapport Then Return False
             nbErreur = nbErreur + 1
@@ -605,7 +605,7 @@ Partial Public Class Resto
 
         If _Usage <> Usage.Tous Then
             If Not Journal.IsQuotaOK(_Hote_Id, _Jour, Appli.Self, _Usage, _NumBorne) Then 'PARAMETRE
-                If Not _WithRapport Then Return _IsOK
+                If Not _WithRapport Then Return False
                 nbErreur = nbErreur + 1
             End If
         End If
