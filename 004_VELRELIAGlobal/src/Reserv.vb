@@ -1640,6 +1640,7 @@ Public Class Reserv
             If _MessageErreur Then
                 MessageBox.Show(_BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             End If
+            _BDD.Close()
             Return False
         End If
 
@@ -1647,6 +1648,7 @@ Public Class Reserv
             If _MessageErreur Then
                 MessageBox.Show(_BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             End If
+            _BDD.Close()
             Return False
         End If
 

@@ -276,6 +276,7 @@ Partial Public Class Resto
 		' journal, so the TSC_Journal insert must come first.
 		If _BDD.ExecuteStoredProcedure("SELECT NextId('TSC_Journal')", DsInserted, False) = False Then
 			If _MessageErreur = True Then MessageBox.Show(_BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+			_BDD.Close()
 			Return False
 		End If
 
@@ -321,6 +322,7 @@ Partial Public Class Resto
 
 		If _BDD.ExecuteInsert(Requete, False) = False Then
 			If _MessageErreur = True Then MessageBox.Show(_BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+			_BDD.Close()
 			Return False
 		End If
 
@@ -342,11 +344,13 @@ Partial Public Class Resto
 
 		If _BDD.ExecuteInsert(Requete, False) = False Then
 			If _MessageErreur = True Then MessageBox.Show(_BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+			_BDD.Close()
 			Return False
 		End If
 
 		If _BDD.CommitTransaction(False) = False Then
 			If _MessageErreur = True Then MessageBox.Show(_BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+			_BDD.Close()
 			Return False
 		End If
 
