@@ -515,6 +515,8 @@ Partial Public Class Resto
             End If
 
         Catch ex As Exception
+            MessageBox.Show(ex.Message, Application.ProductName, MessageBoxButtons.OK,
+                            MessageBoxIcon.Error)
             Return Nothing
         End Try
 
