@@ -55,6 +55,7 @@ Partial Public Class Journal
             ' Ouverture d'une transaction avec la base de données 
             If BDD.BeginTransaction(False) = False Then
                 detailClo.Error = BDD.ErrorMessage
+                BDD.Close()
                 GoTo FinCloture
             End If
 
@@ -395,7 +396,9 @@ FinCloture:
         End If
 
         If BDD.BeginTransaction(False) = False Then
-            Throw New Exception(BDD.ErrorMessage)
+            Dim sErreur As String = BDD.ErrorMessage
+            BDD.Close()
+            Throw New Exception(sErreur)
         End If
 
         '-----------------------------------------------------------------------------------

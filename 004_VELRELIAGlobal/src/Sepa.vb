@@ -205,7 +205,9 @@ Public Class Sepa
             End If
 
             If Not BDD.BeginTransaction(False) Then
-                Throw New Exception(BDD.ErrorMessage)
+                Dim sErreur As String = BDD.ErrorMessage
+                BDD.Close()
+                Throw New Exception(sErreur)
             End If
 
             bTransactionOuverte = True
