@@ -167,7 +167,7 @@ Public Class TeamBox
             Dim ipep As New IPEndPoint(IPAddress.Parse(GetIpTeamBox), 12003)
 
             ' Instanciation de la socket
-            Dim _socket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+            Using _socket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
 
             ' Préparation du buffer de réception
             Dim data As Byte() = New Byte(1024) {}
@@ -189,6 +189,7 @@ Public Class TeamBox
             _socket.Close()
 
             Return System.Convert.ToInt32(Encoding.UTF8.GetString(data))
+            End Using
 
         Catch ex As Exception
             Return -1
@@ -205,7 +206,7 @@ Public Class TeamBox
             Dim ipep As New IPEndPoint(IPAddress.Parse(sIpTeamBox), 12003)
 
             ' Instanciation de la socket
-            Dim _socket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+            Using _socket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
 
             ' Préparation du buffer de réception
             Dim data As Byte() = New Byte(1024) {}
@@ -223,6 +224,7 @@ Public Class TeamBox
 
             sambaStream.Close()
             _socket.Close()
+            End Using
 
         Catch ex As Exception
             Throw ex
