@@ -87,10 +87,16 @@ Public Class Utils
             Dim stream As System.IO.MemoryStream
             Dim ratioImage As Double = ImageStream.Width / ImageStream.Height
 
+            Dim ImageOriginale As Image = ImageStream
             ImageStream = Graphisme.Image.Resize(ImageStream, ImageStream.Width, ImageStream.Height * ratioImage / ratioWidthByHeight, True, False)
 
             stream = New System.IO.MemoryStream()
-            ImageStream.Save(stream, Drawing.Imaging.ImageFormat.Jpeg)
+            Try
+                ImageStream.Save(stream, Drawing.Imaging.ImageFormat.Jpeg)
+            Finally
+                ImageStream.Dispose()
+                ImageOriginale.Dispose()
+            End Try
 
             oDataRow(sNomChampDonneesImage) = stream.ToArray()
         End If
