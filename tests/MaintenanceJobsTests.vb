@@ -121,6 +121,9 @@ Public Class MaintenanceJobsTests
         Assert.Equal(R.OK, VerifConfig.VerifBDD()) ' reloads the configuration
         Assert.Equal(Attendus("OK", "OK", "OK", "Avertissement BorneSansTarif", "OK", "OK", "OK", "OK", "OK", "OK", "OK", "OK",
                       "Avertissement NiveauIncomplet", "Avertissement PeriodeCourante", "OK", "OK", "Avertissement ForfaitAnneeCivileCourante"), Verifier())
+        ' Without a booking row again, a pupil whose online login is empty cannot book and is not counted.
+        Assert.True(bdd.ExecuteCommand("DELETE FROM RSV_Reserv; UPDATE INT_HoteEspaceNum SET HoteEspaceNum_Login = '';"), bdd.ErrorMessage)
+        Assert.Equal(R.OK, VerifConfig.VerifReservations())
     End Sub
 
 #End Region

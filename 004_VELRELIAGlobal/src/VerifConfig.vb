@@ -169,7 +169,7 @@ Public Class VerifConfig
       sSql = "SELECT Tarif_Id "
       sSql += "FROM TSC_Tarif "
       sSql += "WHERE Appli_Id = " & itemAppli.DataValue & " "
-      If Not Variables.BDD.ExecuteSelect(sSql, "Tarif", ds) Then Exit Function
+      If Not Variables.BDD.ExecuteSelect(sSql, "Tarif", ds) Then Return Result.Erreur
 
       ' Every listed application must have at least one tariff. The first one without any stops
       ' the check with an error.
@@ -300,10 +300,10 @@ Public Class VerifConfig
     ' reservation record on their establishment's booking terminal.
     req += "   LEFT JOIN RSV_Reserv ON H.Hote_EleCom = RSV_Reserv.Reserv_elecom AND Reserv_borne_reserv = INT_EtabEspaceNum.EtabEspaceNum_BorneReserv "
     req += " WHERE HoteEspaceNum_AutoriseReserv "
-    req += "   AND (HoteEspaceNum_Login Is Not Null OR HoteEspaceNum_Login <> '')"
-    req += "   AND (HoteEspaceNum_Pwd Is Not Null OR HoteEspaceNum_Pwd <> '')"
-    req += "   AND (EtabEspaceNum_Login Is Not Null OR EtabEspaceNum_Login <> '')"
-    req += "   AND (EtabEspaceNum_Pwd Is Not Null OR EtabEspaceNum_Pwd <> '')"
+    req += "   AND (HoteEspaceNum_Login Is Not Null AND HoteEspaceNum_Login <> '')"
+    req += "   AND (HoteEspaceNum_Pwd Is Not Null AND HoteEspaceNum_Pwd <> '')"
+    req += "   AND (EtabEspaceNum_Login Is Not Null AND EtabEspaceNum_Login <> '')"
+    req += "   AND (EtabEspaceNum_Pwd Is Not Null AND EtabEspaceNum_Pwd <> '')"
     req += "   AND Not Hote_Fiche_Bloque AND Not Hote_Supprime AND Not Hote_Cache"
     ' Hosts without a division stay in the selection. Hosts in a leaving division are left out.
     req += " AND ( (H.Division_Id IS NOT Null AND Not TSF_Division.Division_Sortante)"
