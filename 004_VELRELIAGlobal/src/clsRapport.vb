@@ -56,6 +56,7 @@ Public Class clsRapport
 	End Property
 	
 	Public Sub New()
+           Me.rtfBox.Font = New System.Drawing.Font(New System.Drawing.FontFamily("Arial"), 10.0!)
            Me.rtfBoxSelectionFont(New System.Drawing.Font(New System.Drawing.FontFamily("Arial"), 10.0!))
 	End Sub
 
@@ -119,6 +120,7 @@ Public Class clsRapport
 	Public Overrides Function Add(ByVal value As Object) As Integer
 		
 		Me.Add(value, Color.Black, FontStyle.Regular)
+		Return Me.Count - 1
 		
 	End Function
 	
