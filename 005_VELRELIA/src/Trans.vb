@@ -81,6 +81,7 @@ Public Class Trans
         If ComRs232.BufferIN.Length >= 8 Then
             Carte = Convertion.AlphaNumericOnly(ComRs232.BufferIN.Substring(0, 8))
             Dim Commande As String = ""
+            Dim BufferRecu As String = ComRs232.BufferIN
             ComRs232.ViderBuffer()
 
             ' If stripping leaves fewer than 8 characters, Commande stays empty, but the Trans
@@ -104,7 +105,7 @@ Public Class Trans
             End If
 
             If _CommandesPIC._Log Then
-                Convertion.LogTrans(String.Format("Rs232.BufferIN {0} / Carte {1}", ComRs232.BufferIN, Commande))
+                Convertion.LogTrans(String.Format("Rs232.BufferIN {0} / Carte {1}", BufferRecu, Commande))
             End If
             OnTrans(New DriverPIC.TransEventArgs(Nothing, Carte, Carte, Commande))
             Return (Commande)
@@ -179,7 +180,9 @@ Public Class Trans
             rs.Write(p.GetDataToPrint(Text.data))
             rs.Close()
         Catch ex As Exception
-            rs.Close()
+            If rs IsNot Nothing Then
+                rs.Close()
+            End If
             OnErreurTrans(New ErreurTransEventArgs("", ex.Message))
         End Try
     End Sub
