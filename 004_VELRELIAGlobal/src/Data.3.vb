@@ -586,6 +586,7 @@ Partial Public Class Data
             'start transaction
             If Not BDD.BeginTransaction(False) Then
                 MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                BDD.Close()
                 Return -1
             End If
         End If

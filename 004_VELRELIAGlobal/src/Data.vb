@@ -26,7 +26,9 @@ Partial Public Class Data
         End If
 
         If Not BDD.BeginTransaction Then
-            Return GererRetourErreur(BDD.ErrorMessage, False, bThrowExceptionAuLieuDeMessageBox)
+            Dim sErreur As String = BDD.ErrorMessage
+            BDD.Close()
+            Return GererRetourErreur(sErreur, False, bThrowExceptionAuLieuDeMessageBox)
         End If
 
         Return True

@@ -14,7 +14,7 @@ Partial Public Class DataBase
         If Not BDD.Open() Then Return False
 
         'Lancement de la transaction
-        If Not BDD.BeginTransaction(False) Then Return False
+        If Not BDD.BeginTransaction(False) Then BDD.Close() : Return False
 
         Dim StrSql As String
         Dim MaxIdBdd As DataSet

@@ -17,6 +17,7 @@ Partial Public Class DataBase
         End If
 
         If Not BDD.BeginTransaction() Then
+            BDD.Close()
             Return False
         End If
 

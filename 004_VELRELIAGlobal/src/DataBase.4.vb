@@ -34,7 +34,7 @@ Partial Public Class DataBase
         Dim sSQL As String
 
         If Variables.BDD.Open() = False Then Return False
-        If Variables.BDD.BeginTransaction(False) = False Then Return False
+        If Variables.BDD.BeginTransaction(False) = False Then Variables.BDD.Close() : Return False
 
         Data = New System.Data.DataSet
 

@@ -32,6 +32,7 @@ Partial Public Class DataBase
 
         'Transaction
         If Not BDD.BeginTransaction() Then
+            BDD.Close()
             Return False
         End If
 
@@ -253,6 +254,7 @@ Partial Public Class DataBase
 
         'Transaction
         If Not BDD.BeginTransaction() Then
+            BDD.Close()
             Return False
         End If
 
@@ -319,6 +321,7 @@ Partial Public Class DataBase
 
         'Transaction
         If Not BDD.BeginTransaction() Then
+            BDD.Close()
             Return False
         End If
 

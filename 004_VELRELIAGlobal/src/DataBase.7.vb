@@ -40,6 +40,7 @@ Partial Public Class DataBase
 
 
         If Not BDD.BeginTransaction(False) Then
+            BDD.Close()
             Return False
         End If
 

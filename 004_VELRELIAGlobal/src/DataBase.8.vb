@@ -32,6 +32,7 @@ Partial Public Class DataBase
         End If
 
         If BDD.BeginTransaction(False) = False Then
+            BDD.Close()
             Return False
         End If
 

@@ -21,6 +21,7 @@ Partial Public Class DataBase
 
         ' Demarrer une transaction
         If Not BDD.BeginTransaction() Then
+            BDD.Close()
             ' The transaction starts only after the open succeeds, and every step below runs
             ' inside it.
             Return False

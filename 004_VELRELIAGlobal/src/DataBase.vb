@@ -95,7 +95,7 @@ Partial Public Class DataBase
 
 
         If Not VELRELIA.Global.Variables.BDD.Open() Then GoTo SortieFonction
-        If Not VELRELIA.Global.Variables.BDD.BeginTransaction(False) Then GoTo SortieFonction
+        If Not VELRELIA.Global.Variables.BDD.BeginTransaction(False) Then VELRELIA.Global.Variables.BDD.Close() : GoTo SortieFonction
 
         ' Deleting the remote tables and the six imports share one transaction, and tables are
         ' deleted before they are imported. A failure jumps out before the commit.

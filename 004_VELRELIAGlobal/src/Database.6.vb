@@ -22,6 +22,7 @@ Partial Public Class DataBase
             Return Nothing
         End If
         If Not BDD.BeginTransaction(False) Then
+            BDD.Close()
             Return False
         End If
 
