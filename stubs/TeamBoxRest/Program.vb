@@ -1,5 +1,5 @@
 ' Stand-in for the REST API of the TeamBox appliance, as VELRELIA.Global calls it through
-' TeamBoxClientWS (001_VELRELIAGlobal/src/TeamBoxClientWS.vb, callers in Resto.7.vb). HTTP on 127.0.0.1:
+' TeamBoxClientWS (001_VELRELIAGlobal/src/TeamBoxClientWS.vb, callers in Resto.Cafeteria.vb). HTTP on 127.0.0.1:
 '   POST /TurboSelf/ws/login.rest {identifiant, mdp, from}  -> {"token":"..."}, or 401 on a wrong login
 '   GET  /TurboSelf/ws/api/cafeteria/config.rest?hoteId=N   -> {"hoteId":N,"configStocks":true|false} of that host
 '   GET  /TurboSelf/ws/api/hote/N.rest?isHoteId=true        -> the host record
