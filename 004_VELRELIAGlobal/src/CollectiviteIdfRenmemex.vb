@@ -316,7 +316,7 @@ Partial Public Class CollectiviteIdfRenmemex
                 If sResultat.Length > 0 Then
                     sResultat &= vbCrLf & vbCrLf
                 End If
-                sResultat &= ListEtabConfig(CInt(iEtab)).Etab_Nom & " : "
+                sResultat &= ListEtabConfig(iEtab).Etab_Nom & " : "
 
                 ' Récupère tous les dossiers qui doivent etre supprimés
                 Dim iDossiersASupprimerCpt As Integer = 0

@@ -235,7 +235,7 @@ Partial Public Class DRC
         End If
 
         ' Aid is recalculated only after the update, so it reads the new household data.
-        CorrigerAidesVariablesCreance(CInt(CreanceDest))
+        CorrigerAidesVariablesCreance(CreanceDest)
 
         Return True
     End Function
