@@ -293,7 +293,7 @@ Partial Public Class Data
         Dim Appli As Appli
 
         '  Récupérer l'application liée au compte passé en param
-        Appli = -1
+        Appli = Appli.Indefini
         Sql = " SELECT CptAffect_Application"
         Sql &= " FROM TSC_CptAffect"
         Sql &= " INNER JOIN TSC_Compte ON TSC_CptAffect.Compte_Id = TSC_Compte.Compte_Id"
@@ -321,7 +321,7 @@ Partial Public Class Data
                     Case CompteAffecte.ArticleAVendreEleves, CompteAffecte.ArticleAVendreStagiaires, CompteAffecte.ArticleAVendreCommensaux, CompteAffecte.ArticleAVendreJetables
                         Appli = Appli.ArticleAVendre
                     Case Else
-                        Appli = -1
+                        Appli = Appli.Indefini
                 End Select
             End If
         End If

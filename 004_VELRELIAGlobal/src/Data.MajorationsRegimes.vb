@@ -148,7 +148,7 @@ Partial Public Class Data
         Dim Appli_Id As Appli
         Appli_Id = GetCompteAffectAppli(CptAffect)
         ' -1 means no application is linked to the account.
-        If Appli_Id <> -1 Then
+        If Appli_Id <> Appli.Indefini Then
             Return ListAppli(Appli_Id).Appli_Lib
         Else
             Return ""
