@@ -338,14 +338,14 @@ Partial Public Class DRC
       Return -1
     End If
 
-    Dim MaxNamePrefix As Integer = 5
+    Dim NextNum As Integer = 5
 
     ' Max over no rows returns a single row holding Null.
     If Not IsDBNull(DS_SubventionAttrib_Num.Tables(0).Rows(0).Item(0)) Then
-      MaxNamePrefix = Math.Max(5, DS_SubventionAttrib_Num.Tables(0).Rows(0).Item(0) + 1)
+      NextNum = Math.Max(5, DS_SubventionAttrib_Num.Tables(0).Rows(0).Item(0) + 1)
     End If
 
-    Return MaxNamePrefix
+    Return NextNum
 
   End Function
 
