@@ -48,7 +48,7 @@ Partial Public Class Resto
                                         Optional ByVal _PltStd As Boolean = False, _
                                         Optional ByVal _Rapport As clsRapport = Nothing) As Boolean
 
-        Dim DByyyy As Integer
+        Dim iEtabAideId As Integer
         Dim _DSHoteAide, _DSPiece, _DSJournal As New DataSet
         Dim ReqSql As String
         Dim MontantAide As Integer = 0
@@ -112,7 +112,7 @@ Partial Public Class Resto
                     ' On vérifie que l'hôte a du nombre de passage pour du tarif preferentiel seul
                     If _DSHoteAide.Tables(0).Rows.Count > 0 Then
 
-                        DByyyy = _DSHoteAide.Tables(0).Rows(0).Item("Etab_Id")
+                        iEtabAideId = _DSHoteAide.Tables(0).Rows(0).Item("Etab_Id")
                         ' Counts this host's passages from the visit day at
                         ' GetHeureDebutRepas(_Usage) up to the visit itself.
                         Nb_Repas_Total = GetNbPassages(_Hote_Id, _Acte, _Usage, DateHeure.DateHeure.GetDateTime(_Date_Passage, GetHeureDebutRepas(_Usage)), _Date_Passage)
