@@ -76,7 +76,7 @@ Partial Public Class Journal
                                     ' For these applications Quota_Borne is a bit mask of
                                     ' allowed terminals. For Acces it holds a single terminal
                                     ' number.
-                                    bBorneOk = Conversion.Convert.IsBitTrue(CInt(row("Quota_Borne")), CInt(_NumBorne))
+                                    bBorneOk = Conversion.Convert.IsBitTrue(CInt(row("Quota_Borne")), _NumBorne)
 
                                 Case Appli.Acces
                                     bBorneOk = (CInt(row("Quota_Borne")) = _NumBorne)

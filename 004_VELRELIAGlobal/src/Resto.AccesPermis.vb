@@ -448,7 +448,7 @@ Partial Public Class Resto
         ' Reservations are only checked when the self application is activated.
         If Variables.ListAppli(Appli.Self).IsActivate Then
 
-            oConfigReserv = Variables.ListConfigReserv.Item(CInt(_Etab_Id))
+            oConfigReserv = Variables.ListConfigReserv.Item(_Etab_Id)
             ' The bit tested is the usage value itself.
             tmpSelfPositif = Convert.IsBitTrue(oConfigReserv.Config_Active, CInt(_Usage))
 
