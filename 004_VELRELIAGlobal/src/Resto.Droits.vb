@@ -104,15 +104,15 @@ Partial Public Class Resto
                         Case Appli.Self
                             Select Case _Usage
                                 Case Usage.Petit_Dejeuner
-                                    dtStart = #5:00:00 AM#
+                                    dtStart = Constantes.PDJ_DEBUT
                                 Case Usage.Collation
-                                    dtStart = #9:00:00 AM#
+                                    dtStart = Constantes.COLL_DEBUT
                                 Case Usage.Dejeuner
-                                    dtStart = #10:00:00 AM#
+                                    dtStart = Constantes.DEJ_DEBUT
                                 Case Usage.Gouter
-                                    dtStart = #3:00:00 PM#
+                                    dtStart = Constantes.GOUT_DEBUT
                                 Case Usage.Diner
-                                    dtStart = #5:00:00 PM#
+                                    dtStart = Constantes.DIN_DEBUT
                             End Select
                             ' For the self-service, the day string is tested at the position that
                             ' GetNumMinute returns for _Jour from the meal's start hour.

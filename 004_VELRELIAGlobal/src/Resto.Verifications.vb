@@ -144,11 +144,11 @@ Partial Public Class Resto
                     Select Case _Appli_Id
                         Case Appli.Self
                             Select Case _Usage
-                                Case Usage.Petit_Dejeuner : Heure_Min = #5:00:00 AM#
-                                Case Usage.Collation : Heure_Min = #9:00:00 AM#
-                                Case Usage.Dejeuner : Heure_Min = #10:00:00 AM#
-                                Case Usage.Gouter : Heure_Min = #3:00:00 PM#
-                                Case Usage.Diner : Heure_Min = #5:00:00 PM#
+                                Case Usage.Petit_Dejeuner : Heure_Min = Constantes.PDJ_DEBUT
+                                Case Usage.Collation : Heure_Min = Constantes.COLL_DEBUT
+                                Case Usage.Dejeuner : Heure_Min = Constantes.DEJ_DEBUT
+                                Case Usage.Gouter : Heure_Min = Constantes.GOUT_DEBUT
+                                Case Usage.Diner : Heure_Min = Constantes.DIN_DEBUT
                             End Select
                             bRetour = Conversion.Convert.IsBitTrue(sGrille, DateHeure.DateHeure.GetNumMinute(_Jour, 5, Heure_Min))
                         Case Appli.Cafeteria
