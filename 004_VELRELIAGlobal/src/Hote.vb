@@ -612,7 +612,7 @@ Public Class Hote
 
 			' When application 3 is active, this makes sure the person keeps at least one tariff
 			' for it. An existing one is never replaced.
-			If Variables.ListAppli(3).IsActivate Then
+			If Variables.ListAppli(Appli.Cafeteria).IsActivate Then
 				Dim dsTarifs As New DataSet
 				dsHoteTarifs = New DataSet
 

@@ -295,7 +295,7 @@ Public Class Reserv
         Dim strBornes As String = ""
         Dim dsCount As New DataSet
 
-        For i As Integer = 1 To Variables.ListAppli(1).Appli_Nb_Bornes_Used
+        For i As Integer = 1 To Variables.ListAppli(Appli.Self).Appli_Nb_Bornes_Used
 
             If IsBitTrue(_Bornes, i) Then
 
@@ -391,7 +391,7 @@ Public Class Reserv
         Dim strBornes As String = ""
         Dim dsCount As New DataSet
 
-        For i As Integer = 1 To Variables.ListAppli(1).Appli_Nb_Bornes_Used
+        For i As Integer = 1 To Variables.ListAppli(Appli.Self).Appli_Nb_Bornes_Used
 
             If IsBitTrue(_Bornes, i) Then
 
@@ -565,7 +565,7 @@ Public Class Reserv
         Dim strBornes As String = ""
         Dim dsNextReserv As New DataSet
 
-        For i As Integer = 1 To Variables.ListAppli(1).Appli_Nb_Bornes_Used
+        For i As Integer = 1 To Variables.ListAppli(Appli.Self).Appli_Nb_Bornes_Used
 
             If IsBitTrue(_Bornes, i) Then
 
@@ -644,7 +644,7 @@ Public Class Reserv
 
         Dim listDates As New List(Of Date)
 
-        For i As Integer = 1 To Variables.ListAppli(1).Appli_Nb_Bornes_Used
+        For i As Integer = 1 To Variables.ListAppli(Appli.Self).Appli_Nb_Bornes_Used
 
             If IsBitTrue(_Bornes, i) Then
 
@@ -881,10 +881,10 @@ Public Class Reserv
             ' A mask covering every terminal in use (2^n - 1, e.g. 7 for 3 terminals) is checked
             ' once for the whole meal. Any other mask passes as soon as one of its terminals has
             ' the meal planned.
-            If ((2 ^ Variables.ListAppli(1).Appli_Nb_Bornes_Used) - 1) = _Borne Then
+            If ((2 ^ Variables.ListAppli(Appli.Self).Appli_Nb_Bornes_Used) - 1) = _Borne Then
                 RepasPresent = Resto.IsRepasPrevu(_Hote_Id, dateReservPour, _Usage, numSemaine)
             Else
-                For index As Integer = 1 To Variables.ListAppli(1).Appli_Nb_Bornes_Used
+                For index As Integer = 1 To Variables.ListAppli(Appli.Self).Appli_Nb_Bornes_Used
                     If IsBitTrue(_Borne, index) Then
                         RepasPresent = Resto.IsRepasPrevu(_Hote_Id, dateReservPour, _Usage, index, numSemaine, Appli.Self)
                         If RepasPresent Then
