@@ -273,7 +273,7 @@ Public Class TeamBox
         ' Recupérer le mot de passe  associe a l'utilisateur courant
         Dim userId As Integer = Variables.User_Id
         ' Si l'utilisateur est le SADM (0) ou Mr MACHIN bidon (-99), on utilise le login/pwd de CPU
-        If userId = -99 OrElse userId = 0 Then userId = 1
+        If userId = Constantes.ID_USER_HYPER OrElse userId = 0 Then userId = 1
         sSql = "SELECT * FROM tsf_user WHERE user_id = " & userId
         If Not Variables.BDD.ExecuteSelect(sSql, "User", dsUser) Then
             MessageBox.Show(Variables.BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)

@@ -215,7 +215,7 @@ Public Class Utils
                 AppUser = "Utilisateur : " & Variables.User_Nom
             Case "SELF"
                 AppName = "SELF"
-                AppUser = "Utilisateur : " & IIf(Variables.User_Id = -99, "Non identifié", Variables.User_Nom)
+                AppUser = "Utilisateur : " & IIf(Variables.User_Id = Constantes.ID_USER_HYPER, "Non identifié", Variables.User_Nom)
             Case "CENTRALE"
                 AppName = "CENTRALE"
                 AppUser = ""
