@@ -801,7 +801,7 @@ Public Class Kiosk
                 ' This uses the same 65525 offset as CarteRemplace_Carte_CJ in
                 ' GetTicketsRemplace, so the printed number matches the listing. Ticket 65600
                 ' prints as "75".
-                dataToPrint.Add(System.Enum.Parse(enumChampsTicket, "Carte2"), (_NumTicket - 65525).ToString)
+                dataToPrint.Add(System.Enum.Parse(enumChampsTicket, "Carte2"), (_NumTicket - Constantes.CJ).ToString)
                 ' pas de tarif pour al carte de journée
                 dataToPrint.Add(System.Enum.Parse(enumChampsTicket, "Tarif"), "")
                 dataToPrint.Add(System.Enum.Parse(enumChampsTicket, "Monnaie"), Environnement.Environnement.GetCurrencySymbol)
