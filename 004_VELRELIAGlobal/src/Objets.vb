@@ -1,4 +1,4 @@
-' Small classes of VELRELIA.Global that the first commit uses without declaring them.
+' Small classes of VELRELIA.Global used across the library.
 
 ''' <summary>A right of the current user (Variables.ListDroits), from TSF_DroitGroupe:
 ''' DroitGroupe_Type_Acces and DroitGroupe_Particularite (for Etablissements_Autorises_Affichage,
