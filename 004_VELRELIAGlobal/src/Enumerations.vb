@@ -7,7 +7,7 @@ Public Enum Appli
     Indefini = -1       ' no application (also "no account application", Data.GetCompteAffectAppli)
     Toutes = 0
     Self = 1
-    Retard = 2          ' 2, 5, 16 chosen to fit the board applications 003 polls (frmTransPIC.11)
+    Retard = 2          ' 2, 5, 16 chosen to fit the board applications 003 polls (frmTransPIC.GetCarte)
     Cafeteria = 3
     Gestion_Aide = 4
     GestClef = 5
@@ -17,7 +17,7 @@ Public Enum Appli
     DRC = 11
     ArticleAVendre = 15
     Gestion_Couchage = 16
-    Reservation = 19    ' 19 and 22: the other boards of the meal container (frmTransPIC.11)
+    Reservation = 19    ' 19 and 22: the other boards of the meal container (frmTransPIC.GetCarte)
     AccesSelf = 20      ' chosen
     AccesCafet = 21     ' chosen
     Kiosk = 22
@@ -404,7 +404,7 @@ Public Enum Carte
     AucuneCarte = -1
 End Enum
 
-''' <summary>Process names of the applications a person may be in front of (Data.5).</summary>
+''' <summary>Process names of the applications a person may be in front of (Data.Verifications).</summary>
 Public Enum ApplisAvecPeutEtrePersonneDevantEcran
     Kiosk = 0
 End Enum
