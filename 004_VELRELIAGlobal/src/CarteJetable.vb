@@ -253,9 +253,9 @@ Public Class CarteJetable
         ' numbers taken by the downward one.
         strSQL &= " SELECT Max(Jet_Cj) As NumCarte FROM TSF_Jet WHERE Jet_Purge IS NULL AND Jet_Cj < " & TJSuivante
         strSQL &= " UNION"
-        strSQL &= " SELECT Max(COALESCE(CarteRemplace_Carte,0) - " & 65525 & ") As NumCarte "
+        strSQL &= " SELECT Max(COALESCE(CarteRemplace_Carte,0) - " & Constantes.CJ & ") As NumCarte "
         strSQL &= "   FROM TSF_CarteRemplace "
-        strSQL &= "       WHERE (COALESCE(CarteRemplace_Carte,0) - " & 65525 & ") < " & TJSuivante
+        strSQL &= "       WHERE (COALESCE(CarteRemplace_Carte,0) - " & Constantes.CJ & ") < " & TJSuivante
         strSQL &= "   AND Not CarteRemplace_Imprimee ) As Tmp"
         If Not BDD.ExecuteSelect(strSQL, "LastCJ", dsCarte) Then
             MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -317,7 +317,7 @@ Public Class CarteJetable
         strSQL &= "   UNION "
         ' Unprinted replacement cards are stored 65525 above Jet_Cj numbers; subtracting it
         ' puts both on one scale, so a CarteRemplace_Carte of 65625 holds number 100.
-        strSQL &= "   SELECT (COALESCE(CarteRemplace_Carte,0) - " & 65525 & ") As NumCarte FROM TSF_CarteRemplace"
+        strSQL &= "   SELECT (COALESCE(CarteRemplace_Carte,0) - " & Constantes.CJ & ") As NumCarte FROM TSF_CarteRemplace"
         strSQL &= " WHERE Not CarteRemplace_Imprimee "
         strSQL &= " ) As Tmp "
         strSQL &= " ORDER BY NumCarte DESC "
@@ -509,8 +509,8 @@ Public Class CarteJetable
         strSQL &= "   FROM TSF_CarteRemplace"
         ' Replacement numbers carry the 65525 offset: CarteDebut 100 to CarteFin 105 checks
         ' CarteRemplace_Carte 65625 to 65630.
-        strSQL &= " WHERE CarteRemplace_Carte >= " & CarteDebut + 65525
-        strSQL &= "   AND CarteRemplace_Carte <= " & CarteFin + 65525
+        strSQL &= " WHERE CarteRemplace_Carte >= " & CarteDebut + Constantes.CJ
+        strSQL &= "   AND CarteRemplace_Carte <= " & CarteFin + Constantes.CJ
         ' Lets an existing replacement be checked without clashing with itself; the default -1
         ' keeps every row.
         strSQL &= "   AND CarteRemplace_Id <> " & CarteRemplace_Id

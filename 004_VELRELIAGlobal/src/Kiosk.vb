@@ -658,11 +658,11 @@ Public Class Kiosk
             ' offset. Lower numbers are sponsor cards and are shown as they are. For example,
             ' 65530 gives CarteRemplace_Carte_CJ 5 and a Null CarteRemplace_Carte_Parrain,
             ' while 1200 gives Null and 1200. A Null card gives Null in both columns.
-            sTxtRequete &= " 	CASE COALESCE(CarteRemplace_Carte, 0) >= " & 65525
-            sTxtRequete &= "     WHEN True  THEN CarteRemplace_Carte - " & 65525
+            sTxtRequete &= " 	CASE COALESCE(CarteRemplace_Carte, 0) >= " & Constantes.CJ
+            sTxtRequete &= "     WHEN True  THEN CarteRemplace_Carte - " & Constantes.CJ
             sTxtRequete &= "     WHEN False THEN Null "
             sTxtRequete &= "   END AS CarteRemplace_Carte_CJ, "
-            sTxtRequete &= " 	CASE COALESCE(CarteRemplace_Carte, 0) < " & 65525
+            sTxtRequete &= " 	CASE COALESCE(CarteRemplace_Carte, 0) < " & Constantes.CJ
             sTxtRequete &= "     WHEN True  THEN CarteRemplace_Carte "
             sTxtRequete &= "     WHEN False THEN Null "
             sTxtRequete &= "   END AS CarteRemplace_Carte_Parrain, "
@@ -862,7 +862,7 @@ Public Class Kiosk
             ' This delete has no date condition. It removes every unused row of this host
             ' whose card number is below 65525, whatever its dates. Rows at or above 65525
             ' stay, whether used or not.
-            sTxtRequete &= "   AND CarteRemplace_Carte < " & 65525
+            sTxtRequete &= "   AND CarteRemplace_Carte < " & Constantes.CJ
             sTxtRequete &= "   AND CarteRemplace_UtiliseAppli IS NULL"
             If Not BDD.ExecuteDelete(sTxtRequete) Then
                 Throw New Exception(BDD.ErrorMessage)
