@@ -672,7 +672,7 @@ Partial Public Class frmTransPIC
                                 ' and the frame loop stops.
                                 If k > 0 Then                               'Si trouve, on teste
                                     'En principe, INStr doit retourner 2
-                                    DataRecu = CStr(BUFFER.Substring(k, 3)) & ";"
+                                    DataRecu = BUFFER.Substring(k, 3) & ";"
                                     Exit Do
                                 Else
                                     iRetour = "0"

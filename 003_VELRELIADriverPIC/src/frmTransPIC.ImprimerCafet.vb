@@ -175,9 +175,9 @@ Partial Public Class frmTransPIC
                     ' Free items stay out of the printed total but still count in potTotal, so
                     ' they remain in the VAT base.
                     If Not drCdt("Article_Offert") Then
-                        CptArticleCafet += CInt(potArticle)
+                        CptArticleCafet += potArticle
                     End If
-                    potTotal += CInt(potArticle)
+                    potTotal += potArticle
 
                 Else
                     qteFormule += 1
@@ -201,8 +201,8 @@ Partial Public Class frmTransPIC
 
                         ' The formula price is counted once, on its header row. potArticle is
                         ' then zeroed so component rows add nothing and print no amount.
-                        CptArticleCafet += CInt(potArticle)
-                        potTotal += CInt(potArticle)
+                        CptArticleCafet += potArticle
+                        potTotal += potArticle
                     End If
 
                     potArticle = 0
