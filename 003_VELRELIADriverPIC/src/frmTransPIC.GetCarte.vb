@@ -185,11 +185,11 @@ Partial Public Class frmTransPIC
 
             Dim bMatch As Boolean = False
             'Entrée du site /Repas/Cafet
-            If Me._AppliConteneur = Appli.GestionRepas And (Me.PIC.Application = 1 OrElse Me.PIC.Application = 19 OrElse Me.PIC.Application = 22) Then
+            If Me._AppliConteneur = Appli.GestionRepas And (Me.PIC.Application = CartePIC.TypeApplication.Self OrElse Me.PIC.Application = CartePIC.TypeApplication.RSV OrElse Me.PIC.Application = CartePIC.TypeApplication.AdHoc) Then
                 bMatch = True
-            ElseIf Me._AppliConteneur = Appli.Landerix And (Me.PIC.Application = 6 OrElse Me.PIC.Application = 2 OrElse Me.PIC.Application = 5 OrElse Me.PIC.Application = 8 OrElse Me.PIC.Application = 16) Then
+            ElseIf Me._AppliConteneur = Appli.Landerix And (Me.PIC.Application = CartePIC.TypeApplication.EnEntree OrElse Me.PIC.Application = CartePIC.TypeApplication.SasVestiaire OrElse Me.PIC.Application = CartePIC.TypeApplication.CoffreTV OrElse Me.PIC.Application = CartePIC.TypeApplication.Copy OrElse Me.PIC.Application = CartePIC.TypeApplication.Libreservice) Then
                 bMatch = True
-            ElseIf Me._AppliConteneur = Appli.CIBEUL And Me.PIC.Application = 3 Then
+            ElseIf Me._AppliConteneur = Appli.CIBEUL And Me.PIC.Application = CartePIC.TypeApplication.Cafeteria Then
                 bMatch = True
             ElseIf Me._AppliConteneur = Appli.Noemys Then
                 bMatch = True

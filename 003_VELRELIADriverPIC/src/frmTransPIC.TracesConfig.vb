@@ -254,7 +254,7 @@ Partial Public Class frmTransPIC
                         PIC.TypeLetter = "D"
                 End Select
                 ' Every discovered board is put under application 1 and marked active.
-                PIC.Application = 1
+                PIC.Application = CartePIC.TypeApplication.Self
                 PIC.Active = True
 
                 ' Hashtable.Add throws on a duplicate address, so two entries with the same
