@@ -3,7 +3,7 @@ Imports System.IO.Ports
 ''' <summary>
 ''' Byte-level serial port of the board bus and of the serial printers and customer display.
 ''' The caller frames the data; the port opens "COM" &amp; Port (under Mono a path relative to the
-''' working directory, where a serial stand-in puts its link). Timeout is in milliseconds.
+''' working directory). Timeout is in milliseconds.
 ''' </summary>
 Public Class Rs232
     Private ReadOnly _Com As New SerialPort With {.BaudRate = 9600, .Encoding = System.Text.Encoding.GetEncoding(28591)}
