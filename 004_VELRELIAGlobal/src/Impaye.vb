@@ -140,9 +140,9 @@ Public Class Impaye
         Catch ex As Exception
             ' If rollback or close fails, the original exception is still the one thrown.
             If bTransactionOK Then
-                bTransactionOK = BDD.RollbackTransaction
+                BDD.RollbackTransaction()
             End If
-            If Not BDD.Close Then Throw ex
+            BDD.Close()
             Throw ex
         End Try
 
@@ -319,9 +319,9 @@ Public Class Impaye
             If Not BDD.Close Then Throw New Exception(BDD.ErrorMessage)
         Catch ex As Exception
             If bTransactionOK Then
-                bTransactionOK = BDD.RollbackTransaction
+                BDD.RollbackTransaction()
             End If
-            If Not BDD.Close Then Throw ex
+            BDD.Close()
             Throw ex
         End Try
 

@@ -525,12 +525,8 @@ Public Class Kiosk
                     ' Close the database connection
                     If Not BDD.Close() Then
                         MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
-                        Return Id
-                    Else
-
-                        Return Id ' Reussite 
-
                     End If
+                    Return Id ' Reussite
                 End If
             End If
         End If
