@@ -908,30 +908,30 @@ Public Class Kiosk
                     Throw New Exception(BDD.ErrorMessage)
                 End If
                 Try
-                If Not BDD.BeginTransaction() Then
-                    Throw New Exception(BDD.ErrorMessage)
-                End If
+                    If Not BDD.BeginTransaction() Then
+                        Throw New Exception(BDD.ErrorMessage)
+                    End If
 
-                ' Commit data
-                Dim prixRepas As Integer = Resto.GetPrixRepas(oHote.Hote_Id, _
-                                                              Appli.Self, _
-                                                              Usage.Dejeuner, _
-                                                              Table.Tarif)
-                Resto.SaveMajoration(oHote.Hote_Id, _
-                                     prixRepas, _
-                                     Usage.Dejeuner, _
-                                     System.DateTime.Now, _
-                                     numCompte, _
-                                     numSsCompte, _
-                                     EncodeToBit(ActeLogistique.Ticket_Repas_Remplace), _
-                                     "Majoration carte distribuée au Kiosk", _
-                                     False, _
-                                     Utils.GetNumSerie.ToString, Nothing)
+                    ' Commit data
+                    Dim prixRepas As Integer = Resto.GetPrixRepas(oHote.Hote_Id, _
+                                                                  Appli.Self, _
+                                                                  Usage.Dejeuner, _
+                                                                  Table.Tarif)
+                    Resto.SaveMajoration(oHote.Hote_Id, _
+                                         prixRepas, _
+                                         Usage.Dejeuner, _
+                                         System.DateTime.Now, _
+                                         numCompte, _
+                                         numSsCompte, _
+                                         EncodeToBit(ActeLogistique.Ticket_Repas_Remplace), _
+                                         "Majoration carte distribuée au Kiosk", _
+                                         False, _
+                                         Utils.GetNumSerie.ToString, Nothing)
 
-                ' req commit
-                If Not BDD.CommitTransaction Then
-                    Throw New Exception(BDD.ErrorMessage)
-                End If
+                    ' req commit
+                    If Not BDD.CommitTransaction Then
+                        Throw New Exception(BDD.ErrorMessage)
+                    End If
                 Catch
                     BDD.RollbackTransaction(False)
                     BDD.Close()

@@ -169,26 +169,26 @@ Public Class TeamBox
             ' Instanciation de la socket
             Using _socket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
 
-            ' Préparation du buffer de réception
-            Dim data As Byte() = New Byte(1024) {}
+                ' Préparation du buffer de réception
+                Dim data As Byte() = New Byte(1024) {}
 
-            ' Connexion de la socket
-            _socket.Connect(ipep)
+                ' Connexion de la socket
+                _socket.Connect(ipep)
 
-            ' Récupération du stream réseau
-            Dim sambaStream As New NetworkStream(_socket, True)
+                ' Récupération du stream réseau
+                Dim sambaStream As New NetworkStream(_socket, True)
 
-            ' Transmission du message
-            Dim data2 As Byte() = Encoding.UTF8.GetBytes(ordre)
-            sambaStream.Write(data2, 0, data2.Length)
-            sambaStream.Flush()
+                ' Transmission du message
+                Dim data2 As Byte() = Encoding.UTF8.GetBytes(ordre)
+                sambaStream.Write(data2, 0, data2.Length)
+                sambaStream.Flush()
 
-            sambaStream.Read(data, 0, data.Length)
+                sambaStream.Read(data, 0, data.Length)
 
-            sambaStream.Close()
-            _socket.Close()
+                sambaStream.Close()
+                _socket.Close()
 
-            Return System.Convert.ToInt32(Encoding.UTF8.GetString(data))
+                Return System.Convert.ToInt32(Encoding.UTF8.GetString(data))
             End Using
 
         Catch ex As Exception
@@ -208,22 +208,22 @@ Public Class TeamBox
             ' Instanciation de la socket
             Using _socket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
 
-            ' Préparation du buffer de réception
-            Dim data As Byte() = New Byte(1024) {}
+                ' Préparation du buffer de réception
+                Dim data As Byte() = New Byte(1024) {}
 
-            ' Connexion de la socket
-            _socket.Connect(ipep)
+                ' Connexion de la socket
+                _socket.Connect(ipep)
 
-            ' Récupération du stream réseau
-            Dim sambaStream As New NetworkStream(_socket, True)
+                ' Récupération du stream réseau
+                Dim sambaStream As New NetworkStream(_socket, True)
 
-            ' Transmission du message
-            Dim data2 As Byte() = Encoding.UTF8.GetBytes(ordre)
-            sambaStream.Write(data2, 0, data2.Length)
-            sambaStream.Flush()
+                ' Transmission du message
+                Dim data2 As Byte() = Encoding.UTF8.GetBytes(ordre)
+                sambaStream.Write(data2, 0, data2.Length)
+                sambaStream.Flush()
 
-            sambaStream.Close()
-            _socket.Close()
+                sambaStream.Close()
+                _socket.Close()
             End Using
 
         Catch ex As Exception
