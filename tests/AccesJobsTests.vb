@@ -163,16 +163,19 @@ Public Class AccesJobsTests
         Assert.Equal(0, Acces.GetNbPassages(10, Today, Today.AddDays(1)))
         Assert.Equal(0L, Valeur(bdd, "SELECT COUNT(*) FROM TSC_Journal"))
         Assert.Equal("0|1|1011", Valeur(bdd, "SELECT (SELECT Regroupement_NbPresent FROM ACC_Regroupement) || '|' || (SELECT COUNT(*) FROM ACC_Passage WHERE Passage_Refus) || '|' || (SELECT EventFiche_Acte FROM TSF_EventFiche)"))
+        ' Present but under opposition: refused, also without a report.
+        Assert.True(bdd.ExecuteCommand("INSERT INTO TSF_Opposition VALUES (1, 10, 6, NULL, '2025-01-01', 'Impayé', 0, 0, NULL, NULL)"))
+        Assert.False(Acces.IsAccesPermisAcces(10, 1, Now, lecteur))
     End Sub
 
     <Fact>
     Public Sub Zone_a_son_maximum_refuse_jusqu_a_une_sortie()
-        InitGlobal("velrelia_j07b_zone", Base & Lecteurs & "UPDATE ACC_Regroupement SET Regroupement_NbPresent = 1, Regroupement_ActionPresentMax = 3;")
+        InitGlobal("velrelia_j07b_zone", Base & Lecteurs & "UPDATE ACC_Regroupement SET Regroupement_NbPresent = 1, Regroupement_ActionPresentMax = 3, Regroupement_Adr_Pic = 7;")
         Dim action As ActionPresentMax = ActionPresentMax.Aucune, adr As Integer
         Assert.False(Acces.IsPresentMaxAtteint(1, action, adr))
         Acces.AjoutSuppressionPresence(1, 1) ' an entry
         Assert.True(Acces.IsPresentMaxAtteint(1, action, adr))
-        Assert.Equal(3, CInt(action))
+        Assert.Equal({3, 7}, {CInt(action), adr})
         Acces.AjoutSuppressionPresence(2) ' an exit
         Assert.False(Acces.IsPresentMaxAtteint(1, action, adr))
         Acces.AjoutPresence(5) ' an entry again, known by the reader's PIC address

@@ -543,7 +543,7 @@ Public Class Acces
       bIsPresent = Data.IsPresent(_Hote_Id, _Etab_Id, _Jour, PMQ, PMTQ, True)
       ' 4ème étape : vérifier la présence de l'hote
       If Not _WithRapport Then
-        Return bIsPresent
+        If Not bIsPresent Then Return False
       Else
         If Not bIsPresent Then
           NbErreur += 1
@@ -942,7 +942,8 @@ L_IsCartePass:
 #Region "IsPresentMaxAtteint : Teste si le regroupement contenant le lecteur Id est complet"
   ''' <summary>
   ''' A grouping is full when Regruppement_NbPresent &gt;= Regroupement_PresentMax. Only the first
-  ''' full grouping's action is returned. Action_OnPresentMax is left unchanged when none is full.
+  ''' full grouping's action and PIC address (0 when it has none) are returned. Both are left
+  ''' unchanged when none is full.
   ''' </summary>
   Public Shared Function IsPresentMaxAtteint(ByVal Lecteur_Id As Integer, ByRef Action_OnPresentMax As ActionPresentMax, ByRef AdrPic_OnPresentMax As Integer) As Boolean
     Dim DS_Data As DataSet = New DataSet
@@ -959,6 +960,7 @@ L_IsCartePass:
     Else
       If DS_Data.Tables(0).Rows.Count > 0 Then
         Action_OnPresentMax = DS_Data.Tables(0).Rows(0).Item("Regroupement_ActionPresentMax")
+        AdrPic_OnPresentMax = SiDbNull(DS_Data.Tables(0).Rows(0).Item("Regroupement_Adr_Pic"), RetourDbNull.Zero)
         Return True
       Else
         Return False
