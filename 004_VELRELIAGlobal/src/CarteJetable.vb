@@ -71,6 +71,7 @@ Public Class CarteJetable
         'Récupération du prochain Id de la carte
         If Not BDD.ExecuteStoredProcedure("SELECT NextId('TSF_Jet')", dsJetId, False) Then
             MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            BDD.RollbackTransaction(False) : BDD.Close()
             Return -1
         End If
 
@@ -93,6 +94,7 @@ Public Class CarteJetable
         strSQL &= _Prix_Unitaire & ") "
         If Not BDD.ExecuteInsert(strSQL, False) Then
             MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            BDD.RollbackTransaction(False) : BDD.Close()
             Return -1
         End If
 
@@ -117,11 +119,13 @@ Public Class CarteJetable
         strSQL &= _Borne & ")"
         If Not BDD.ExecuteInsert(strSQL, False) Then
             MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            BDD.RollbackTransaction(False) : BDD.Close()
             Return -1
         End If
 
         If Not BDD.CommitTransaction(False) Then
             MessageBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            BDD.Close()
             Return -1
         End If
 
@@ -779,7 +783,7 @@ Public Class CarteJetable
         strSQL &= "                               FROM TSF_Jet WHERE TSF_Jet.Jet_Id = TSF_Quota.Jet_Id), Quota_Debut) "
 
         If Not _BDD.ExecuteUpdate(strSQL, False) Then
-            MessageBox.Show(_BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            If _MessageErreur Then MessageBox.Show(_BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
         End If
 
