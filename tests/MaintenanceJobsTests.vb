@@ -60,7 +60,7 @@ Public Class MaintenanceJobsTests
         Environment.SetEnvironmentVariable("PGPASSWORD", "postgres")
         Assert.Equal("53", Version(bdd))
         Assert.False(Global.VELRELIA.Global.DataBase.UpgradeDataBase(53))
-        Variables.BDD.Close() ' the failed step leaves its transaction open
+        Assert.False(Variables.BDD.IsOpen()) ' the failed step's transaction is rolled back and closed
         ' V54 stays applied; nothing of V55 (its notify function) nor of the final repairs (importtable) is there.
         Assert.Equal("54", Version(bdd))
         Assert.Equal("0", Valeur(bdd, "SELECT COUNT(*) FROM pg_proc WHERE proname IN ('notify_trigger', 'importtable')"))

@@ -507,6 +507,7 @@ Partial Public Class DRC
 
         If Not BDD.ExecuteSelect(strQuery, "Creances", dsetCreances, False) Then
             msgBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            If bConnect Then BDD.RollbackTransaction(False) : BDD.Close()
             Exit Function
         Else
             For Each drRowCreances In dsetCreances.Tables("Creances").Rows
@@ -525,8 +526,9 @@ Partial Public Class DRC
 
                 If Not BDD.ExecuteUpdate(strQuery, False) Then
                     msgBox.Show(BDD.ErrorMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
-                    ' Returns False without committing, so with bConnect True no rename from this
-                    ' call is committed.
+                    ' Returns False without committing; with bConnect True the renames of this
+                    ' call are rolled back.
+                    If bConnect Then BDD.RollbackTransaction(False) : BDD.Close()
                     Exit Function
                 End If
             Next

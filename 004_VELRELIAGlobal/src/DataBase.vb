@@ -115,8 +115,10 @@ Partial Public Class DataBase
 
         Ret = True
 
-' Every GoTo lands here, so the cursor is reset and the popup is closed.
+' Every GoTo lands here, so the cursor is reset and the popup is closed. A step that failed
+' with its transaction open is rolled back and its connection closed.
 SortieFonction:
+        If Not Ret AndAlso VELRELIA.Global.Variables.BDD.IsOpen Then VELRELIA.Global.Variables.BDD.RollbackTransaction(False) : VELRELIA.Global.Variables.BDD.Close()
         System.Windows.Forms.Cursor.Current = Cursors.Default
         fp.Close()
         Return Ret

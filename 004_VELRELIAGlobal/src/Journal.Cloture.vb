@@ -354,8 +354,9 @@ Partial Public Class Journal
         resultatOK = True
 
 ' Every exit path, success or failure, hides the progress bar and calls StopTraitement on the
-' form.
+' form. A failure rolls back the month in progress and closes the connection.
 FinCloture:
+        If Not resultatOK Then AnnulationCloture()
         barreProgression.Visible = False
         CType(System.Convert.ChangeType(detailClo.Frm, detailClo.Frm.GetType), Object).StopTraitement()
 
@@ -409,7 +410,9 @@ FinCloture:
         strSQL += " WHERE Bfm_Id IN (" & String.Join(",", listBfmId.ToArray) & ")"
 
         If Not BDD.ExecuteSelect(strSQL, "BFM", myDbSet, False) Then
-            Throw New Exception(BDD.ErrorMessage)
+            Dim sErreur As String = BDD.ErrorMessage
+            BDD.RollbackTransaction(False) : BDD.Close()
+            Throw New Exception(sErreur)
         End If
 
         ' Journal lines are detached before their BFM rows are deleted.
@@ -419,7 +422,9 @@ FinCloture:
         strSQL += " WHERE Bfm_Id IN (" & String.Join(",", listBfmId.ToArray) & ")"
 
         If Not BDD.ExecuteUpdate(strSQL, False) Then
-            Throw New Exception(BDD.ErrorMessage)
+            Dim sErreur As String = BDD.ErrorMessage
+            BDD.RollbackTransaction(False) : BDD.Close()
+            Throw New Exception(sErreur)
         End If
 
         strSQL = "DELETE "
@@ -427,7 +432,9 @@ FinCloture:
         strSQL += " WHERE Bfm_Id IN (" & String.Join(",", listBfmId.ToArray) & ")"
 
         If Not BDD.ExecuteDelete(strSQL, False) Then
-            Throw New Exception(BDD.ErrorMessage)
+            Dim sErreur As String = BDD.ErrorMessage
+            BDD.RollbackTransaction(False) : BDD.Close()
+            Throw New Exception(sErreur)
         End If
 
         For Each dr As DataRow In myDbSet.Tables("BFM").Rows
@@ -453,12 +460,16 @@ FinCloture:
             strSQL += ")"
 
             If Not BDD.ExecuteDelete(strSQL, False) Then
-                Throw New Exception(BDD.ErrorMessage)
+                Dim sErreur As String = BDD.ErrorMessage
+                BDD.RollbackTransaction(False) : BDD.Close()
+                Throw New Exception(sErreur)
             End If
         Next
 
         If Not BDD.CommitTransaction(False) Then
-            Throw New Exception(BDD.ErrorMessage)
+            Dim sErreur As String = BDD.ErrorMessage
+            BDD.RollbackTransaction(False) : BDD.Close()
+            Throw New Exception(sErreur)
         End If
 
         ' Déconnexion de la base de donnée
