@@ -61,6 +61,9 @@ Public Class LedgerJobsTests
         Assert.True(D.GetDefaultCompte(1, CompteAffecte.SelfEleves, c4, c7))
         Assert.Equal({41, 71}, {c4, c7})
         Assert.Equal(41, D.GetDefaultCompte(1, CompteAffecte.SelfEleves, 4))
+        ' Only a class 4 account for the adults' self: not both accounts.
+        Assert.True(_Bdd.ExecuteCommand("INSERT INTO TSC_CptAffect VALUES (3, 1, 41, 12)"))
+        Assert.False(D.GetDefaultCompte(1, CompteAffecte.SelfCommensaux, c4, c7))
 
         ' The caller owns the connection: a new cash account, a payment into it and a meal.
         Assert.True(Variables.BDD.BeginTransaction())
@@ -308,6 +311,11 @@ Public Class LedgerJobsTests
         Assert.False(Sepa.HasRum(100))
         Assert.Equal(DBNull.Value, Valeur("SELECT HoteSepa_PreviousRum FROM TSC_HoteSepa WHERE Hote_Id = 100"))
         Assert.Equal("1:true:FRANCE:BNP PARIBAS:30004|901:false", Valeur("SELECT string_agg(HoteRib_Id || ':' || HoteRib_Rib_Principal || COALESCE(':' || LieuCompens_Lib || ':' || EtabPayeur_Lib || ':' || EtabPayeur_Code_Banque, ''), '|' ORDER BY HoteRib_Id) FROM TSC_HoteRib LEFT JOIN TSC_LieuCompens USING (LieuCompens_Id) LEFT JOIN TSC_EtabPayeur USING (EtabPayeur_Id)"))
+        ' A foreign account has no RIB: it becomes the principal one, its bank without a code.
+        Assert.True(Variables.BDD.Open())
+        Assert.True(Hote.ModifierCoordonneesBancairesPrincipales(100, "", "DE89370400440532013000", "COBADEFFXXX", "MARTIN Léa", -1, "COMMERZBANK", False))
+        Assert.True(Variables.BDD.Close())
+        Assert.Equal("DE89370400440532013000:", Valeur("SELECT HoteRib_Iban || ':' || COALESCE(EtabPayeur_Code_Banque::text, '') FROM TSC_HoteRib LEFT JOIN TSC_EtabPayeur USING (EtabPayeur_Id) WHERE HoteRib_Rib_Principal"))
     End Sub
 
     <Fact>

@@ -132,6 +132,7 @@ Partial Public Class Data
                             If ds.Tables("Etab_Id").Rows.Count > 0 Then 'Si on a un établissement dans la base
                                 EtabId = ds.Tables("Etab_Id").Rows(0).Item(0)
                             Else
+                                If Connect Then BDD.RollbackTransaction(False) : BDD.Close()
                                 Exit Function
                             End If
                         End If
@@ -383,11 +384,10 @@ Partial Public Class Data
                         i += 1
                     End If
                 Next
-                Return True
+                Return (_Compte_Id4 <> 0 And _Compte_Id7 <> 0)
             Else
-                ' With no rows, i is still 0, so this always returns False. The True above is
-                ' returned as soon as one row exists, even if only one of the two classes was
-                ' found.
+                ' With no rows, i is still 0, so this always returns False. The result above is
+                ' True only when both classes were found.
                 Return (i = 2)
             End If
         End If

@@ -390,9 +390,9 @@ Public Class Hote
 			' An empty payer label is replaced so that a payer id can still be looked up.
 			If EtabPayeur_Lib.Length = 0 Then EtabPayeur_Lib = "Non spécifié"
 			' The first five characters of the RIB are converted with CInt. A RIB shorter than
-			' five characters, or one that is not numeric there, throws and is reported like the
-			' other checks.
-			EtabPayeurId = Data.GetEtabPayeurId(EtabPayeur_Lib, sBIC, CInt(sRIB.Substring(0, 5)), True)
+			' five characters (a foreign account) gives no bank code; one that is not numeric
+			' there throws and is reported like the other checks.
+			EtabPayeurId = Data.GetEtabPayeurId(EtabPayeur_Lib, sBIC, If(sRIB.Length >= 5, CInt(sRIB.Substring(0, 5)), 0), True)
 			If EtabPayeurId < 1 Then Throw New Exception("Erreur lors de la préparation de l'établissement payeur '" & EtabPayeur_Lib & "'")
 
 			' The principal flag is cleared on all of this person's rows only when the entry
