@@ -211,7 +211,7 @@ ByRef sError As String, ByVal bAfficherMessage As Boolean) As BravoNia.Hote.post
                 acct.firstName = rowHote("Hote_Elepre").ToString
                 acct.mail = rowHote("hoteinfos_mail2").ToString
                 acct.name = rowHote("Hote_Elenom").ToString
-                acct.internalCode = CStr(rowHote("NpdcHote_Pwd"))
+                acct.internalCode = CStr(rowHote("NpdcHote_Login"))
                 acct.passwordInit = CStr(rowHote("NpdcHote_Pwd"))
 
                 ' Transactions are only attached when an account id was found. Without one,

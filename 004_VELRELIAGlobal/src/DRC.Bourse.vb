@@ -84,7 +84,7 @@ Partial Public Class DRC
             ' separated by "¤". -1 and zeros mean there was no grant.
             strParam &= Creance_Id & ";" & -1 & ";" & 0 & ";" & 0 & ";" & "F"
             If Bourse_Id <> -1 Then
-                If CreationBourse(Creance_Id, Bourse_Id, NbJours, NbPartTaux, MntBourse, PaiementSepare) = -1 Then Return False
+                If CreationBourse(Creance_Id, Bourse_Id, NbJours, NbPartTaux, MntBourse, PaiementSepare, AvantRP) = -1 Then Return False
                 bBourseModifiee = True
                 bCreanceModifiee = True
             End If
@@ -127,12 +127,12 @@ Partial Public Class DRC
                 If Bourse.Item("Bourse_Id") <> Bourse_Id OrElse Bourse.Item("BourseAttrib_Nb_Part") <> NbPartTaux OrElse Bourse.Item("BourseAttrib_Nb_Jour") <> NbJours OrElse Bourse.Item("BourseAttrib_Mnt_Bourse_Eleve") <> MntBourse OrElse Bourse.Item("BourseAttrib_Paiement_Separe") <> PaiementSepare Then
 
                     'Annulation de la bourse
-                    If CreationBourse(Creance_Id, Bourse.Item("Bourse_Id"), -Bourse.Item("BourseAttrib_Nb_Jour"), -Bourse.Item("BourseAttrib_Nb_Part"), -Bourse.Item("BourseAttrib_Mnt_Bourse_Eleve"), Bourse.Item("BourseAttrib_Paiement_Separe")) = -1 Then Return False
+                    If CreationBourse(Creance_Id, Bourse.Item("Bourse_Id"), -Bourse.Item("BourseAttrib_Nb_Jour"), -Bourse.Item("BourseAttrib_Nb_Part"), -Bourse.Item("BourseAttrib_Mnt_Bourse_Eleve"), Bourse.Item("BourseAttrib_Paiement_Separe"), Bourse.Item("BourseAttrib_Avant_RP")) = -1 Then Return False
                     If Bourse_Id = -1 Then
                         bBourseAnnulee = True
                     Else
                         'Réattribution de la bourse
-                        If CreationBourse(Creance_Id, Bourse_Id, NbJours, NbPartTaux, MntBourse, PaiementSepare) = -1 Then Return False
+                        If CreationBourse(Creance_Id, Bourse_Id, NbJours, NbPartTaux, MntBourse, PaiementSepare, AvantRP) = -1 Then Return False
                         bBourseModifiee = True
                     End If
 
@@ -224,7 +224,7 @@ Partial Public Class DRC
 
     End Function
 
-    Public Shared Function CreationBourse(ByVal Creance_Id As Integer, ByVal Bourse_Id As Integer, ByVal Nb_Jours As Integer, ByVal Nb_PartTaux As Integer, ByVal Montant As Integer, ByVal Paiement_Separe As Boolean) As Integer
+    Public Shared Function CreationBourse(ByVal Creance_Id As Integer, ByVal Bourse_Id As Integer, ByVal Nb_Jours As Integer, ByVal Nb_PartTaux As Integer, ByVal Montant As Integer, ByVal Paiement_Separe As Boolean, ByVal Avant_RP As Boolean) As Integer
 
         Dim RQ As String
 
@@ -251,7 +251,7 @@ Partial Public Class DRC
             RQ &= Montant & ", "
             ' Booleans concatenate as the text True or False.
             RQ &= Paiement_Separe & ", "
-            RQ &= True & ", "
+            RQ &= Avant_RP & ", "
             ' Constat stays null, so a later call still sees this record as unconstated and can
             ' overwrite or delete it.
             RQ &= "Null ) "

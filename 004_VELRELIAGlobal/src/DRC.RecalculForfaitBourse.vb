@@ -336,7 +336,7 @@ Partial Public Class DRC
         ' positive. A positive row with absolute days and parts and an amount of 0 is then
         ' created.
         If iNbPart < 0 Then
-            If CreationBourse(Creance_Id, dr("Bourse_Id"), Math.Abs(iNbJour), Math.Abs(iNbPart), 0, dr("BourseAttrib_Paiement_Separe")) < 1 Then
+            If CreationBourse(Creance_Id, dr("Bourse_Id"), Math.Abs(iNbJour), Math.Abs(iNbPart), 0, dr("BourseAttrib_Paiement_Separe"), dr("BourseAttrib_Avant_RP")) < 1 Then
                 Return False
             End If
 
@@ -353,12 +353,12 @@ Partial Public Class DRC
                 End If
             Else
                 ' Modification de la ligne de bourses
-                If CreationBourse(Creance_Id, dr("Bourse_Id"), -Math.Abs(iNbJour), -iNbPart, -Math.Abs(iMntEleve), dr("BourseAttrib_Paiement_Separe")) < 1 Then
+                If CreationBourse(Creance_Id, dr("Bourse_Id"), -Math.Abs(iNbJour), -iNbPart, -Math.Abs(iMntEleve), dr("BourseAttrib_Paiement_Separe"), dr("BourseAttrib_Avant_RP")) < 1 Then
                     Return False
                 End If
 
                 ' Création de la nouvelle ligne de bourses
-                If CreationBourse(Creance_Id, dr("Bourse_Id"), Math.Abs(iNbJour), iNbPart, iMntEleveNew, dr("BourseAttrib_Paiement_Separe")) < 1 Then
+                If CreationBourse(Creance_Id, dr("Bourse_Id"), Math.Abs(iNbJour), iNbPart, iMntEleveNew, dr("BourseAttrib_Paiement_Separe"), dr("BourseAttrib_Avant_RP")) < 1 Then
                     Return False
                 End If
             End If
