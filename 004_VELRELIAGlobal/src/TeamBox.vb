@@ -45,7 +45,7 @@ Public Class TeamBox
         End If
 
         ' Etablir la connexion
-        If Not Samba.Connecter("\\" & GetInstance.adresseIp & "\download", "velrelia", "WORKGROUP", "MOT_DE_PASSE") Then
+        If Not Samba.Connecter("\\" & GetInstance.adresseIp & "\download", "velrelia", "WORKGROUP", CStr(Variables.ConfigTS.Value("sTeamBoxPartagePwd", ""))) Then
             Return
         End If
 
@@ -61,7 +61,7 @@ Public Class TeamBox
         End If
 
         ' Etablir la connexion
-        If Not Samba.Connecter("\\" & GetInstance.adresseIp & "\download", "velrelia", "WORKGROUP", "MOT_DE_PASSE") Then
+        If Not Samba.Connecter("\\" & GetInstance.adresseIp & "\download", "velrelia", "WORKGROUP", CStr(Variables.ConfigTS.Value("sTeamBoxPartagePwd", ""))) Then
             Return
         End If
 
@@ -77,7 +77,7 @@ Public Class TeamBox
         End If
 
         ' Etablir la connexion
-        If Not Samba.Connecter("\\" & GetInstance.adresseIp & "\download", "velrelia", "WORKGROUP", "MOT_DE_PASSE") Then
+        If Not Samba.Connecter("\\" & GetInstance.adresseIp & "\download", "velrelia", "WORKGROUP", CStr(Variables.ConfigTS.Value("sTeamBoxPartagePwd", ""))) Then
             Return
         End If
 
@@ -283,7 +283,7 @@ Public Class TeamBox
         identifiant = dsUser.Tables("User").Rows(0).Item("user_nom")
         mdp = dsUser.Tables("User").Rows(0).Item("user_pwd")
 
-        params = "identifiant=" & identifiant & "&mdp=" & mdp & "&redirect=" & redirect
+        params = "identifiant=" & Uri.EscapeDataString(identifiant) & "&mdp=" & Uri.EscapeDataString(mdp) & "&redirect=" & Uri.EscapeDataString(redirect)
 
         ' Se connecter directement au client léger via un IE puis se mettre sur la page pour voir les menus
         ' On ne peut pas se connecter via un Webservice car il ne pourait pas gerer les sessions et cookies
