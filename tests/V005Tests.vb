@@ -163,6 +163,21 @@ Public Class V005Tests
     End Sub
 
     <Fact>
+    Public Sub Une_carte_muette_trois_fois_passe_hors_service()
+        Using bus As New BoardBus("COM58", "bus 10:R")
+            Dim t As New Trans
+            t.CartesPIC.Add(10, Carte(10))
+            t.CartesPIC.Add(15, Carte(15))
+            t.OpenCom(58)
+            t.StartTrans()
+            Assert.True(Attendre(Function() t.CartesPIC(15).Etat = CartePIC.EtatPIC.HorsService))
+            t.StopTrans()
+            t.CloseCom()
+            Assert.Equal(CartePIC.EtatPIC.Valide, t.CartesPIC(10).Etat)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Afficher_ecrit_les_deux_lignes_puis_eteint_et_remet_a_zero_l_afficheur()
         Using bus As New BoardBus("COM54", "bus 11:A")
             Dim t As New Trans
@@ -201,7 +216,7 @@ Public Class V005Tests
             t.CommandePIC.RelaisRC3(10, CommandesPIC.CommandeRelais.Impulsion)
             t.CommandePIC.RelaisRC3(12, CommandesPIC.CommandeRelais.Repos)
             t.CloseCom()
-            Assert.Equal({"0AS2", "0CS2", "0AP+", "0AR", "0CP-"}, Trames(bus))
+            Assert.Equal({"0AS2", "0CS2", "0AP+", "0AP-", "0CP-"}, Trames(bus))
         End Using
     End Sub
 

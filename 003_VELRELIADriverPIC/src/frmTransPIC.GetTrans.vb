@@ -557,6 +557,8 @@ Partial Public Class frmTransPIC
                         End If
                     Catch ex As Exception
                         Console.WriteLine("GetTrans1 : " & ex.Message)
+                        ' A failed read ends the wait like a missing reply, outside the FF cycle.
+                        If Not g_bCycleFF Then Attend = True
                     End Try
                     If g_bCycleFF Then
                         If System.Environment.TickCount > iTick Then

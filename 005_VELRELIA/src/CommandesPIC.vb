@@ -463,7 +463,7 @@ Public Class CommandesPIC
         GetTrans(adr, CFtoString(CF.RelaisRC3_Travail))
         ' Pulse length is GetDureeOuverture × 300 ms, so 2 × 300 = 600 ms.
         Threading.Thread.Sleep(GetDureeOuverture(adr) * 300)
-        GetTrans(adr, CFtoString(CF.Relais_Repos))
+        GetTrans(adr, CFtoString(CF.RelaisRC3_Repos))
 
       Case CommandeRelais.Repos
         GetTrans(adr, CFtoString(CF.RelaisRC3_Repos))
@@ -1016,6 +1016,8 @@ Public Class CommandesPIC
           Catch exp As Exception
             LogTrans(String.Format("GetTrans1 / {0}", exp.Message))
             Console.WriteLine("GetTrans1 : " & exp.Message)
+            ' A failed read ends the wait like a missing reply, outside the FIFO cycle.
+            If Not g_bCycleFF Then End_FifoSurvey = True
 
           End Try
 
@@ -1053,6 +1055,7 @@ Public Class CommandesPIC
 
             If g_iNbCar = 0 OrElse (g_iNbETX = 0 And g_iNbSTX = 0) Then
               LogTrans(String.Format("-2 Pas de réponse Adr_{0}", adr.ToString))
+              _PasDeReponse = True
               _Trans.OnErreurTrans(New ErreurTransEventArgs("-2", "Pas de réponse PIC " & adr.ToString))
               _transEnCours = False
               Return "-2"
@@ -1366,6 +1369,7 @@ Public Class CommandesPIC
     Dim PIC As CartePIC
     For Each PIC In _CartesPIC.Values
 
+      sResult = ""
       If PIC.Etat = EtatPIC.HorsService Then
 
         PIC.ScutOutPeriode += 1
